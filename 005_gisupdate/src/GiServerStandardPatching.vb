@@ -940,7 +940,7 @@ Module GiServerStandardPatching
     ''' <summary>
     ''' ArkivePatch_Setup
     ''' </summary>
-    Private Function ArkivePatch_Setup() As Boolean
+    Public Function ArkivePatch_Setup() As Boolean
         ' Runs the pack's setup command. The mode string picks window, error dialog, shell launch
         ' and waiting.
         Try

@@ -8,7 +8,7 @@ Imports GisTypeLib
 Module GlobalData
 
     'funzione startup
-    Public gv_UpdateFunction As Enums.e__UpdateFunction = Enums.e__UpdateFunction.Unset
+    Public gv_UpdateFunction As Enums.e__UpdateFunction = Enums.e__UpdateFunction.Unknown
 
     'legge e accumula informazioni su Gistaller.sys
     Public gv_GSYS As New GSysFile.GSYS()

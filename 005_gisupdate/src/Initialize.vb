@@ -116,17 +116,17 @@ Module Initialize
 
                     Select Case GlobalData.arg_function
                         Case "f6X(ckver)"
-                            GlobalData.gv_UpdateFunction = e__UpdateFunction.ckver
+                            GlobalData.gv_UpdateFunction = e__UpdateFunction.CheckServerPatch
                         Case "f10X(ckvertecno)"
-                            GlobalData.gv_UpdateFunction = e__UpdateFunction.ckvertecno
+                            GlobalData.gv_UpdateFunction = e__UpdateFunction.CheckServerTecnoPatch
                         Case "f6X(ckveruft)"
-                            GlobalData.gv_UpdateFunction = e__UpdateFunction.ckveruft
+                            GlobalData.gv_UpdateFunction = e__UpdateFunction.CheckServerPatchUseFT
                         Case "f6X(uzgdk)"
                             GlobalData.arg_LocalRootPath = "rootlocalpath"
-                            GlobalData.gv_UpdateFunction = e__UpdateFunction.uzgdk
+                            GlobalData.gv_UpdateFunction = e__UpdateFunction.UnZipGiDeskMP
                         Case "f10X(uzgdkTECNO)"
                             GlobalData.arg_LocalRootPath = "rootlocalpath"
-                            GlobalData.gv_UpdateFunction = e__UpdateFunction.uzgdkTECNO
+                            GlobalData.gv_UpdateFunction = e__UpdateFunction.UnZipGiDeskTECNOMP
 
                         Case Else
                             Terminate.AbEnd(1, "funzione sconosciuta: " & GlobalData.arg_function, "")
@@ -145,9 +145,9 @@ Module Initialize
 
                     Select Case GlobalData.arg_function
                         Case "f6X(uzgdk)"
-                            GlobalData.gv_UpdateFunction = e__UpdateFunction.uzgdk
+                            GlobalData.gv_UpdateFunction = e__UpdateFunction.UnZipGiDeskMP
                         Case "f10X(uzgdkTECNO)"
-                            GlobalData.gv_UpdateFunction = e__UpdateFunction.uzgdkTECNO
+                            GlobalData.gv_UpdateFunction = e__UpdateFunction.UnZipGiDeskTECNOMP
 
                         Case Else
                             Terminate.AbEnd(1, "funzione sconosciuta: " & GlobalData.arg_function, "")
@@ -175,13 +175,13 @@ Module Initialize
 
                     Select Case GlobalData.arg_function
                         Case "f6X(gsp)"
-                            GlobalData.gv_UpdateFunction = e__UpdateFunction.gsp
+                            GlobalData.gv_UpdateFunction = e__UpdateFunction.giserverPatching
                             If GlobalData.gv_IsTECNO Then
-                                GlobalData.gv_UpdateFunction = e__UpdateFunction.gspTECNO
+                                GlobalData.gv_UpdateFunction = e__UpdateFunction.giservertecnoPatching
                             End If
 
                         Case "f6X(igm)"
-                            GlobalData.gv_UpdateFunction = e__UpdateFunction.igm
+                            GlobalData.gv_UpdateFunction = e__UpdateFunction.InstallGisModule
                             GlobalData.gv_IsLastGISModuleToInstall = (GlobalData.arg_NoMoreModuleToInstall = "C")
                             GlobalData.gv_NoMoreModuleToInstall = (GlobalData.arg_NoMoreModuleToInstall = "C")
 
@@ -189,7 +189,7 @@ Module Initialize
                             Logging.Writelog("gv_NoMoreModuleToInstall...: " & GlobalData.gv_NoMoreModuleToInstall.ToString)
 
                         Case "f10X(tely)"
-                            GlobalData.gv_UpdateFunction = e__UpdateFunction.tely
+                            GlobalData.gv_UpdateFunction = e__UpdateFunction.giserverTely
                             GlobalData.gv_IsLastGISModuleToInstall = True
                             GlobalData.gv_NoMoreModuleToInstall = True
 

@@ -129,7 +129,7 @@ l_exited:
 
             Dim t_cobol_runcmd As String = String.Empty
 
-            If GlobalData.COBOL.Version = GlobalData.e__COBOLVER.V9032 Or GlobalData.COBOL.Version = GlobalData.e__COBOLVER.V9232 Then
+            If GlobalData.COBOL.Version = GisTypeLib.Enums.e__COBOL.COBOL_9032 Or GlobalData.COBOL.Version = GisTypeLib.Enums.e__COBOL.COBOL_9232 Then
 
                 t_cobol_licpath = t_cobol_runcmdl.Replace("wrun32.exe", "wrun32.alc.alias")
 

@@ -221,7 +221,7 @@ Module Storage
         Try
             ' If the GistallerSys entry is not present, the run ends with code 3001. A failed read
             ' ends it with code 3002.
-            If Not (gv_GSYS.Exist(GisTypeLib.Enums.e__GSysFiles.GistallerSys, "UndefSigla")) Then Terminate.AbEnd(3001)
+            If Not (gv_GSYS.Exist(GisTypeLib.Enums.e__GSysFiles.GistallerSys, "UndefSigla")) Then Terminate.AbEnd(3001, "GISTALLER sys file not found: " & gv_GSYS.GetGistallerSysPath)
 
             ' The reader's own log is written to GSysFile.log under gv_GISTEMP. AutoFlush is set
             ' so lines are written as they are produced.
@@ -229,32 +229,32 @@ Module Storage
             data.AutoFlush = True
             gv_GSYS.Logging = True
 
-            If Not (gv_GSYS.GistallerSysRead(data)) Then Terminate.AbEnd(3002)
+            If Not (gv_GSYS.GistallerSysRead(data)) Then Terminate.AbEnd(3002, "GISTALLER sys file not read: " & gv_GSYS.GetGistallerSysData.ErrorMessage)
             data.Close()
 
             ' The last-run COBOL value is converted to Integer and must match one of the e__COBOL
             ' members. Any other value ends the run.
             Dim hex_GIS_Lavoro As Integer = Convert.ToInt32(gv_GSYS.GetGistallerSysData.GISERVERCOBOL_LASTRUN)
             Select Case hex_GIS_Lavoro
-                Case e__COBOL.cobolUnDefined
-                    COBOL.Version = e__COBOL.cobolUnDefined
+                Case e__COBOL.COBOL_0000
+                    COBOL.Version = e__COBOL.COBOL_0000
                     ' VersionFolder holds the folder name for the matched runtime. The undefined
                     ' case still sets a name, "UnDefined".
                     COBOL.VersionFolder = "UnDefined"
-                Case e__COBOL.Cobol700
-                    COBOL.Version = e__COBOL.Cobol700
+                Case e__COBOL.COBOL_7032
+                    COBOL.Version = e__COBOL.COBOL_7032
                     COBOL.VersionFolder = "700"
-                Case e__COBOL.Cobol800
-                    COBOL.Version = e__COBOL.Cobol800
+                Case e__COBOL.COBOL_8032
+                    COBOL.Version = e__COBOL.COBOL_8032
                     COBOL.VersionFolder = "800"
-                Case e__COBOL.Cobol900
-                    COBOL.Version = e__COBOL.Cobol900
+                Case e__COBOL.COBOL_9032
+                    COBOL.Version = e__COBOL.COBOL_9032
                     COBOL.VersionFolder = "900"
-                Case e__COBOL.Cobol920
-                    COBOL.Version = e__COBOL.Cobol920
+                Case e__COBOL.COBOL_9232
+                    COBOL.Version = e__COBOL.COBOL_9232
                     COBOL.VersionFolder = "920"
-                Case e__COBOL.Cobol1000
-                    COBOL.Version = e__COBOL.Cobol1000
+                Case e__COBOL.COBOL_10032
+                    COBOL.Version = e__COBOL.COBOL_10032
                     COBOL.VersionFolder = "1000"
                 Case Else
                     Terminate.AbEnd(1, "Tipo COBOL non gestito: " & hex_GIS_Lavoro.ToString)

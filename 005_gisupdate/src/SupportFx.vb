@@ -325,7 +325,7 @@ Module SupportFx
             Logging.Writelog("Versione patch.......: " & l_patchversion)
 
             Select Case GlobalData.gv_UpdateFunction
-                Case GisTypeLib.Enums.e__UpdateFunction.UPD_REVERSE
+                Case GisTypeLib.Enums.e__UpdateFunction.CheckServerPatch, GisTypeLib.Enums.e__UpdateFunction.CheckServerTecnoPatch
                     Dim t_versionX As GisTypeLib.Structures.s__Version
                     Dim t_versionY As GisTypeLib.Structures.s__Version
                     Dim t_vinstallata As Int64 = 0
@@ -335,15 +335,15 @@ Module SupportFx
                     t_versionY = GisHelperFx.CommonFX.CFX_String2Ver(l_patchversion)
 
                     ' This uses the same packing as IsVersionXGTVersionY, with the same limit of
-                    ' 10000 for each part below Major.
+                    ' 10000 for each part below Major; each part is widened before it is multiplied.
                     t_vinstallata = CType((t_versionX.Major * 1000000000000), Int64)
-                    t_vinstallata = t_vinstallata + CType((t_versionX.Minor * 100000000), Int64)
-                    t_vinstallata = t_vinstallata + CType((t_versionX.BuildNumber * 10000), Int64)
+                    t_vinstallata = t_vinstallata + CType(t_versionX.Minor, Int64) * 100000000
+                    t_vinstallata = t_vinstallata + CType(t_versionX.BuildNumber, Int64) * 10000
                     t_vinstallata = t_vinstallata + CType((t_versionX.Revision * 1), Int64)
 
                     t_vpatch = CType((t_versionY.Major * 1000000000000), Int64)
-                    t_vpatch = t_vpatch + CType((t_versionY.Minor * 100000000), Int64)
-                    t_vpatch = t_vpatch + CType((t_versionY.BuildNumber * 10000), Int64)
+                    t_vpatch = t_vpatch + CType(t_versionY.Minor, Int64) * 100000000
+                    t_vpatch = t_vpatch + CType(t_versionY.BuildNumber, Int64) * 10000
                     t_vpatch = t_vpatch + CType((t_versionY.Revision * 1), Int64)
 
                     If (t_vinstallata = 0) Then
@@ -369,7 +369,7 @@ Module SupportFx
                     Logging.PopLog()
                     Return True
 
-                Case GisTypeLib.Enums.e__UpdateFunction.UPD_ELASTIC
+                Case GisTypeLib.Enums.e__UpdateFunction.CheckServerPatchUseFT
                     ' Both values must be whole numbers. A non-numeric string makes CType throw,
                     ' which lands in the Catch and AbEnd. For v_server.ini no FileTimeVersion is
                     ' read, so the installed value stays 0 here.

@@ -58,7 +58,7 @@ Module UnZipper
       t_LogWriter.WriteLine("ZippedPath: " & p_ZippedPath)
 
       Dim t_marcArchiveEvent As New FastZipEvents
-      t_marcArchiveEvent.ProcessDirectory = New ProcessDirectoryHandler(AddressOf MyDirEventHandler)
+      AddHandler t_marcArchiveEvent.ProcessDirectory, AddressOf MyDirEventHandler
       t_marcArchiveEvent.ProcessFile = New ProcessFileHandler(AddressOf MyFileEventHandler)
       t_marcArchiveEvent.DirectoryFailure = New DirectoryFailureHandler(AddressOf MyDirFailureEventHandler)
       t_marcArchiveEvent.FileFailure = New FileFailureHandler(AddressOf MyFileFailureEventHandler)

@@ -37,7 +37,7 @@ Module Zipper
   Sub ZipDir(ByVal p_sourcedir As String, ByVal p_destzipfile As String)
     Try
       Dim t_marcArchiveEvent As New FastZipEvents
-      t_marcArchiveEvent.ProcessDirectory = New ProcessDirectoryHandler(AddressOf MyDirEventHandler)
+      AddHandler t_marcArchiveEvent.ProcessDirectory, AddressOf MyDirEventHandler
       t_marcArchiveEvent.ProcessFile = New ProcessFileHandler(AddressOf MyFileEventHandler)
       t_marcArchiveEvent.DirectoryFailure = New DirectoryFailureHandler(AddressOf MyDirFailureEventHandler)
       t_marcArchiveEvent.FileFailure = New FileFailureHandler(AddressOf MyFileFailureEventHandler)

@@ -1,6 +1,6 @@
 Imports System.Environment
 Imports GisTypeLib
-Module gisupdate
+Module GisUpdateMain
 
     ''' <summary>
     ''' The exit code and the answer returned to the caller always go through Terminate; any
@@ -39,7 +39,7 @@ Module gisupdate
 
 
             'caso CheckSerbverPatch Zero separatamente, si ferma qui
-            If gv_UpdateFunction = Enums.e__UpdateFunction.pz_CheckServerPatches_Zero Then
+            If gv_UpdateFunction = Enums.e__UpdateFunction.CheckServerPatch Then
                 Dim uresponse As String
                 Writelog("CheckServerPatch...")
                 uresponse = GiServerStandardPatching.IfServerDeskRequiresSomePatches
@@ -52,7 +52,7 @@ Module gisupdate
             End If
 
             'caso CheckSerbverPatch Zero separatamente, si ferma qui
-            If gv_UpdateFunction = Enums.e__UpdateFunction.tz_CheckServerPatches_TecnoZero Then
+            If gv_UpdateFunction = Enums.e__UpdateFunction.CheckServerTecnoPatch Then
                 Dim uresponse As String
                 Writelog("CheckServerTecnoPatch...")
                 uresponse = GiServerTecnoPatching.IfServerDeskRequiresSomePatches
@@ -67,7 +67,7 @@ Module gisupdate
             'test, se necessario sviluppare una patch per FileTime
             'si ferma qui, restituendo un numero > 255
             '------------------------------------------------------------------
-            If gv_UpdateFunction = Enums.e__UpdateFunction.pl_CheckServerFilePatches_Zero Then
+            If gv_UpdateFunction = Enums.e__UpdateFunction.CheckServerPatchUseFT Then
                 Writelog("CheckServerPatch, Use FileTime...")
                 'questa funzionalita' non serve piu
                 Terminate.AbEnd(2147483615, "fx not implemented in this version, FileTime is only commentary")
@@ -85,11 +85,11 @@ Module gisupdate
 
             Select Case gv_UpdateFunction
                 ' These functions do not read the product parameter file.
-                ' ti_PatchServerTecno2Update is not in this list, so it does read it.
-                Case Enums.e__UpdateFunction.pi_PatchServer2Update, _
-                    Enums.e__UpdateFunction.UpdSrv_PatchUpgrade, _
-                    Enums.e__UpdateFunction.UpdSrvTecno_CustoMaintenance, _
-                    Enums.e__UpdateFunction.UpdSrv_CustoMaintenanceTECNO
+                ' giservertecnoPatching is not in this list, so it does read it.
+                Case Enums.e__UpdateFunction.giserverPatching, _
+                    Enums.e__UpdateFunction.UnZipGiDeskMP, _
+                    Enums.e__UpdateFunction.UnZipGiDeskTECNOMP, _
+                    Enums.e__UpdateFunction.giserverTely
                     '--------------------------------------------------
                     'non serve dump se non e' giserver o giupdate
                     '--------------------------------------------------
@@ -116,25 +116,25 @@ Module gisupdate
             '**********************************************
             Select Case gv_UpdateFunction
 
-                Case Enums.e__UpdateFunction.UpdSrv_PatchUpgrade
+                Case Enums.e__UpdateFunction.UnZipGiDeskMP
                     'controllo dovrebbe essere INUTILE
                     If Not GiServerStandardPatching.UnzipGiDeskMP() Then
                         Terminate.AbEnd(1, "gisupdate: installazione incompleta #2#")
                     End If
 
-                Case Enums.e__UpdateFunction.UpdSrvTecno_CustoMaintenance
+                Case Enums.e__UpdateFunction.UnZipGiDeskTECNOMP
                     'controllo dovrebbe essere INUTILE
                     If Not GiServerTecnoPatching.UnzipGiDeskMP() Then
                         Terminate.AbEnd(1, "gisupdate: installazione incompleta #3#")
                     End If
 
-                Case Enums.e__UpdateFunction.pi_PatchServer2Update
+                Case Enums.e__UpdateFunction.giserverPatching
                     'controllo dovrebbe essere INUTILE
                     If Not GiServerStandardPatching.ApplyUpdates() Then
                         Terminate.AbEnd(1, "gisupdate: installazione incompleta #4#")
                     End If
 
-                Case Enums.e__UpdateFunction.ti_PatchServerTecno2Update
+                Case Enums.e__UpdateFunction.giservertecnoPatching
                     'controllo dovrebbe essere INUTILE
                     If Not GiServerTecnoPatching.ApplyUpdates() Then
                         Terminate.AbEnd(1, "gisupdateTECNO: installazione incompleta #5#")
@@ -142,7 +142,7 @@ Module gisupdate
 
                 ' Order matters: install first, then record the ini in the history, and only after
                 ' the last package clean up, prune the history and set the Windows info.
-                Case Enums.e__UpdateFunction.UpdSrv_ApplicationUpgrade
+                Case Enums.e__UpdateFunction.InstallGisModule
                     'installazione applicativo
                     If Not ApplInstaller.Installa_Applicativo() Then
                         Terminate.AbEnd(1, "gisupdate: installazione incompleta #6#")
@@ -169,7 +169,7 @@ Module gisupdate
                             Terminate.AbEnd(1, "gisupdate: installazione incompleta #10#")
                         End If
                     End If
-                Case Enums.e__UpdateFunction.UpdSrv_CustoMaintenanceTECNO
+                Case Enums.e__UpdateFunction.giserverTely
                     fx10tely()
 
                 ' An unset or unknown function stops here, after the parameter file and arg_IsNew
