@@ -31,14 +31,19 @@ Public Class GisUpdateRun
         Return t_path
     End Function
 
-    ''' <summary>Writes a zip below Root from pairs of entry name and text.</summary>
+    ''' <summary>
+    ''' Writes a zip below Root from pairs of entry name and content: text, or "@" and the path of a
+    ''' file to store whole.
+    ''' </summary>
     Public Function Zip(ByVal p_relpath As String, ByVal ParamArray p_entries() As String) As String
         Dim t_path As String = Path.Combine(Root, p_relpath)
         Directory.CreateDirectory(Path.GetDirectoryName(t_path))
         Using t_zip As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(t_path, IO.Compression.ZipArchiveMode.Create)
             For i As Integer = 0 To p_entries.Length - 2 Step 2
-                Using t_sw As New StreamWriter(t_zip.CreateEntry(p_entries(i)).Open())
-                    t_sw.Write(p_entries(i + 1))
+                Dim t_bytes As Byte() = If(p_entries(i + 1).StartsWith("@"), File.ReadAllBytes(p_entries(i + 1).Substring(1)),
+                                           Text.Encoding.UTF8.GetBytes(p_entries(i + 1)))
+                Using t_out As Stream = t_zip.CreateEntry(p_entries(i)).Open()
+                    t_out.Write(t_bytes, 0, t_bytes.Length)
                 End Using
             Next
         End Using
@@ -75,7 +80,7 @@ Public Class GisUpdateRun
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
-            Directory.Delete(Root, True)
+            If Environment.GetEnvironmentVariable("KEEP") Is Nothing Then Directory.Delete(Root, True)
         Catch ex As Exception
         End Try
     End Sub
