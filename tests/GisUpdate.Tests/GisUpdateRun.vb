@@ -38,6 +38,7 @@ Public Class GisUpdateRun
     Public Function Zip(ByVal p_relpath As String, ByVal ParamArray p_entries() As String) As String
         Dim t_path As String = Path.Combine(Root, p_relpath)
         Directory.CreateDirectory(Path.GetDirectoryName(t_path))
+        File.Delete(t_path)
         Using t_zip As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(t_path, IO.Compression.ZipArchiveMode.Create)
             For i As Integer = 0 To p_entries.Length - 2 Step 2
                 Dim t_bytes As Byte() = If(p_entries(i + 1).StartsWith("@"), File.ReadAllBytes(p_entries(i + 1).Substring(1)),
@@ -72,6 +73,11 @@ Public Class GisUpdateRun
         Dim t_gist As String = File.ReadAllLines(Path.Combine(GisTemp, "Gistaller.tmp/rtnparms/GISTx.rtn"))(0)
         Assert.Equal(t_gist, File.ReadAllLines(Path.Combine(GisTemp, "Gistaller.tmp/rtnparms/gisupdate.rtn"))(0))
         Return t_gist
+    End Function
+
+    ''' <summary>All the run logs of gisupdate, as one text.</summary>
+    Public Function Logs() As String
+        Return String.Join(vbLf, Array.ConvertAll(Directory.GetFiles(Path.Combine(GisTemp, "Gistaller.logs/logserver")), AddressOf File.ReadAllText))
     End Function
 
     Public Function Exists(ByVal p_relpath As String) As Boolean

@@ -83,7 +83,6 @@ Public Class PatchTests
                       "giserver/ini/pack1.ini", PackIni("gUnzipDir=${GISERVER}\pack1out", "gPostActions=" & t_case(0)))
                 Assert.Equal(0, r.Run(Args("Remote", "f6X(gsp)", "GISBASE")))
                 Assert.Equal(t_case(1), r.Answer())
-                File.Delete(Path.Combine(r.GisRoot, "GiStorico/giserver/upd.zip"))
             Next
             ' a pack whose ini is missing
             r.Zip("gisroot/GiStorico/giserver/upd.zip", "giserver/ARKIVE/pack1.zip", "@" & t_pack)
