@@ -294,15 +294,15 @@ Public Module ClientInstaller
 							GistCore.Logging.Writelog("AutoListViewItem IS selected, check for manager")
 							Select Case p_arkivepack.InstallManager
 								Case String.Empty, "null"
-									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.e__AIM_STANDARD
+									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_StandardInstall
 								Case Else
-									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.e__AIM_INSTALLMANAGER
+									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_ManagedInstall
 
 							End Select
 						Else
 							GistCore.Logging.Writelog("AutoListViewItem NOT selected")
 
-							l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.e__AIM_DONTINSTALL
+							l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_NoInstall
 						End If
 
 
@@ -324,9 +324,9 @@ Public Module ClientInstaller
 								' A condition decides only between installing and skipping. When
 								' it holds, the mode is STANDARD even if an InstallManager is set.
 								If GistCore.CoreSupportFx.EvaluateCondition(p_GlobalData, p_arkivepack.InstallCondition) = True Then
-									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.e__AIM_STANDARD
+									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_StandardInstall
 								Else
-									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.e__AIM_DONTINSTALL
+									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_NoInstall
 								End If
 						End Select
 
@@ -336,9 +336,9 @@ Public Module ClientInstaller
 							GistCore.Logging.Writelog("Check for manager")
 							Select Case p_arkivepack.InstallManager
 								Case String.Empty, "null"
-									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.e__AIM_STANDARD
+									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_StandardInstall
 								Case Else
-									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.e__AIM_INSTALLMANAGER
+									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_ManagedInstall
 
 							End Select
 						End If
@@ -349,15 +349,15 @@ Public Module ClientInstaller
 
 				Select Case l_arkinstallmode
 
-					Case GisTypeLib.Enums.e__ArkiveInstallMode.e__AIM_UNKNOWN
+					Case GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_Undefined
 						GistCore.Terminate.AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #5#")
-					Case GisTypeLib.Enums.e__ArkiveInstallMode.e__AIM_DONTINSTALL
+					Case GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_NoInstall
 						l_frmClient.pbar_Archive.Value = (l_frmClient.pbar_Archive.Maximum / 2)
 						l_frmClient.pbar_Archive.Refresh()
 						Application.DoEvents()
 
 						GistCore.Logging.Writelog("NO install")
-					Case GisTypeLib.Enums.e__ArkiveInstallMode.e__AIM_INSTALLMANAGER
+					Case GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_ManagedInstall
 						' DoEvents lets the form repaint before the manager run, which may be
 						' long.
 						l_frmClient.pbar_Archive.Value = (l_frmClient.pbar_Archive.Maximum / 2)
@@ -377,7 +377,7 @@ Public Module ClientInstaller
 								Return False
 							End If
 						End If
-					Case GisTypeLib.Enums.e__ArkiveInstallMode.e__AIM_STANDARD
+					Case GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_StandardInstall
 						If Arkives_ExecuteStandardInstall(p_GlobalData, p_arkivepack, l_frmClient) = False Then
 							GistCore.Logging.Writelog(Boolean.FalseString)
 							GistCore.Logging.PopLog()
@@ -391,7 +391,7 @@ Public Module ClientInstaller
 
 				' UpdateMode and PostActions are checked only for archives that were processed, so
 				' skipped archives may carry any values.
-				If l_arkinstallmode <> GisTypeLib.Enums.e__ArkiveInstallMode.e__AIM_DONTINSTALL Then
+				If l_arkinstallmode <> GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_NoInstall Then
 
 					GistCore.Logging.Writelog("Check for special UpdateMode: " & p_arkivepack.UpdateMode)
 					' Only the exact text "STANDARD" is accepted.
@@ -568,8 +568,8 @@ Public Module ClientInstaller
 
 			GistCore.Logging.Writelog("TryDeleteUnzipDir")
 
-			Dim l_UnzippingDir As String = GistCore.Aliaser.SynResolver(p_arkivepack.UnzipDir, p_GlobalData, GisTypeLib.Enums.e__TipoSubst.SysSubst)
-			Dim l_PreDeleteList As String = GistCore.Aliaser.SynResolver(p_arkivepack.PreDelete, p_GlobalData, GisTypeLib.Enums.e__TipoSubst.SysSubst)
+			Dim l_UnzippingDir As String = GistCore.Aliaser.SynResolver(p_arkivepack.UnzipDir, p_GlobalData, GisTypeLib.Enums.e__TipoSubst.Sistema)
+			Dim l_PreDeleteList As String = GistCore.Aliaser.SynResolver(p_arkivepack.PreDelete, p_GlobalData, GisTypeLib.Enums.e__TipoSubst.Sistema)
 
 			GistCore.Logging.Writelog("p_arkivepack.Desc..........: " & p_arkivepack.Desc)
 			GistCore.Logging.Writelog("p_arkivepack.InstallManager: " & p_arkivepack.InstallManager)
@@ -666,7 +666,7 @@ Public Module ClientInstaller
 			GistCore.Logging.Writelog("TryDeleteUnzipDir_PreDeleteList")
 			GistCore.Logging.Writelog("Use PreDeleteList")
 
-			Dim l_PreDeleteList As String = GistCore.Aliaser.SynResolver(p_arkivepack.PreDelete, p_GlobalData, GisTypeLib.Enums.e__TipoSubst.SysSubst)
+			Dim l_PreDeleteList As String = GistCore.Aliaser.SynResolver(p_arkivepack.PreDelete, p_GlobalData, GisTypeLib.Enums.e__TipoSubst.Sistema)
 
 			Dim l_donotdeletelist() As String = Nothing
 
@@ -810,7 +810,7 @@ Public Module ClientInstaller
 			' Managers run only for new server and base update installs, and "IM_PreReq" is the
 			' only one. Every other case returns False, so the caller does a standard install.
 			Select Case p_GlobalData.Modes.GistallerType
-				Case GisTypeLib.Enums.e__GistallerType.e__GTYPE_NEWSERVER, GisTypeLib.Enums.e__GistallerType.e__GTYPE_BASEAGG
+				Case GisTypeLib.Enums.e__GistallerType.BaseCompleta, GisTypeLib.Enums.e__GistallerType.BaseAggiornamento
 					Select Case p_arkivepack.InstallManager
 						Case "IM_PreReq"
 							Dim l_execresult As Boolean = Arkives_ExecuteIM_PREREQ(p_GlobalData, p_arkivepack)
@@ -843,7 +843,7 @@ Public Module ClientInstaller
 			' With the local installer the ini is not read; the OS field is set directly instead.
 			Select Case p_GlobalData.Modes.UseLocalInstaller
 				Case True
-					p_GlobalData.Ini.infogistudioini.OS = GisTypeLib.Enums.e__eGisOSes.eGisLnxos
+					p_GlobalData.Ini.infogistudioini.OS = GisTypeLib.Enums.e__eGisOSes.UnxOS
 				Case Else
 					If GistCore.Storage.Get_infogistudioini(p_GlobalData) = False Then
 						GistCore.Terminate.AbEnd(p_GlobalData, 1, Nothing, Nothing, Nothing, "Previous error in: Storage.Get_infogistudioini")
@@ -876,11 +876,11 @@ Public Module ClientInstaller
 
 			l_arkive = p_arkive
 
-			l_arkive.SetupDeleteAfter = GistCore.Aliaser.SynResolver(l_arkive.SetupDeleteAfter, p_globaldata, GisTypeLib.Enums.e__TipoSubst.SysSubst)
+			l_arkive.SetupDeleteAfter = GistCore.Aliaser.SynResolver(l_arkive.SetupDeleteAfter, p_globaldata, GisTypeLib.Enums.e__TipoSubst.Sistema)
 
-			l_arkive.SetupLineCmd = GistCore.Aliaser.SynResolver(l_arkive.SetupLineCmd, p_globaldata, GisTypeLib.Enums.e__TipoSubst.SysSubst)
+			l_arkive.SetupLineCmd = GistCore.Aliaser.SynResolver(l_arkive.SetupLineCmd, p_globaldata, GisTypeLib.Enums.e__TipoSubst.Sistema)
 
-			l_arkive.SetupLineParms = GistCore.Aliaser.SynResolver(l_arkive.SetupLineParms, p_globaldata, GisTypeLib.Enums.e__TipoSubst.SysSubst)
+			l_arkive.SetupLineParms = GistCore.Aliaser.SynResolver(l_arkive.SetupLineParms, p_globaldata, GisTypeLib.Enums.e__TipoSubst.Sistema)
 
 
 			GistCore.Logging.Writelog("t_arkive.SetupLineCmd..: " & l_arkive.SetupLineCmd)
@@ -925,7 +925,7 @@ Public Module ClientInstaller
 
 			' This directive skips the setup only for base updates. On a new server install the
 			' setup still runs.
-			If l_NoClientUpdate = True AndAlso p_globaldata.Modes.GistallerType = GisTypeLib.Enums.e__GistallerType.e__GTYPE_BASEAGG Then
+			If l_NoClientUpdate = True AndAlso p_globaldata.Modes.GistallerType = GisTypeLib.Enums.e__GistallerType.BaseAggiornamento Then
 				GistCore.Logging.Writelog("(%noclientupdate) && (e__GistallerType.BaseAggiornamento) --> no ops, return true")
 				GistCore.Logging.Writelog(Boolean.TrueString)
 				GistCore.Logging.PopLog()
@@ -1175,7 +1175,7 @@ Public Module ClientInstaller
 			' types do nothing.
 			Select Case p_globaldata.Modes.GistallerType
 
-				Case GisTypeLib.Enums.e__GistallerType.e__GTYPE_NEWSERVER
+				Case GisTypeLib.Enums.e__GistallerType.BaseCompleta
 					Select Case p_globaldata.ActiveGIS.GisLayout
 						Case GisTypeLib.Enums.e__GisLayout.e__GISLAYOUT_2V0V0
 							GistCore.Logging.Writelog("NO setback")
@@ -1193,7 +1193,7 @@ Public Module ClientInstaller
 							GistCore.Terminate.AbEnd(p_globaldata, 1, Nothing, Nothing, Nothing, "p_GlobalData.Modes.GistallerType sconosciuto: " & p_globaldata.Modes.GistallerType.ToString)
 					End Select
 
-				Case GisTypeLib.Enums.e__GistallerType.e__GTYPE_BASEAGG
+				Case GisTypeLib.Enums.e__GistallerType.BaseAggiornamento
 					GistCore.Logging.Writelog("NO setback")
 				Case Else
 					GistCore.Logging.Writelog("NO setback")
@@ -1214,8 +1214,8 @@ Public Module ClientInstaller
 			GistCore.Logging.Writelog("ResetRunAsAdmin")
 
 			Dim l_KeyValueMenu As String = p_GlobalData.Paths.GiDesk_P.GideskMenuExe
-			' Plain concatenation, so ElvoVexRootDir must end with a backslash.
-			Dim l_KeyValueGistart As String = p_GlobalData.gv_GSYS.GetGistallerSysData.ElvoVexRootDir & "Gistart\Gistart.exe"
+			' Plain concatenation, so BTechRootDir must end with a backslash.
+			Dim l_KeyValueGistart As String = p_GlobalData.gv_GSYS.GetGistallerSysData.BTechRootDir & "Gistart\Gistart.exe"
 
 			ResetRunAsAdmin_OneKey(p_GlobalData, l_KeyValueMenu)
 			ResetRunAsAdmin_OneKey(p_GlobalData, l_KeyValueGistart)

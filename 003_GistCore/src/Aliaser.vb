@@ -64,9 +64,9 @@ Public Module Aliaser
 		Try
 			Logging.Writelog("IsX64machine.ProcessorArchitecture: " & p_GlobalData.SetupInfos.OSinfo.ProcessorArchitecture.ToString)
 			Select Case p_GlobalData.SetupInfos.OSinfo.ProcessorArchitecture
-				Case Enums.e__OSpa.PROCESSOR_ARCHITECTURE_INTEL 'X86 32
+				Case Enums.e__OSpa.eOSpa_x86x32 'X86 32
 					Return False
-				Case Enums.e__OSpa.PROCESSOR_ARCHITECTURE_AMD64 'X86 64 
+				Case Enums.e__OSpa.eOSpa_x86x64 'X86 64 
 					Return True
 				Case Else
 					Return False
@@ -116,9 +116,9 @@ Public Module Aliaser
 				End If
 			End If
 			Select Case p_GlobalData.SetupInfos.OSinfo.ProcessorArchitecture
-				Case Enums.e__OSpa.PROCESSOR_ARCHITECTURE_INTEL
+				Case Enums.e__OSpa.eOSpa_x86x32
 					lv_GisMachineType = "x86_x32"
-				Case Enums.e__OSpa.PROCESSOR_ARCHITECTURE_AMD64
+				Case Enums.e__OSpa.eOSpa_x86x64
 					lv_GisMachineType = "x86_x64"
 			End Select
 
@@ -158,7 +158,7 @@ Public Module Aliaser
 					lv_string = lv_string.Replace("${GISMACHINETYPE}", lv_GisMachineType)
 
 					Select Case p_tiposubst
-						Case GisTypeLib.Enums.e__TipoSubst.__FORGISTALLER
+						Case GisTypeLib.Enums.e__TipoSubst.Sistema
 							If p_GlobalData.Modes.UseLocalInstaller Then
 								' Every "/" in the whole string becomes the OS separator, not only
 								' those in the root path.
@@ -167,7 +167,7 @@ Public Module Aliaser
 								lv_string = lv_string.Replace("${GISTUDIO}", p_GlobalData.Ini.gisrootini.GisAppliRootPath).Replace("/", IO.Path.DirectorySeparatorChar)
 							End If
 
-						Case GisTypeLib.Enums.e__TipoSubst.__FORGSETUP
+						Case GisTypeLib.Enums.e__TipoSubst.Ftp
 							' The marker hides ${GISTUDIO} from the loop test. It is restored
 							' after the loop, so gsetup output keeps the literal token.
 							lv_string = lv_string.Replace("${GISTUDIO}", "<NoReplace>")

@@ -435,16 +435,16 @@ Public Module CoreSupportFx
                         Select Case t_tks(t_itc)
 
                             Case "IsGiDeskFull"
-                                If p_globaldata.Product.GistallerProduct = e__GistallerProduct.GI_Desktop And _
-                                   p_globaldata.Modes.GistallerType = e__GistallerType.Demo Then
+                                If p_globaldata.Product.GistallerProduct = e__GistallerProduct.GiDesk And _
+                                   p_globaldata.Modes.GistallerType = e__GistallerType.BaseCompleta Then
                                     t_bVal = t_bVal Or BTrue
                                 Else
                                     t_bVal = t_bVal Or BFalse
                                 End If
 
                             Case "IsGiDeskUpdate"
-                                If p_globaldata.Product.GistallerProduct = e__GistallerProduct.GI_Desktop And _
-                                   p_globaldata.Modes.GistallerType = e__GistallerType.PatchUpdate Then
+                                If p_globaldata.Product.GistallerProduct = e__GistallerProduct.GiDesk And _
+                                   p_globaldata.Modes.GistallerType = e__GistallerType.BaseAggiornamento Then
                                     t_bVal = t_bVal Or BTrue
                                 Else
                                     t_bVal = t_bVal Or BFalse
@@ -527,8 +527,8 @@ Public Module CoreSupportFx
                         t_istack += 1
 
                     Case "IsGiDeskFull"
-                        If p_globaldata.Product.GistallerProduct = e__GistallerProduct.GI_Desktop And _
-                           p_globaldata.Modes.GistallerType = e__GistallerType.Demo Then
+                        If p_globaldata.Product.GistallerProduct = e__GistallerProduct.GiDesk And _
+                           p_globaldata.Modes.GistallerType = e__GistallerType.BaseCompleta Then
                             t_stack(t_istack) = BTrue
                             t_istack += 1
                         Else
@@ -537,8 +537,8 @@ Public Module CoreSupportFx
                         End If
 
                     Case "IsGiDeskUpdate"
-                        If p_globaldata.Product.GistallerProduct = e__GistallerProduct.GI_Desktop And _
-                           p_globaldata.Modes.GistallerType = e__GistallerType.PatchUpdate Then
+                        If p_globaldata.Product.GistallerProduct = e__GistallerProduct.GiDesk And _
+                           p_globaldata.Modes.GistallerType = e__GistallerType.BaseAggiornamento Then
                             t_stack(t_istack) = BTrue
                             t_istack += 1
                         Else
@@ -556,7 +556,7 @@ Public Module CoreSupportFx
                         End If
 
                     Case "IsPreReqServer"
-                        If p_globaldata.SetupInfos.PreReqMode = e__PreReqMode.PreReqServer Then
+                        If p_globaldata.SetupInfos.PreReqMode = e__PreReqMode.eprereq_Server Then
                             t_stack(t_istack) = BTrue
                             t_istack += 1
                         Else

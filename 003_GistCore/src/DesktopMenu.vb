@@ -255,7 +255,7 @@ Public Module DesktopMenu
             ' is neither value, both folders stay empty and the .lnk names resolve against the
             ' current directory.
             Select Case p_GlobalData.UIforms.UIoptions.UserSettings
-                Case Is = GisTypeLib.Enums.e__UserSettings.SpecificUser
+                Case Is = GisTypeLib.Enums.e__UserSettings.OnlyThisUser
                     t_stdpersonaldesk = t_WshShell.SpecialFolders.Item("Desktop").ToString
                     t_stdcommondesk = t_WshShell.SpecialFolders.Item("AllUsersDesktop").ToString
 
@@ -345,7 +345,7 @@ Public Module DesktopMenu
             Dim t_shortcn_anonyms As String = String.Empty
 
             Select Case p_GlobalData.UIforms.UIoptions.UserSettings
-                Case Is = GisTypeLib.Enums.e__UserSettings.SpecificUser
+                Case Is = GisTypeLib.Enums.e__UserSettings.OnlyThisUser
                     t_stdpersonalprograms = t_WshShell.SpecialFolders.Item("Programs").ToString
                     t_stdcommonprograms = t_WshShell.SpecialFolders.Item("AllUsersPrograms").ToString
 
@@ -509,7 +509,7 @@ Public Module DesktopMenu
             ' personal names are used in the methods above. For SpecificUser the shortcut goes to
             ' the user's Startup folder.
             Select Case p_GlobalData.UIforms.UIoptions.UserSettings
-                Case Is = GisTypeLib.Enums.e__UserSettings.SpecificUser
+                Case Is = GisTypeLib.Enums.e__UserSettings.OnlyThisUser
                     t_stdcommonstartup = t_WshShell.SpecialFolders.Item("Startup").ToString
                     t_stdpersonalstartup = t_WshShell.SpecialFolders.Item("AllUsersStartup").ToString
 
@@ -861,7 +861,7 @@ Public Module DesktopMenu
             t_str = "-c " & _
                     Aliaser.SynResolver(p_GlobalData.Product.PackProdottoAttivo.ACURTiniPath, _
                                         p_GlobalData, _
-                                        GisTypeLib.Enums.e__TipoSubst.VAR_AMBIENTE) & _
+                                        GisTypeLib.Enums.e__TipoSubst.Sistema) & _
                     " -w " & _
                     p_GlobalData.Product.PackProdottoAttivo.COBOLLOADnome
             t_str = t_str.Replace("/", "\")
@@ -1057,7 +1057,7 @@ Public Module DesktopMenu
                             t_str = "-c " & _
                                     Aliaser.SynResolver(p_GlobalData.Product.PackProdottoAttivo.ACURTiniPath, _
                                                         p_GlobalData, _
-                                                        GisTypeLib.Enums.e__TipoSubst.VAR_AMBIENTE) & _
+                                                        GisTypeLib.Enums.e__TipoSubst.Sistema) & _
                                     t_temp & _
                                     p_GlobalData.Product.PackProdottoAttivo.COBOLLOADnome
                             t_str = t_str.Replace("/", "\")
@@ -1091,7 +1091,7 @@ Public Module DesktopMenu
                             t_str = "-c " & _
                                     Aliaser.SynResolver(p_GlobalData.Product.PackProdottoAttivo.ACURTiniPath, _
                                                         p_GlobalData, _
-                                                        GisTypeLib.Enums.e__TipoSubst.VAR_AMBIENTE) & _
+                                                        GisTypeLib.Enums.e__TipoSubst.Sistema) & _
                                     t_temp & _
                                     p_GlobalData.Product.PackProdottoAttivo.COBOLLOADnome
                             t_str = t_str.Replace("/", "\")

@@ -44,11 +44,11 @@ Module FileZilla
                     End If
 
                 Case True
-                    AbEnd(p_GlobalData, AbendCodes.GisInstErr, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #10#")
+                    AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_CriticalError, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #10#")
             End Select
 
         Catch ex As Exception
-            AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
+            AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
         End Try
 
     End Function
@@ -102,7 +102,7 @@ Module FileZilla
             End If
 
         Catch ex As Exception
-            AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
+            AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
         End Try
 
     End Function
@@ -193,7 +193,7 @@ Module FileZilla
                 ' Kill ends only the command process, and AbEnd then reports the timeout. If AbEnd
                 ' returns, the method goes on to the state check below.
                 pFileZilla.Kill()
-                AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, Nothing, Nothing, "Errore in stop: " & p_GlobalData.Paths.FZserverexe)
+                AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, Nothing, Nothing, "Errore in stop: " & p_GlobalData.Paths.FZserverexe)
             End If
 
 
@@ -227,7 +227,7 @@ Module FileZilla
 
 
         Catch ex As Exception
-            AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
+            AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
         End Try
 
     End Function
@@ -306,7 +306,7 @@ Module FileZilla
 
             If wWait > 59 Then
                 pFileZilla.Kill()
-                AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, Nothing, Nothing, "Errore in cancellazione: " & p_GlobalData.Paths.FZserverexe)
+                AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, Nothing, Nothing, "Errore in cancellazione: " & p_GlobalData.Paths.FZserverexe)
             End If
 
 
@@ -338,7 +338,7 @@ Module FileZilla
 
 
         Catch ex As Exception
-            AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
+            AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
         End Try
 
     End Function
@@ -380,7 +380,7 @@ Module FileZilla
                 Writelog("[>>>ERROR<<<]-FZserver, il servizio appare registrato ma non esistono i folders del prodotto")
                 Writelog("[>>>ERROR<<<]-FZserver, controllore lo stato del servizio e le relative proprietà")
 
-                AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, Nothing, Nothing, "Bad FZserver Status")
+                AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, Nothing, Nothing, "Bad FZserver Status")
             End If
 
             '   ritorno i risultati
@@ -396,7 +396,7 @@ Module FileZilla
             Return
 
         Catch ex As Exception
-            AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
+            AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
         End Try
 
     End Sub
@@ -425,7 +425,7 @@ Module FileZilla
             Return wIsServiceRunning
 
         Catch ex As Exception
-            AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
+            AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
         End Try
 
     End Function
@@ -452,7 +452,7 @@ Module FileZilla
             Return wIsservice
 
         Catch ex As Exception
-            AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
+            AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
         End Try
 
     End Function
@@ -518,7 +518,7 @@ Module FileZilla
             Return True
 
         Catch ex As Exception
-            AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
+            AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
         End Try
 
     End Function
@@ -602,7 +602,7 @@ Module FileZilla
 
             If wWait > 59 Then
                 pFileZilla.Kill()
-                AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, Nothing, Nothing, "Timeout in installazione: " & p_GlobalData.Paths.FZserverexe)
+                AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, Nothing, Nothing, "Timeout in installazione: " & p_GlobalData.Paths.FZserverexe)
             End If
 
 
@@ -625,7 +625,7 @@ Module FileZilla
             Return True
 
         Catch ex As Exception
-            AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
+            AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
         End Try
 
     End Function
@@ -705,7 +705,7 @@ Module FileZilla
 
             If wWait > 59 Then
                 pFileZilla.Kill()
-                AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, Nothing, Nothing, "Timeout in avvio: " & p_GlobalData.Paths.FZserverexe)
+                AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, Nothing, Nothing, "Timeout in avvio: " & p_GlobalData.Paths.FZserverexe)
             End If
 
 
@@ -736,7 +736,7 @@ Module FileZilla
             Return True
 
         Catch ex As Exception
-            AbEnd(p_GlobalData, AbendCodes.GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
+            AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_GenericError, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
         End Try
 
     End Function

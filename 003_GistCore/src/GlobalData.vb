@@ -42,7 +42,7 @@ Public Class GlobalData
         'Assegno i valori standard a tutto il contenuto della struttura
         Try
             With Product
-                .GistallerProduct = Enums.e__GistallerProduct.Undefined
+                .GistallerProduct = Enums.e__GistallerProduct.Undef
                 ' The number is only the initial capacity; SortedList and Hashtable grow past it.
                 .ProductPacks = New SortedList(256)
                 .InstallerPacks = New Hashtable(256)
@@ -90,7 +90,7 @@ Public Class GlobalData
                 .AcuRunExePath = .AcuRunBinDir & Konstants.k__dsp & "wrun32.exe"
                 .AliasPath = .AcuConnectDir & Konstants.k__dsp & "config" & Konstants.k__dsp & "acualias.ini"
                 .AliasBasePath = .AcuConnectDir & Konstants.k__dsp & "config" & Konstants.k__dsp & "acualias_gist.ini"
-                .Version = Enums.e__COBOL.AcuConnect900
+                .Version = Enums.e__COBOL.COBOL_9032
                 .VersionFolder = "900"
             End With
 
@@ -106,7 +106,7 @@ Public Class GlobalData
                 .AcuRunExePath = UpdatingCOBOL.AcuRunBinDir & Konstants.k__dsp & "wrun32.exe"
                 .AliasPath = UpdatingCOBOL.AcuConnectDir & Konstants.k__dsp & "config" & Konstants.k__dsp & "acualias.ini"
                 .AliasBasePath = UpdatingCOBOL.AcuConnectDir & Konstants.k__dsp & "config" & Konstants.k__dsp & "acualias_gist.ini"
-                .Version = Enums.e__COBOL.AcuConnect900
+                .Version = Enums.e__COBOL.COBOL_9032
                 .VersionFolder = "900"
             End With
 
@@ -114,7 +114,7 @@ Public Class GlobalData
                 .AliasTempPath = Paths.Gistaller_P.AutoGistudioDir & Konstants.k__dsp & "BT" & Konstants.k__dsp & "AcuCorp" & Konstants.k__dsp & "WinOS" & Konstants.k__dsp & "acuconnect" & Konstants.k__dsp & "config" & Konstants.k__dsp & "acualias_gist.ini"
                 .PackAcuRTempPath = Paths.Gistaller_P.WinOSini & Konstants.k__dsp & "ACURT.ini"
                 .AcuRTgiserverPath = Paths.giserver_P.giserverIniDir & Konstants.k__dsp & "ACURT.ini"
-                .Version = Enums.e__COBOL.AcuConnect900
+                .Version = Enums.e__COBOL.COBOL_9032
                 .VersionFolder = "900"
             End With
 
@@ -151,18 +151,18 @@ Public Class GlobalData
             With Modes
                 .GistDebugLevel = 0
                 ' Unattended is the default wizard mode until something else sets it.
-                .UIWizardMode = Enums.e__UIWizardMode.Unattended
+                .UIWizardMode = Enums.e__UIWizardMode.NoWizardry
                 .StartingMode = Enums.e__StartingMode.Undefined
                 .UseLocalInstaller = False 'SR171114
                 .MUIForceLocalInstaller = False 'SP22235
-                .GistallerType = Enums.e__GistallerType.Gistaller
+                .GistallerType = Enums.e__GistallerType.Undef
             End With
 
             With UIforms
                 .IsInfoDbpRead = False
                 .IsNewInstallationSelected = False
-                .GistPhase = Enums.e__GisPhaser.undefined
-                .InputState = Enums.e__InputState.undefined
+                .GistPhase = Enums.e__GisPhaser.Initializing
+                .InputState = Enums.e__InputState.Undef
                 .IsListViewPro_ValidateEnabled = True
                 .cbxServerProgramUpdateOn = False
                 .GistallerCanExit = False
@@ -178,8 +178,8 @@ Public Class GlobalData
             End With
 
             With ActiveGIS
-                .GisLayout = Enums.e__GisLayout.Undefined
-                .TerminalServiceType = Enums.e__TerminalServices.None
+                .GisLayout = Enums.e__GisLayout.Undef
+                .TerminalServiceType = Enums.e__TerminalServices.NoService
                 .SelectedServersCount = 0
                 ' This holds 129 entries, indexes 0 to 128. SelectedServersCount starts at 0.
                 .SelectedServersNames = New String(128) {}

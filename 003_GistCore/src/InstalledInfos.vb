@@ -205,11 +205,11 @@ Public Module InstalledInfos
             ' UnknownClientType.
             Select Case _getput.GetValue.ToLower
                 Case "acuthin"
-                    p_siglaini.GiDesk.ClientType = e__GideskConfig.Thin
+                    p_siglaini.GiDesk.ClientType = e__GideskConfig.AcuThinClient
                 Case "acucvm"
-                    p_siglaini.GiDesk.ClientType = e__GideskConfig.Local
+                    p_siglaini.GiDesk.ClientType = e__GideskConfig.AcuCVM
                 Case Else
-                    p_siglaini.GiDesk.ClientType = e__GideskConfig.UnknownClientType
+                    p_siglaini.GiDesk.ClientType = e__GideskConfig.Unknown
             End Select
 
             _getput.EntryName = "Connessione"
@@ -217,15 +217,15 @@ Public Module InstalledInfos
             ' A missing or unrecognised value falls back to RemoteAccessStudio, the same as "RA".
             Select Case _getput.GetValue.ToUpper
                 Case "RA"
-                    p_siglaini.GiStudio.ConnectMode = e__GideskConnectMode.RemoteAccessStudio
+                    p_siglaini.GiStudio.ConnectMode = e__GideskConnectMode.RA
                 Case "RB"
-                    p_siglaini.GiStudio.ConnectMode = e__GideskConnectMode.RemoteBrowseStudio
+                    p_siglaini.GiStudio.ConnectMode = e__GideskConnectMode.RB
                 Case "LA"
-                    p_siglaini.GiStudio.ConnectMode = e__GideskConnectMode.LocalAccessStudio
+                    p_siglaini.GiStudio.ConnectMode = e__GideskConnectMode.LA
                 Case "LB"
-                    p_siglaini.GiStudio.ConnectMode = e__GideskConnectMode.LocalBrowseStudio
+                    p_siglaini.GiStudio.ConnectMode = e__GideskConnectMode.LB
                 Case Else
-                    p_siglaini.GiStudio.ConnectMode = e__GideskConnectMode.RemoteAccessStudio
+                    p_siglaini.GiStudio.ConnectMode = e__GideskConnectMode.RA
             End Select
 
             _getput.SectionName = "giserver"
@@ -635,7 +635,7 @@ Public Module InstalledInfos
                 Dim xinstall As s__Installation_SiglaIni = CType(_List.Value, s__Installation_SiglaIni)
                 Logging.Writelog("controllo sigla: " + xinstall.Sigla)
                 Logging.Writelog("tipo client....: " + CType(xinstall.GiDesk.ClientType, e__GideskConfig).ToString)
-                If xinstall.GiDesk.ClientType = e__GideskConfig.Local Then
+                If xinstall.GiDesk.ClientType = e__GideskConfig.AcuCVM Then
                     Logging.Writelog("trovata sigla locale: " + xinstall.Sigla)
                     p_GlobalData.ActiveGIS.LocalNames.Add(xinstall.Sigla, xinstall)
                     p_GlobalData.ActiveGIS.LocalCount += 1

@@ -33,7 +33,7 @@ Module ReBuilder
             Dim Installazione As GisTypeLib.Structures.s__Installation_SiglaIni
             While E.MoveNext
                 Installazione = CType(E.Value, GisTypeLib.Structures.s__Installation_SiglaIni)
-                If Installazione.GiDesk.ClientType = GisTypeLib.Enums.e__GideskConfig.GideskConfig_LocalClient Then
+                If Installazione.GiDesk.ClientType = GisTypeLib.Enums.e__GideskConfig.AcuCVM Then
                     Logging.Writelog("add: " & Installazione.Sigla)
                     wlist.WriteLine(Installazione.Sigla)
                     nlocals = nlocals + 1

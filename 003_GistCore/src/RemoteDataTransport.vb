@@ -21,7 +21,7 @@ Public Module RemoteDataTransport
     ''' Starts as NoneSet, and only DetectProtocol assigns it.
     ''' </summary>
     <CLSCompliant(False)> _
-    Public rdt_proto As e__RDTprotocol = e__RDTprotocol.NoneSet
+    Public rdt_proto As e__RDTprotocol = e__RDTprotocol.undefinded
 #End Region
 
     ''' <summary>
@@ -271,13 +271,13 @@ Public Module RemoteDataTransport
                     WriteLog(True.ToString)
                     PopLog()
                     Return True
-                Case e__GisLayout.GisRemote
+                Case e__GisLayout.Is_A_RemoteUnx
                     rdt_proto = e__RDTprotocol.FTP
                     WriteLog("Proto: " & rdt_proto.ToString)
                     WriteLog(True.ToString)
                     PopLog()
                     Return True
-                Case e__GisLayout.GisLocal
+                Case e__GisLayout.Is_A_LocalSite
                     ' GisLocal reaches this branch only when UseLocalInstaller is False, and
                     ' it still uses COPY.
                     WriteLog("Is_A_LocalSite but not uselocal ")
@@ -304,7 +304,7 @@ Public Module RemoteDataTransport
                     WriteLog(True.ToString)
                     PopLog()
                     Return True
-                Case e__GisLayout.GisServer
+                Case e__GisLayout.Is_A_ServerSite
                     rdt_proto = e__RDTprotocol.COPY
                     WriteLog("Proto: " & rdt_proto.ToString)
                     WriteLog(True.ToString)
@@ -319,7 +319,7 @@ Public Module RemoteDataTransport
                 Case Else
                     ' An unlisted layout resets rdt_proto to NoneSet so no earlier protocol
                     ' carries over, then aborts. If AbEnd returns, the function yields False.
-                    rdt_proto = e__RDTprotocol.NoneSet
+                    rdt_proto = e__RDTprotocol.undefinded
                     WriteLog("Proto: " & rdt_proto.ToString)
                     AbEnd(p_globaldata, 2147483615, , , , "Unable to detect transport protocol")
             End Select

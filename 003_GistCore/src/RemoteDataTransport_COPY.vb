@@ -701,7 +701,7 @@ Public Module RemoteDataTransport_COPY
                     Select Case p_GlobalData.Ini.GISini.OS
                         ' On Unix every file goes through a server-side command whatever rdt_proto
                         ' is; the protocol is only logged.
-                        Case e__eGisOSes.Unix
+                        Case e__eGisOSes.UnxOS
 
                             Logging.Writelog("Remote is UnxOS")
 
@@ -850,7 +850,7 @@ Public Module RemoteDataTransport_COPY
 
                     Logging.Writelog("Is a remote installer")
                     Select Case p_GlobalData.Ini.GISini.OS
-                        Case e__eGisOSes.Unix
+                        Case e__eGisOSes.UnxOS
 
                             Logging.Writelog("Remote is UnxOS")
 
@@ -1009,7 +1009,7 @@ Public Module RemoteDataTransport_COPY
 
                             Logging.Writelog("Is a remote installer")
                             Select Case p_GlobalData.Ini.GISini.OS
-                                Case e__eGisOSes.Unix
+                                Case e__eGisOSes.UnxOS
                                     Logging.Writelog("Remote is UnxOS")
                                     '### patch unix ###
                                     t_locinifile = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.UnxOSini, t_acurtini)
@@ -1098,7 +1098,7 @@ Public Module RemoteDataTransport_COPY
 
                             Logging.Writelog("Is a remote installer")
                             Select Case p_GlobalData.Ini.GISini.OS
-                                Case e__eGisOSes.Unix
+                                Case e__eGisOSes.UnxOS
                                     Logging.Writelog("Remote is UnxOS")
                                     t_cmdcopy = "n," & t_nfoACU_locfull & "," & t_settedize_dir & "/" & "code" & "/" & t_nfoACU_loc
                                     If Not RemoteExecute.ExecServerSideCommand(p_GlobalData, "f6X(CopiaCS)", ",", t_cmdcopy, Nothing) Then

@@ -76,7 +76,7 @@ Public Module RemoteDataTransport_FTP
             pc_productdir = Path.Combine(p_GlobalData.Paths.Gistaller_P.GistAppDir, p_propack.DirProdotto)
             pc_productdir = Path.Combine(pc_productdir, "ARKIVE")
             Dim pr_archistordir As String
-            pr_archistordir = Aliaser.SynResolver(m_destarkistor_dir, p_GlobalData, e__TipoSubst.PATH_REMOTE)
+            pr_archistordir = Aliaser.SynResolver(m_destarkistor_dir, p_GlobalData, e__TipoSubst.Ftp)
 
             Logging.Writelog("Copia arkives...")
             Dim pc_arkup As s__Archivio
@@ -163,7 +163,7 @@ Public Module RemoteDataTransport_FTP
                     Aliaser.SynResolver( _
                     m_destpac_ini_dir, _
                     p_GlobalData, _
-                    e__TipoSubst.PATH_REMOTE), _
+                    e__TipoSubst.Ftp), _
                     Path.GetFileName(pc_iniList(i)))
 
                 m_FTPhandle.FileRemoto = pr_remote_path_ini
@@ -230,11 +230,11 @@ Public Module RemoteDataTransport_FTP
             Logging.Writelog("${deststpac_ini_dir}...........: " & pc_deststpac_ini_dir)
 
             'sostituzione di symul 
-            pc_destprod_dir = Aliaser.SynResolver(pc_destprod_dir, p_GlobalData, e__TipoSubst.PATH_REMOTE)
-            pc_deststor_dir = Aliaser.SynResolver(pc_deststor_dir, p_GlobalData, e__TipoSubst.PATH_REMOTE)
-            pc_destarkistor_dir = Aliaser.SynResolver(pc_destarkistor_dir, p_GlobalData, e__TipoSubst.PATH_REMOTE)
-            pc_deststpac_dir = Aliaser.SynResolver(pc_deststpac_dir, p_GlobalData, e__TipoSubst.PATH_REMOTE)
-            pc_deststpac_ini_dir = Aliaser.SynResolver(pc_deststpac_ini_dir, p_GlobalData, e__TipoSubst.PATH_REMOTE)
+            pc_destprod_dir = Aliaser.SynResolver(pc_destprod_dir, p_GlobalData, e__TipoSubst.Ftp)
+            pc_deststor_dir = Aliaser.SynResolver(pc_deststor_dir, p_GlobalData, e__TipoSubst.Ftp)
+            pc_destarkistor_dir = Aliaser.SynResolver(pc_destarkistor_dir, p_GlobalData, e__TipoSubst.Ftp)
+            pc_deststpac_dir = Aliaser.SynResolver(pc_deststpac_dir, p_GlobalData, e__TipoSubst.Ftp)
+            pc_deststpac_ini_dir = Aliaser.SynResolver(pc_deststpac_ini_dir, p_GlobalData, e__TipoSubst.Ftp)
 
             Logging.Writelog("${destprod_dir}................: " & pc_destprod_dir)
             Logging.Writelog("${deststor_dir}................: " & pc_deststor_dir)
@@ -394,7 +394,7 @@ Public Module RemoteDataTransport_FTP
 
             pc_UPDremotedir = Path.Combine(pc_UPDremotedir, "upd")
             Logging.Writelog("t_UPDremotedir: " & pc_UPDremotedir)
-            pr_UPDdestdir = Aliaser.SynResolver(pc_UPDremotedir, p_GlobalData, e__TipoSubst.PATH_REMOTE)
+            pr_UPDdestdir = Aliaser.SynResolver(pc_UPDremotedir, p_GlobalData, e__TipoSubst.Ftp)
 
             'svuotamento directory se esiste
             If Not RemoteExecute.ClearRemoteDirectory(p_GlobalData, pc_UPDremotedir) Then
@@ -460,7 +460,7 @@ Public Module RemoteDataTransport_FTP
 
             pc_MPremotedir = Path.Combine(pc_MPremotedir, "mp")
             Logging.Writelog("t_MPremotedir: " & pc_MPremotedir)
-            pr_MPdestdir = Aliaser.SynResolver(pc_MPremotedir, p_GlobalData, e__TipoSubst.PATH_REMOTE)
+            pr_MPdestdir = Aliaser.SynResolver(pc_MPremotedir, p_GlobalData, e__TipoSubst.Ftp)
 
             'in remoto exe e ini dovranno poi andare su: GiDesk/upd
             Dim pc_MPremoteexefilepath, pc_UPDremoteinifilepath As String
@@ -672,7 +672,7 @@ Public Module RemoteDataTransport_FTP
 
 
             Dim pr_destarkistorALLGDupdr_dir As String
-            pr_destarkistorALLGDupdr_dir = Aliaser.SynResolver(pr_destarkistorALLGDupd_dir, p_GlobalData, e__TipoSubst.PATH_REMOTE)
+            pr_destarkistorALLGDupdr_dir = Aliaser.SynResolver(pr_destarkistorALLGDupd_dir, p_GlobalData, e__TipoSubst.Ftp)
 
             'svuotamento directory se esiste
             If Not RemoteExecute.ClearRemoteDirectory(p_GlobalData, pr_destarkistorALLGDupdr_dir) Then
@@ -682,7 +682,7 @@ Public Module RemoteDataTransport_FTP
             End If
 
             Dim pr_UPDdestdir As String
-            pr_UPDdestdir = Aliaser.SynResolver(pc_UPDremotedir, p_GlobalData, e__TipoSubst.PATH_REMOTE)
+            pr_UPDdestdir = Aliaser.SynResolver(pc_UPDremotedir, p_GlobalData, e__TipoSubst.Ftp)
             pc_UPDremotezipfilepath = Path.Combine(pr_UPDdestdir, pc_zipname)
             pc_UPDremoteinifilepath = Path.Combine(pr_UPDdestdir, "giserverUpd.ini")
             Logging.Writelog("t_UPDremotezipfilepath: " & pc_UPDremotezipfilepath)
@@ -905,7 +905,7 @@ Public Module RemoteDataTransport_FTP
             If pc_iflocal Then
 
                 'ATT x nome tly evitare tly.zip, tly.z e tly.w , tly.x, tly. tuttotly xche non sappiamo da quale server si arriva
-                pc_remotetlyacu_path = Aliaser.SynResolver(pc_remotetlyacu_path, p_globaldata, e__TipoSubst.NO_TYPE)
+                pc_remotetlyacu_path = Aliaser.SynResolver(pc_remotetlyacu_path, p_globaldata, e__TipoSubst.Sistema)
                 Logging.Writelog("RESOLVED t_remotetlysto_path:" & pc_remotetlyacu_path)
 
                 ' In local mode the source path was resolved with NO_TYPE and is read straight

@@ -470,32 +470,32 @@ Public Module RemoteExecute
                             Return True
                         Case e__GisLayout.Is_A_FullSite, e__GisLayout.Is_A_RemoteUnx, e__GisLayout.Is_A_CitrixLayout
                             'col termserv
-                            t_remoteCommandMode = e__RemoteCommandMode.Console
+                            t_remoteCommandMode = e__RemoteCommandMode.CVM
                         Case e__GisLayout.Is_A_WSlike, e__GisLayout.Is_A_TermServOnFS
                             'col termserv con ins.pcconfig con locale
-                            t_remoteCommandMode = e__RemoteCommandMode.AcuThinClient
+                            t_remoteCommandMode = e__RemoteCommandMode.AcuThinLocale
                         Case Else
                             AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, "Tipo di installazione sconosciuta", "bad layout, p_GlobalData.ActiveGIS.GisLayout: " & p_GlobalData.ActiveGIS.GisLayout.ToString)
                     End Select
                 Case False
                     Select Case p_GlobalData.ActiveGIS.GisLayout
                         Case e__GisLayout.Is_A_EmptySite
-                            t_remoteCommandMode = e__RemoteCommandMode.CitrixMetaFrameThinClient
+                            t_remoteCommandMode = e__RemoteCommandMode.AcuThinRemoto
                         Case e__GisLayout.Is_A_ClientSite
-                            t_remoteCommandMode = e__RemoteCommandMode.CitrixMetaFrameThinClient
+                            t_remoteCommandMode = e__RemoteCommandMode.AcuThinRemoto
                         Case e__GisLayout.Is_A_CitrixLayout, e__GisLayout.Is_A_FullSite
                             'gitlaller su client remoto
                             Select Case p_GlobalData.Product.GistallerProduct
                                 Case e__GistallerProduct.AcuGT
                                     'acuenternet
-                                    t_remoteCommandMode = e__RemoteCommandMode.CitrixMetaFrameThinClient
+                                    t_remoteCommandMode = e__RemoteCommandMode.AcuThinRemoto
                                 Case e__GistallerProduct.GisArt
                                     If p_GlobalData.Modes.UIWizardMode = e__UIWizardMode.BynaryUpdate Then
-                                        t_remoteCommandMode = e__RemoteCommandMode.CitrixMetaFrameThinClient
+                                        t_remoteCommandMode = e__RemoteCommandMode.AcuThinRemoto
                                     Else
                                         AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #13#")
                                     End If
-                                Case e__GistallerProduct.GisDesk
+                                Case e__GistallerProduct.GiDesk
                                     '       COL METODO THINCLIENT
                                     'thinclientbase
                                     Dim _licenza As Boolean
@@ -507,7 +507,7 @@ Public Module RemoteExecute
                                     ' mode is assigned for GisDesk.
                                     ACUhelper.Get_AcuConnectStatus(p_GlobalData, _licenza, _aggiornamento, _pruning, _expiring, _ActualNumClientLicensed)
                                     If _licenza Then
-                                        t_remoteCommandMode = e__RemoteCommandMode.AcuThinClient
+                                        t_remoteCommandMode = e__RemoteCommandMode.AcuThinLocale
                                     End If
                                 Case Else
                                     AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #14#")
@@ -515,15 +515,15 @@ Public Module RemoteExecute
                         Case e__GisLayout.Is_A_RemoteUnx, e__GisLayout.Is_A_WSlike, e__GisLayout.Is_A_TermServOnFS
                             'rdesk col termserv o installazione windows da citr/normale da cd 
                             Select Case p_GlobalData.Product.GistallerProduct
-                                Case e__GistallerProduct.GisDesk
+                                Case e__GistallerProduct.GiDesk
                                     'col termeserv o gistcnv
-                                    t_remoteCommandMode = e__RemoteCommandMode.AcuThinClient
+                                    t_remoteCommandMode = e__RemoteCommandMode.AcuThinLocale
                                 Case e__GistallerProduct.AcuGT
                                     'acuenterprise
-                                    t_remoteCommandMode = e__RemoteCommandMode.CitrixMetaFrameThinClient
+                                    t_remoteCommandMode = e__RemoteCommandMode.AcuThinRemoto
                                 Case e__GistallerProduct.GisArt
                                     'col termeserv
-                                    t_remoteCommandMode = e__RemoteCommandMode.AcuThinClient
+                                    t_remoteCommandMode = e__RemoteCommandMode.AcuThinLocale
                                 Case Else
                                     AbEnd(p_GlobalData, 1, Nothing, Nothing, "Tipo prodotto sconosciuto", "bad product, p_GlobalData.Product.GistallerProduct: " & p_GlobalData.Product.GistallerProduct.ToString)
                             End Select
@@ -535,7 +535,7 @@ Public Module RemoteExecute
             ' AcuThinClient runs the local thin client, CitrixMetaFrameThinClient the remote one,
             ' and Console the CVM runtime.
             Select Case t_remoteCommandMode
-                Case e__RemoteCommandMode.AcuThinClient
+                Case e__RemoteCommandMode.AcuThinLocale
                     If StartLocalAcuThin(p_GlobalData, p_fx, p_delim, p_parms, p_form) Then
                         writelog(Boolean.TrueString)
                         PopLog()
@@ -544,7 +544,7 @@ Public Module RemoteExecute
                     writelog(Boolean.FalseString)
                     PopLog()
                     Return False
-                Case e__RemoteCommandMode.CitrixMetaFrameThinClient
+                Case e__RemoteCommandMode.AcuThinRemoto
                     If StartRemoteAcuThin(p_GlobalData, p_fx, p_delim, p_parms, p_form) Then
                         writelog(Boolean.TrueString)
                         PopLog()
@@ -553,7 +553,7 @@ Public Module RemoteExecute
                     writelog(Boolean.FalseString)
                     PopLog()
                     Return False
-                Case e__RemoteCommandMode.Console
+                Case e__RemoteCommandMode.CVM
                     If StartCVM(p_GlobalData, p_fx, p_delim, p_parms, p_form) Then
                         writelog(Boolean.TrueString)
                         PopLog()

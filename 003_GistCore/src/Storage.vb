@@ -395,13 +395,13 @@ Public Module Storage
                             ' value.
                             Select Case t_SplitLine(1).ToLower
                                 Case "bc"
-                                    p_productpacking.Gistallertype = e__GistallerType.GistallerBaseCompleta
+                                    p_productpacking.Gistallertype = e__GistallerType.BaseCompleta
                                 Case "ba"
-                                    p_productpacking.Gistallertype = e__GistallerType.GistallerBaseAppli
+                                    p_productpacking.Gistallertype = e__GistallerType.BaseAggiornamento
                                 Case "pc"
-                                    p_productpacking.Gistallertype = e__GistallerType.GistallerProductCompleto
+                                    p_productpacking.Gistallertype = e__GistallerType.ProdottoCompleto
                                 Case "pa"
-                                    p_productpacking.Gistallertype = e__GistallerType.GistallerProductAppli
+                                    p_productpacking.Gistallertype = e__GistallerType.ProdottoAggiornamento
                                 Case Else
                                     p_productpacking.Gistallertype = Nothing
                             End Select
@@ -774,7 +774,7 @@ Public Module Storage
             ' the remaining cases create the remote pre and ini files.
             If p_GlobalData.Product.GistallerProduct = e__GistallerProduct.GistallerSTARTS Then
                 Select Case p_GlobalData.ActiveGIS.GisLayout
-                    Case e__GisLayout.GisProductServerSite, e__GisLayout.GisProductServerLocalSite, e__GisLayout.GisProductFullClientSite
+                    Case e__GisLayout.Is_A_ServerSite, e__GisLayout.Is_A_ServerLocalSite, e__GisLayout.Is_A_ClientSite
                         'non fare nulla su pre (pre ancora non esiste)
                         WriteLog("nothing to do, layout is: " + p_GlobalData.ActiveGIS.GisLayout.ToString)
                         WriteLog(Boolean.TrueString)
@@ -1002,7 +1002,7 @@ Public Module Storage
             PushLog()
             WriteLog("Get_PreAppli")
             Select Case p_GlobalData.ActiveGIS.GisLayout
-                Case e__GisLayout.GisProductServerSite, e__GisLayout.GisProductServerLocalSite, e__GisLayout.GisProductFullClientSite
+                Case e__GisLayout.Is_A_ServerSite, e__GisLayout.Is_A_ServerLocalSite, e__GisLayout.Is_A_ClientSite
                     'non fare nulla su pre (pre ancora non esiste)
                     WriteLog("nothing to do, layout is: " + p_GlobalData.ActiveGIS.GisLayout.ToString)
                     WriteLog(Boolean.TrueString)
@@ -1075,7 +1075,7 @@ Public Module Storage
                 ' ftp.
                 Select Case t_wrk
                     Case "ftp"
-                        p_GlobalData.Ini.GISini.TrasportoDati = e__GideskTransportLayer.FTPTrans
+                        p_GlobalData.Ini.GISini.TrasportoDati = e__GideskTransportLayer.ftp
                     Case Else
                         'script di installazione errati
                         AbEnd(p_GlobalData, 1, Nothing, Nothing, Nothing, "(GIS.ini) Tipo TrasportoDati sconosciuto" + t_wrk)
@@ -1087,9 +1087,9 @@ Public Module Storage
                 t_wrk = .GetValue.ToLower
                 Select Case t_wrk
                     Case "unxos"
-                        p_GlobalData.Ini.GISini.OS = e__eGisOSes.LIX
+                        p_GlobalData.Ini.GISini.OS = e__eGisOSes.UnxOS
                     Case "winos"
-                        p_GlobalData.Ini.GISini.OS = e__eGisOSes.WIN
+                        p_GlobalData.Ini.GISini.OS = e__eGisOSes.WinOS
                     Case Else
                         'script di installazione errati
                         AbEnd(p_GlobalData, 1, Nothing, Nothing, Nothing, "(GIS.ini) Tipo OS sconosciuto: " + t_wrk)
@@ -1169,7 +1169,7 @@ Public Module Storage
                 .EntryName = "AcuVersion"
                 ' Any integer read is cast to e__COBOL without a range check; a non-numeric value
                 ' throws.
-                .DefaultValue = CType(e__COBOL.ACU700, Integer).ToString
+                .DefaultValue = CType(e__COBOL.COBOL_7032, Integer).ToString
                 t_Ivalue = Convert.ToInt32(.GetValue)
                 p_GlobalData.Ini.GISacuini.Version = CType(t_Ivalue, e__COBOL)
 
@@ -1549,7 +1549,7 @@ Public Module Storage
                 PopLog()
                 Return True
             End If
-            If p_GlobalData.Modes.GistallerType = e__GistallerType.GistallerBaseCompleta Then
+            If p_GlobalData.Modes.GistallerType = e__GistallerType.BaseCompleta Then
                 WriteLog("Base completa, nessun aggiornamento")
                 WriteLog(Boolean.TrueString)
                 PopLog()
@@ -1934,7 +1934,7 @@ Public Module Storage
             End If
             ' Only GisProduct and GisBase may change the COBOL tags; other products return False.
             Select Case p_GlobalData.Product.GistallerProduct
-                Case e__GistallerProduct.Gistaller_GisProduct, e__GistallerProduct.Gistaller_GisBase
+                Case e__GistallerProduct.Applicativo, e__GistallerProduct.GiServer
                     'ai fini della COBOLmanagement sono comportamenti uguali
                 Case Else
                     'non c'è sito associato x l'operazione
@@ -1999,7 +1999,7 @@ Public Module Storage
             End If
             WriteLog("SetBack_GISTALLERSYS_GIDESKCOBOL #1#")
             Select Case p_GlobalData.Product.GistallerProduct
-                Case e__GistallerProduct.Gistaller_GisProduct
+                Case e__GistallerProduct.Applicativo
                 Case Else
                     'non c'è sito associato x l'operazione
                     WriteLog("Operazioni non eseguibile per questo tipo di prodotto: " + p_GlobalData.Product.GistallerProduct.ToString)
@@ -2132,20 +2132,20 @@ Public Module Storage
                 ' one read sets the value.
                 If t_LineToSet.ToUpper.IndexOf("COBOL") > 0 Then
                     Select Case p_GlobalData.Modes.GistallerType
-                        Case e__GistallerType.GistallerProductCompleto
+                        Case e__GistallerType.ProdottoCompleto
                             If Not Set_ActiveCOBOL(p_GlobalData, t_LineToSet, t_logwriter) Then Return False
-                        Case e__GistallerType.GistallerBaseCompleta
+                        Case e__GistallerType.BaseCompleta
                             If Not Set_ActiveCOBOL(p_GlobalData, t_LineToSet, t_logwriter) Then Return False
                             If Not Set_LastrunCOBOL(p_GlobalData, t_LineToSet, t_logwriter) Then Return False
-                        Case e__GistallerType.GistallerProductAppli
+                        Case e__GistallerType.ProdottoAggiornamento
                             If Not Set_ActiveCOBOL(p_GlobalData, t_LineToSet, t_logwriter) Then Return False
-                        Case e__GistallerType.GistallerBaseAppli
+                        Case e__GistallerType.BaseAggiornamento
                             If Not Set_ActiveCOBOL(p_GlobalData, t_LineToSet, t_logwriter) Then Return False
                         ' While the installer type is unknown, a COBOL type outside the handled
                         ' values is accepted as Undefined. The last-run values are read as for the
                         ' complete base installer.
                         Case Else
-                            t_logwriter.WriteLine("Tipo installatore non definito in questa fase, assume come default: " + e__GistallerType.GistallerBaseCompleta.ToString)
+                            t_logwriter.WriteLine("Tipo installatore non definito in questa fase, assume come default: " + e__GistallerType.BaseCompleta.ToString)
                             If Not Set_ActiveCOBOL(p_GlobalData, t_LineToSet, t_logwriter, True) Then Return False
                             If Not Set_LastrunCOBOL(p_GlobalData, t_LineToSet, t_logwriter) Then Return False
                     End Select
@@ -2188,20 +2188,20 @@ Public Module Storage
             ' A non-numeric value throws.
             Dim t_CobolTypeRead As Integer = Convert.ToInt32(p_line.Split("="c)(1))
             Select Case t_CobolTypeRead
-                Case e__COBOL.ACU700
-                    p_globaldata.UpdatingCOBOL.Version = e__COBOL.ACU700
+                Case e__COBOL.COBOL_7032
+                    p_globaldata.UpdatingCOBOL.Version = e__COBOL.COBOL_7032
                     p_globaldata.UpdatingCOBOL.VersionFolder = "700"
-                Case e__COBOL.ACU800
-                    p_globaldata.UpdatingCOBOL.Version = e__COBOL.ACU800
+                Case e__COBOL.COBOL_8032
+                    p_globaldata.UpdatingCOBOL.Version = e__COBOL.COBOL_8032
                     p_globaldata.UpdatingCOBOL.VersionFolder = "800"
-                Case e__COBOL.ACU900
-                    p_globaldata.UpdatingCOBOL.Version = e__COBOL.ACU900
+                Case e__COBOL.COBOL_9032
+                    p_globaldata.UpdatingCOBOL.Version = e__COBOL.COBOL_9032
                     p_globaldata.UpdatingCOBOL.VersionFolder = "900"
-                Case e__COBOL.ACU920
-                    p_globaldata.UpdatingCOBOL.Version = e__COBOL.ACU920
+                Case e__COBOL.COBOL_9232
+                    p_globaldata.UpdatingCOBOL.Version = e__COBOL.COBOL_9232
                     p_globaldata.UpdatingCOBOL.VersionFolder = "920"
-                Case e__COBOL.ACU1000
-                    p_globaldata.UpdatingCOBOL.Version = e__COBOL.ACU1000
+                Case e__COBOL.COBOL_10032
+                    p_globaldata.UpdatingCOBOL.Version = e__COBOL.COBOL_10032
                     p_globaldata.UpdatingCOBOL.VersionFolder = "1000"
                 Case Else
                     'script di installazione errati
@@ -2245,20 +2245,20 @@ Public Module Storage
             p_globaldata.ActiveGIS.COBOL.SetLine = p_line
             Dim t_CobolTypeRead As Integer = Convert.ToInt32(p_line.Split("="c)(1))
             Select Case t_CobolTypeRead
-                Case e__COBOL.ACU700
-                    p_globaldata.ActiveGIS.COBOL.Version = e__COBOL.ACU700
+                Case e__COBOL.COBOL_7032
+                    p_globaldata.ActiveGIS.COBOL.Version = e__COBOL.COBOL_7032
                     p_globaldata.ActiveGIS.COBOL.VersionFolder = "700"
-                Case e__COBOL.ACU800
-                    p_globaldata.ActiveGIS.COBOL.Version = e__COBOL.ACU800
+                Case e__COBOL.COBOL_8032
+                    p_globaldata.ActiveGIS.COBOL.Version = e__COBOL.COBOL_8032
                     p_globaldata.ActiveGIS.COBOL.VersionFolder = "800"
-                Case e__COBOL.ACU900
-                    p_globaldata.ActiveGIS.COBOL.Version = e__COBOL.ACU900
+                Case e__COBOL.COBOL_9032
+                    p_globaldata.ActiveGIS.COBOL.Version = e__COBOL.COBOL_9032
                     p_globaldata.ActiveGIS.COBOL.VersionFolder = "900"
-                Case e__COBOL.ACU920
-                    p_globaldata.ActiveGIS.COBOL.Version = e__COBOL.ACU920
+                Case e__COBOL.COBOL_9232
+                    p_globaldata.ActiveGIS.COBOL.Version = e__COBOL.COBOL_9232
                     p_globaldata.ActiveGIS.COBOL.VersionFolder = "920"
-                Case e__COBOL.ACU1000
-                    p_globaldata.ActiveGIS.COBOL.Version = e__COBOL.ACU1000
+                Case e__COBOL.COBOL_10032
+                    p_globaldata.ActiveGIS.COBOL.Version = e__COBOL.COBOL_10032
                     p_globaldata.ActiveGIS.COBOL.VersionFolder = "1000"
                 Case Else
                     ' When p_CobolTypeCanBeZero is True, any unhandled value, not only 0, becomes
@@ -2269,7 +2269,7 @@ Public Module Storage
                             p_log.WriteLine("[>>>ERROR<<<] !!!-AbEnding... Tipo COBOL non gestito: " + t_CobolTypeRead.ToString)
                             AbEnd(p_globaldata, 1, Nothing, Nothing, Nothing, "Tipo COBOL non gestito: " + t_CobolTypeRead.ToString)
                         Case True
-                            p_globaldata.ActiveGIS.COBOL.Version = e__COBOL.Undefined
+                            p_globaldata.ActiveGIS.COBOL.Version = e__COBOL.COBOL_0000
                             p_globaldata.ActiveGIS.COBOL.VersionFolder = "000"
                     End Select
             End Select
@@ -2346,13 +2346,13 @@ Public Module Storage
                     p_GlobalData.GistSettings.Unattended.IsOn = False
                 End If
                 .EntryName = "SelezioneProdotto"
-                .DefaultValue = e__AutoManual.Auto.ToString
+                .DefaultValue = e__AutoManual.Automatico.ToString
                 ' Values other than "auto" and "manuale" leave the field unchanged.
                 Select Case .GetValue.ToLower
                     Case "auto"
-                        p_GlobalData.GistSettings.Unattended.SelezioneProdotto = e__AutoManual.Auto
+                        p_GlobalData.GistSettings.Unattended.SelezioneProdotto = e__AutoManual.Automatico
                     Case "manuale"
-                        p_GlobalData.GistSettings.Unattended.SelezioneProdotto = e__AutoManual.Manual
+                        p_GlobalData.GistSettings.Unattended.SelezioneProdotto = e__AutoManual.Manuale
                     Case Else
                 End Select
                 .EntryName = "TipoClient"
@@ -2361,11 +2361,11 @@ Public Module Storage
                     Case "acuthin"
                         p_GlobalData.GistSettings.Unattended.TipoClient = e__TipoClent.AcuThin
                     Case "acucvm"
-                        p_GlobalData.GistSettings.Unattended.TipoClient = e__TipoClent.AcuCvm
+                        p_GlobalData.GistSettings.Unattended.TipoClient = e__TipoClent.CVM
                     Case Else
                 End Select
                 .EntryName = "NomeServer"
-                .DefaultValue = e__AutoManual.Manual.ToString
+                .DefaultValue = e__AutoManual.Manuale.ToString
                 p_GlobalData.GistSettings.Unattended.NomeServer = .GetValue
                 .EntryName = "IPserver"
                 .DefaultValue = "127.0.0.1"
@@ -2387,12 +2387,12 @@ Public Module Storage
                     p_GlobalData.GistSettings.GisLive.IsOn = False
                 End If
                 .EntryName = "Modo"
-                .DefaultValue = e__AutoManual.Manual.ToString
+                .DefaultValue = e__AutoManual.Manuale.ToString
                 Select Case .GetValue.ToLower
                     Case "auto"
-                        p_GlobalData.GistSettings.GisLive.Modo = e__AutoManual.Auto
+                        p_GlobalData.GistSettings.GisLive.Modo = e__AutoManual.Automatico
                     Case "manuale"
-                        p_GlobalData.GistSettings.GisLive.Modo = e__AutoManual.Manual
+                        p_GlobalData.GistSettings.GisLive.Modo = e__AutoManual.Manuale
                     Case Else
                 End Select
                 ' InfoSiglaToInstallGisUpdates is cleared before Nome is read, so its other fields
@@ -2482,23 +2482,23 @@ Public Module Storage
                 ' missing entry.
                 Select Case t_mui
                     Case "Is_A_ClientLocalSite"
-                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.GisProductFullClientLocalSite
+                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.Is_A_ClientLocalSite
                     Case "Is_A_ClientServerLocalSite"
-                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.GisProductClientServerLocalSite
+                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.Is_A_ClientServerLocalSite
                     Case "Is_A_ClientServerSite"
-                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.GisProductClientServerSite
+                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.Is_A_ClientServerSite
                     Case "Is_A_ClientSite"
-                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.GisProductFullClientSite
+                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.Is_A_ClientSite
                     Case "Is_A_EmptySite"
-                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.GisProductEmptySite
+                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.Is_A_EmptySite
                     Case "Is_A_LocalSite"
-                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.GisProductFullLocalSite
+                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.Is_A_LocalSite
                     Case "Is_A_ServerLocalSite"
-                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.GisProductServerLocalSite
+                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.Is_A_ServerLocalSite
                     Case "Is_A_ServerSite"
-                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.GisProductServerSite
+                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.Is_A_ServerSite
                     Case "Undef"
-                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.Undefined
+                        p_GlobalData.ActiveGIS.GisLayout = e__GisLayout.Undef
                     Case Else
                         'discrepanze x errori non sw
                         AbEnd(p_GlobalData, 1, Nothing, Nothing, Nothing, "Bad Value in GistSettings.ini, 'MUILayout': " + t_mui)

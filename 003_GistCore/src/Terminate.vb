@@ -38,7 +38,7 @@ Public Module Terminate
     ''' </summary>
     Private RecursionLevel As Integer = 0
 
-    <CLSCompliant(False)> Public Sub AbEnd(ByVal p_globaldata As GlobalData, ByVal p_Errno As Integer, ByVal p_Options As s__TerminateOpt, ByVal p_TraceInfos As String, ByVal p_UImsg As String, Optional ByVal p_LOGmsg As String = Nothing)
+    <CLSCompliant(False)> Public Sub AbEnd(ByVal p_globaldata As GlobalData, ByVal p_Errno As Integer, Optional ByVal p_Options As s__TerminateOpt = Nothing, Optional ByVal p_TraceInfos As String = Nothing, Optional ByVal p_UImsg As String = Nothing, Optional ByVal p_LOGmsg As String = Nothing)
 
         Try
 
@@ -87,7 +87,7 @@ Public Module Terminate
 
                 'raise critical debuglevel
                 If p_Errno <> 0 Then
-                    DebugLevel = e__DebugLevel.debug
+                    DebugLevel = e__DebugLevel.NoTempFilesRemove
                     Writelog("Force debuglevel to: " & DebugLevel.ToString)
                 End If
 
@@ -223,7 +223,7 @@ Public Module Terminate
             ' Relative paths below resolve against GISTEMP.
             CurrentDirectory = p_globaldata.gv_GSYS.GetGistallerSysData.GISTEMP
 
-            If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+            If DebugLevel = e__DebugLevel.ActivatePause Then
                 MsgBox("[DebugPause], Before RemoveRemoteTEMP", MsgBoxStyle.Exclamation)
                 MsgBox("[DebugPause], Environment.CurrentDirectory: " & CurrentDirectory, MsgBoxStyle.Exclamation)
             End If
@@ -242,7 +242,7 @@ Public Module Terminate
 
             End If
 
-            If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+            If DebugLevel = e__DebugLevel.ActivatePause Then
                 MsgBox("[DebugPause], After RemoveRemoteTEMP", MsgBoxStyle.Exclamation)
             End If
 
@@ -259,7 +259,7 @@ Public Module Terminate
                 MsgBox("Installazione incompleta.", MsgBoxStyle.Critical + MsgBoxStyle.SystemModal)
             End If
 
-            If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+            If DebugLevel = e__DebugLevel.ActivatePause Then
                 MsgBox("[DebugPause], Before RemoveGistallerFiles", MsgBoxStyle.Exclamation)
             End If
 
@@ -269,11 +269,11 @@ Public Module Terminate
 
             'some operation at the end of job
 
-            If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+            If DebugLevel = e__DebugLevel.ActivatePause Then
                 MsgBox("[DebugPause], After RemoveGistallerFiles", MsgBoxStyle.Exclamation)
             End If
 
-            If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+            If DebugLevel = e__DebugLevel.ActivatePause Then
                 MsgBox("[DebugPause], Before RemoveLockSetting", MsgBoxStyle.Exclamation)
             End If
 
@@ -281,7 +281,7 @@ Public Module Terminate
             ' with 1.
             RemoveLockSetting(p_globaldata, False, p_Errno)
 
-            If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+            If DebugLevel = e__DebugLevel.ActivatePause Then
                 MsgBox("[DebugPause], After RemoveLockSetting", MsgBoxStyle.Exclamation)
             End If
 
@@ -297,7 +297,7 @@ Public Module Terminate
                 t_StreamWriter.Close()
             End If
 
-            If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+            If DebugLevel = e__DebugLevel.ActivatePause Then
                 MsgBox("[DebugPause], Before Exit()", MsgBoxStyle.Exclamation)
             End If
 
@@ -417,7 +417,7 @@ Public Module Terminate
                 Case 1
                     Return (True)
                 Case 0 ' for DebugLevel troubleshooting
-                    If DebugLevel = e__DebugLevel.debug Then
+                    If DebugLevel = e__DebugLevel.NoTempFilesRemove Then
                         Return (True)
                     Else
                         'remove locks now
@@ -486,7 +486,7 @@ Public Module Terminate
 
             Dim t_GistallerLockDir As String = p_GlobalData.gv_GSYS.GetGistallerSysData.GISTEMP & k__dsp & "Gistaller.locks"
             If (Directory.Exists(t_GistallerLockDir) = True) Then
-                If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+                If DebugLevel = e__DebugLevel.ActivatePause Then
                     MsgBox("[DebugPause], Deleting t_GistallerLockDir: " & t_GistallerLockDir)
                 End If
 
@@ -515,7 +515,7 @@ Public Module Terminate
                 Case 1
                     Return (True)
                 Case 0 ' for DebugLevel troubleshooting
-                    If DebugLevel = e__DebugLevel.debug Then
+                    If DebugLevel = e__DebugLevel.NoTempFilesRemove Then
                         Return (True)
                     End If
             End Select
@@ -570,9 +570,9 @@ Public Module Terminate
             ' unreadable. The test and giserver folders below then resolve against the current
             ' directory.
             Dim t_ElvoVexDir As String = "UndefBTdir"
-            If t_GSYS.Exist(e__GSysFiles.GISTALLER, "UndefSigla") = True Then
+            If t_GSYS.Exist(e__GSysFiles.GistallerSys, "UndefSigla") = True Then
                 If t_GSYS.GistallerSysRead() = True Then
-                    t_ElvoVexDir = t_GSYS.GetGistallerSysData.ElvoVexRootDir
+                    t_ElvoVexDir = t_GSYS.GetGistallerSysData.BTechRootDir
                 End If
             End If
 
@@ -580,7 +580,7 @@ Public Module Terminate
             'operazione di cancellazione su oggetti rilevanti
             CurrentDirectory = t_GSYS.GetGistallerSysData.GISTEMP
 
-            If DebugLevel = e__DebugLevel.backup_on_build Then
+            If DebugLevel = e__DebugLevel.BackupTempFiles Then
                 'operazione di backup
                 Call BackupGistallerTEMP(p_globaldata)
             End If
@@ -618,7 +618,7 @@ Public Module Terminate
 
             If Directory.Exists(FullpackDir) Then
 
-                If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+                If DebugLevel = e__DebugLevel.ActivatePause Then
                     MsgBox("[DebugPause], Deleting Terminate.FullpackDir: " & FullpackDir)
                 End If
 
@@ -636,7 +636,7 @@ Public Module Terminate
             ' gives "D:\mire\$testgisdir.tmp".
             If (Directory.Exists(t_testGisDir)) Then
 
-                If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+                If DebugLevel = e__DebugLevel.ActivatePause Then
                     MsgBox("[DebugPause], Deleting t_TestGisDir: " & t_testGisDir)
                 End If
 
@@ -663,7 +663,7 @@ Public Module Terminate
 
             If (Directory.Exists(t_giserverTmpDir)) Then
 
-                If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+                If DebugLevel = e__DebugLevel.ActivatePause Then
                     MsgBox("[DebugPause], Deleting t_giserverTmpDir: " & t_giserverTmpDir)
                 End If
 
@@ -686,7 +686,7 @@ Public Module Terminate
             Dim t_GistallerBootDir As String = p_globaldata.gv_GSYS.GetGistallerSysData.GISTEMP & k__dsp & "Gistaller.boot"
             If (Directory.Exists(t_GistallerBootDir) = True And p_errno <> 2147483647) Then
 
-                If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+                If DebugLevel = e__DebugLevel.ActivatePause Then
                     MsgBox("[DebugPause], Deleting t_GistallerBootDir: " & t_GistallerBootDir)
                 End If
 
@@ -699,7 +699,7 @@ Public Module Terminate
 
             If (Directory.Exists(t_logdir)) Then
 
-                If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+                If DebugLevel = e__DebugLevel.ActivatePause Then
                     MsgBox("[DebugPause], Deleting t_GistallerLogDir: " & t_logdir)
                 End If
 
@@ -716,7 +716,7 @@ Public Module Terminate
                 ' files.
                 Call CFX_RemoveReadOnlyFlag(t_GistallerTmpDir, True)
 
-                If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+                If DebugLevel = e__DebugLevel.ActivatePause Then
                     MsgBox("[DebugPause], Deleting t_GistallerTmpDir: " & t_GistallerTmpDir)
                 End If
 
@@ -730,7 +730,7 @@ Public Module Terminate
             Dim t_GistallerBILAmpDir As String = p_globaldata.gv_GSYS.GetGistallerSysData.GISTEMP & k__dsp & "GistallerBILA.tmp"
             If (Directory.Exists(t_GistallerBILAmpDir) = True And p_errno <> 2147483647) Then
 
-                If DebugLevel = e__DebugLevel.auto_pause_on_error Then
+                If DebugLevel = e__DebugLevel.ActivatePause Then
                     MsgBox("[DebugPause], Deleting t_GistallerBILAmpDir: " & t_GistallerBILAmpDir)
                 End If
 
@@ -900,7 +900,7 @@ Public Module Terminate
 
                 ' An undefined protocol is resolved once from GIS.ini. Only FTP is accepted, and
                 ' the result stays in rdt_proto for later calls.
-                Case e__RDTprotocol.Undefined
+                Case e__RDTprotocol.undefinded
 
                     With p_globaldata.Ini.GISini
                         Select Case .TrasportoDati
@@ -989,13 +989,13 @@ Public Module Terminate
                     PopLog()
                     Return (True)
                 Case 0 ' for DebugLevel troubleshooting
-                    If DebugLevel = e__DebugLevel.debug Then
+                    If DebugLevel = e__DebugLevel.NoTempFilesRemove Then
                         Writelog(True.ToString)
                         PopLog()
                         Return (True)
                     End If
                 Case 2147483583
-                    If DebugLevel = e__DebugLevel.debug Then
+                    If DebugLevel = e__DebugLevel.NoTempFilesRemove Then
                         Writelog(True.ToString)
                         PopLog()
                         Return (True)
@@ -1010,7 +1010,7 @@ Public Module Terminate
 
             '2012.04.24
             Select Case rdt_proto
-                Case e__RDTprotocol.Undefined
+                Case e__RDTprotocol.undefinded
 
                     With p_globaldata.Ini.GISini
                         Select Case .TrasportoDati
@@ -1079,7 +1079,7 @@ Public Module Terminate
                     PopLog()
                     Return (True)
                 Case 0 ' for DebugLevel troubleshooting
-                    If DebugLevel = e__DebugLevel.debug Then
+                    If DebugLevel = e__DebugLevel.NoTempFilesRemove Then
                         Writelog(True.ToString)
                         PopLog()
                         Return (True)
@@ -1106,7 +1106,7 @@ Public Module Terminate
                 Return (False)
             End If
 
-            If p_globaldata.Ini.GISini.OS = e__eGisOSes.Linux Then
+            If p_globaldata.Ini.GISini.OS = e__eGisOSes.UnxOS Then
                 t_LocalTEMP = GetEnvironmentVariable("TEMP")
 
                 ' Never deletes the folder named by this machine's TEMP variable.

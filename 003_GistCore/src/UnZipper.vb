@@ -71,7 +71,7 @@ Public Class UnZipper
             Dim l_fz As FastZip = Nothing
 
             ' imposto eventi standard
-            l_ev.ProcessDirectory = AddressOf MyDirEventHandler
+            AddHandler l_ev.ProcessDirectory, AddressOf MyDirEventHandler
             l_ev.ProcessFile = AddressOf MyFileEventHandler
             l_ev.DirectoryFailure = AddressOf MyDirFailureEventHandler
             l_ev.FileFailure = AddressOf MyFileFailureEventHandler
@@ -82,8 +82,8 @@ Public Class UnZipper
             Logging.Writelog("(path con sinonimi), p_ZippedPath..: " & p_ZippedPath)
             Logging.Writelog("(path con sinonimi), p_UnzippingDir: " & p_UnzippingDir)
             ' e traduco path
-            Dim t_ZippedPath As String = Aliaser.SynResolver(p_ZippedPath, p_GlobalData, GisTypeLib.Enums.e__TipoSubst.Standard)
-            Dim t_UnzippingDir As String = Aliaser.SynResolver(p_UnzippingDir, p_GlobalData, GisTypeLib.Enums.e__TipoSubst.Standard)
+            Dim t_ZippedPath As String = Aliaser.SynResolver(p_ZippedPath, p_GlobalData, GisTypeLib.Enums.e__TipoSubst.Sistema)
+            Dim t_UnzippingDir As String = Aliaser.SynResolver(p_UnzippingDir, p_GlobalData, GisTypeLib.Enums.e__TipoSubst.Sistema)
             ' traccio path senza sinonimi
             Logging.Writelog("(path reale), t_ZippedPath..: " & t_ZippedPath)
             Logging.Writelog("(path reale), t_UnzippingDir: " & t_UnzippingDir)

@@ -44,7 +44,7 @@ Public Module Zipper
 			Dim ev As ICSharpCode.SharpZipLib.Zip.FastZipEvents = New ICSharpCode.SharpZipLib.Zip.FastZipEvents
 
 			'imposto eventi standard
-			ev.ProcessDirectory = AddressOf MyDirEventHandler
+			AddHandler ev.ProcessDirectory, AddressOf MyDirEventHandler
 			ev.ProcessFile = AddressOf MyFileEventHandler
 			ev.DirectoryFailure = AddressOf MyDirFailureEventHandler
 			ev.FileFailure = AddressOf MyFileFailureEventHandler

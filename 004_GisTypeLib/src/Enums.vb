@@ -153,6 +153,21 @@ Public Module Enums
         Is_A_ClientServerSite
         Is_A_ServerLocalSite
         Is_A_ClientServerLocalSite
+        Is_A_FullSite
+        Is_A_CitrixLayout
+        Is_A_RemoteUnx
+        Is_A_WSlike
+        Is_A_TermServOnFS
+        GisOffline
+        GisExternal
+        GisDebug
+        Gis
+        GisCloud
+        e__GISLAYOUT_2V0V0
+        e__GISLAYOUT_3V0V0
+        e__GISLAYOUT_3V5V0
+        e__GISLAYOUT_3V5V5
+        e__GISLAYOUT_3V5V7
     End Enum
 #End Region
 #Region " Enumerativi per Info Tipi Clent Server "
@@ -174,12 +189,14 @@ Public Module Enums
         AutoSelected = 1
         UserSelected = 2
         ProgramSelected = 3
+        FromInfoDbp = 4
     End Enum
 #End Region
 #Region " Gestione Servizi Terminale "
     Public Enum e__TerminalServices
         NoService
         WindowsTerminalServer
+        UnDefined
     End Enum
 #End Region
 
@@ -189,6 +206,7 @@ Public Module Enums
         COPY
         FTP
         SSH
+        FILESYS
     End Enum
 #End Region
 
@@ -218,6 +236,10 @@ Public Module Enums
         ServerOnly = 3
         MultInstallerFirst = 4
         MultInstallerNext = 5
+        BynaryUpdate = 6
+        GEstaller = 7
+        Install_Autoselect = 8
+        Install_Manualselect = 9
     End Enum
 
 #Region " e__StartingMode "
@@ -307,6 +329,10 @@ Public Module Enums
         GiDesk = 1
         GiServer = 2
         Applicativo = 3
+        AcuGT = 4
+        GisArt = 5
+        GISTOOLS = 6
+        GistallerSTARTS = 7
     End Enum
 
     Enum e__GistallerType
@@ -315,6 +341,12 @@ Public Module Enums
         BaseAggiornamento = 2
         ProdottoCompleto = 3
         ProdottoAggiornamento = 4
+        NET_FULL_CLIENT = 5
+        NET_FULL_CLIENT_WITH_LOCALS = 6
+        NET_THIN_CLIENT = 7
+        NET_LOCALS_ONLY = 8
+        GisSVR = 9
+        UpdGistaller = 10
     End Enum
 
     Public Enum e__ArkiveInstallMode
