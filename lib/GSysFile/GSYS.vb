@@ -78,8 +78,17 @@ Public Class GSYS
         Return p_dir & Path.DirectorySeparatorChar
     End Function
 
+    ''' <summary>Reads the file; p_log, when given, gets the steps of this call only.</summary>
     Public Function GistallerSysRead(Optional ByVal p_log As StreamWriter = Nothing) As Boolean
         m_log = p_log
+        Try
+            Return Read()
+        Finally
+            m_log = Nothing
+        End Try
+    End Function
+
+    Private Function Read() As Boolean
         m_data = New Structures.s__gistallersys
         Try
             Log("read " & GetGistallerSysPath)

@@ -1,0 +1,47 @@
+Imports GisTypeLib
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' One server-and-client tree for the whole test run ($R/win the system file, $R/gistemp GISTEMP
+''' and TEMP, $R/bt the BTech root), and a GlobalData set up as the program does it.
+''' </summary>
+Public Module CoreSetup
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "gistcore_" & Guid.NewGuid.ToString("N"))
+    Public ReadOnly GisTemp As String = Path.Combine(Root, "gistemp")
+    Public ReadOnly BT As String = Path.Combine(Root, "bt")
+
+    Sub New()
+        For Each t_dir As String In {"gistemp/Gistaller.logs/logclient", "gistemp/Gistaller.boot", "gistemp/Gistaller.tmp", "win", "bt/giserver/ini"}
+            Directory.CreateDirectory(Path.Combine(Root, t_dir))
+        Next
+        Environment.SetEnvironmentVariable("TEMP", GisTemp)
+        Environment.SetEnvironmentVariable("SystemRoot", Path.Combine(Root, "win"))
+        WriteSystemFile()
+    End Sub
+
+    Public Sub WriteSystemFile()
+        Write("win/GISTALLER_V7.SYS", "[SECTION_OS]", "@PROP::OSPA=64", "[SECTION_DIRECTORY]", "@PROP::TEMP=" & GisTemp,
+              "@PROP::SYSTEMDRIVE=", "@PROP::SYSTEMDIR=" & BT, "@PROP::APPLIDRIVE=", "@PROP::APPLIDIR=" & Path.Combine(Root, "gisroot"),
+              "[SECTION_COBOL]", "@PROP::GIDESKCOBOL=8032", "@PROP::GIDESKCOBOL_LASTRUN=8032", "@PROP::SERVERCOBOL=8032",
+              "@PROP::SERVERCOBOL_LASTRUN=8032", "[SECTION_OPTIONS]", "@PROP::DEBUGLEVEL=0", "[SECTION_INSPRODUCT]")
+    End Sub
+
+    ''' <summary>Writes a text file below Root, creating its folder.</summary>
+    Public Function Write(ByVal p_relpath As String, ByVal ParamArray p_lines() As String) As String
+        Dim t_path As String = Path.Combine(Root, p_relpath)
+        Directory.CreateDirectory(Path.GetDirectoryName(t_path))
+        File.WriteAllLines(t_path, p_lines)
+        Return t_path
+    End Function
+
+    ''' <summary>GistCore's own start: defaults, system file, log, paths, settings.</summary>
+    Public Function NewGlobalData() As GistCore.GlobalData
+        Dim gd As New GistCore.GlobalData
+        gd.AssignDefaultGlobalValues()
+        Assert.True(GistCore.Storage.Get_GISTALLERSYS(gd))
+        GistCore.Logging.StartLog(Path.Combine(GisTemp, "Gistaller.logs/logclient/test.log"))
+        gd.ReAssignGlobalVars()
+        Assert.True(GistCore.Storage.Get_GistSettings(gd))
+        Return gd
+    End Function
+End Module
