@@ -1822,7 +1822,7 @@ Public Module Storage
                 ' Lines starting with "#" are never changed. This includes lines commented out
                 ' here with "### ", so running again leaves them alone. Replace changes every
                 ' occurrence of the tag in the line.
-                If t_l.IndexOf(p_tag) > 0 And Not (t_l.StartsWith("#")) Then
+                If t_l.IndexOf(p_tag) >= 0 And Not (t_l.StartsWith("#")) Then
                     WriteLog("line pre: " + t_l)
                     Select Case p_tag
                         Case "%gsd%"

@@ -1,0 +1,73 @@
+Imports GisTypeLib
+
+Public Class CatalogueTests
+    Private Const AP As String = "gistemp/Gistaller/autosetup/Gistudio/AP/"
+
+    <Fact>
+    Public Sub ProductPacks_AreReadFromTheInstallerList()
+        CoreSetup.WriteSystemFile()
+        CoreSetup.Write(AP & "Prodotti.lst", "Prodotto=CLIPACK")
+        CoreSetup.Write(AP & "CLIPACK/ini/CLIPACK.ini", "Ini_Prodotto", "Name=CLIPACK", "PackDesc=Client test pack", "TipoGist=ba",
+                        "VersioneProdotto=2024.1.0.0", "ACURTiniPath=${GISTUDIO}/LS_FILE/ini/ACURT.ini", "COBOLLOADnome=GISLOAD",
+                        "ListaArchivi_Ini", "Archivio_Ini", "Desc=Client files", "InstallGroup=GRP_giscommon", "InstallManager=null",
+                        "InstallCondition=null", "ListViewShow_Enabled=False", "UpdateMode=standard", "PreDelete=!del!",
+                        "ZipFilePath=client.zip", "UnzipDir=unzipped", "PostActions=CLIrebootAtEnd:N", "SetupLineCmd=null",
+                        "SetupLineParms=null", "SetupLineMode=%wait", "SetupDeleteAfter=null", "Archivio_Fine", "ListaArchivi_Fine", "Fine_Prodotto")
+        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
+        Assert.True(GistCore.Storage.Get_ProductPacks(True, gd.Paths.Gistaller_P.GistAppliProLstPath, gd))
+        Assert.Equal(1, gd.Product.ProductPacks.Count)
+        Dim t_pack As Structures.s__ProductPacking = CType(gd.Product.ProductPacks.GetByIndex(0), Structures.s__ProductPacking)
+        Assert.Equal("Client test pack", t_pack.PackDesc)
+        Assert.Equal("2024.1.0.0", t_pack.V_product)
+        Assert.Equal(1, t_pack.ListaArchivi.Count)
+    End Sub
+
+    <Fact>
+    Public Sub InstallTags_AreReplacedAlsoAtTheStartOfALine_CommentsKept()
+        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
+        Dim t_file As String = CoreSetup.Write("work/acualias.ini", "%gsd%giserver", "alias_root=%gsd%giserver", "#keep %gsd%")
+        Assert.True(GistCore.Storage.Replace_InstallTags(gd, t_file, "%gsd%"))
+        Dim t_lines As String() = File.ReadAllLines(t_file)
+        Assert.Equal(CoreSetup.BT & Path.DirectorySeparatorChar & "giserver", t_lines(0))
+        Assert.Equal("alias_root=" & CoreSetup.BT & Path.DirectorySeparatorChar & "giserver", t_lines(1))
+        Assert.Equal("#keep %gsd%", t_lines(2))
+    End Sub
+
+    <Fact>
+    Public Sub InstalledSigle_AreListedAndEmptyFoldersDropped()
+        CoreSetup.Write("bt/GiDesk/SIG1/ini/sigla.ini", "[GIDESK]", "TipoClient=acucvm", "Connessione=LA")
+        Directory.CreateDirectory(Path.Combine(CoreSetup.BT, "GiDesk/OLD"))
+        Directory.CreateDirectory(Path.Combine(CoreSetup.BT, "giserver/ini/loc"))
+        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
+        Assert.True(GistCore.InstalledInfos.GetInstallationInfo(gd))
+        Assert.True(gd.ActiveGIS.Installazioni.ContainsKey("SIG1"))
+        Assert.False(Directory.Exists(Path.Combine(CoreSetup.BT, "GiDesk/OLD")))
+        Assert.Contains("SIG1", File.ReadAllText(Path.Combine(CoreSetup.BT, "giserver/ini/loc/listasigle.ini")))
+    End Sub
+
+    <Fact>
+    Public Sub ZipAndUnzip_KeepTheTreeAndTheLogTellsTheSteps()
+        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
+        CoreSetup.Write("zipsrc/a.txt", "a")
+        CoreSetup.Write("zipsrc/sub/b.txt", "b")
+        Directory.CreateDirectory(Path.Combine(CoreSetup.Root, "zipsrc/empty"))
+        Dim t_zip As String = Path.Combine(CoreSetup.Root, "out.zip")
+        GistCore.Zipper.ZipDir(Path.Combine(CoreSetup.Root, "zipsrc"), t_zip)
+        Dim t_out As String = Path.Combine(CoreSetup.Root, "unzipped")
+        Assert.True(New GistCore.UnZipper().UnZipDirectory(gd, t_out, t_zip, Nothing))
+        Assert.Equal("b", File.ReadAllText(Path.Combine(t_out, "sub/b.txt")).Trim)
+        Assert.True(Directory.Exists(Path.Combine(t_out, "empty")))
+        GistCore.Logging.Writelog("zip done")
+        GistCore.Logging.StopLog()
+        Dim t_log As String = File.ReadAllText(Path.Combine(CoreSetup.GisTemp, "Gistaller.logs/logclient/test.log"))
+        Assert.Matches("\d\d\.\d\d\.\d\d\.\d\d\d - \[ \d\]\.*zip done", t_log)
+        Assert.Contains("Chiusura Logfile Gistaller", t_log)
+    End Sub
+
+    <Fact>
+    Public Sub PCList_HoldsThisMachine()
+        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
+        Dim t_hosts As SortedList = GistCore.CoreSupportFx.GetPCList(gd)
+        Assert.Contains(t_hosts.Keys.Cast(Of String), Function(k) k.StartsWith(Environment.MachineName & "@"))
+    End Sub
+End Class
