@@ -245,13 +245,13 @@ Public Module CoreSupportFx
             Dim t_itVerPatch As Long = 0
 
             t_itVerInstallata = t_VGistVINstallata.Major * 1000000000000
-            t_itVerInstallata += t_VGistVINstallata.Minor * 100000000
-            t_itVerInstallata += t_VGistVINstallata.BuildNumber * 10000
+            t_itVerInstallata += CLng(t_VGistVINstallata.Minor) * 100000000
+            t_itVerInstallata += CLng(t_VGistVINstallata.BuildNumber) * 10000
             t_itVerInstallata += t_VGistVINstallata.Revision * 1
 
             t_itVerPatch = t_VGistVPatch.Major * 1000000000000
-            t_itVerPatch += t_VGistVPatch.Minor * 100000000
-            t_itVerPatch += t_VGistVPatch.BuildNumber * 10000
+            t_itVerPatch += CLng(t_VGistVPatch.Minor) * 100000000
+            t_itVerPatch += CLng(t_VGistVPatch.BuildNumber) * 10000
             t_itVerPatch += t_VGistVPatch.Revision * 1
 
             WriteLog("Compare installata <op> patch: " + t_itVerInstallata.ToString + "," + t_itVerPatch.ToString)

@@ -28,3 +28,12 @@ Public Class StorageTests
         Assert.Contains(Konstants.k__gsyswarn08, t_sys)
     End Sub
 End Class
+
+Public Class VersionCompareTests
+    <Fact>
+    Public Sub InstalledVersion_ComparesMinorPartsFrom22Up()
+        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
+        Assert.True(GistCore.CoreSupportFx.IsInstalledVersionXopPatchVersionY(gd, "2.22.0.0", "2.9.0.0", ">"))
+        Assert.False(GistCore.CoreSupportFx.IsInstalledVersionXopPatchVersionY(gd, "2.22.0.0", "2.30.0.0", ">="))
+    End Sub
+End Class
