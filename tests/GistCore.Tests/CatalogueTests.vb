@@ -71,3 +71,18 @@ Public Class CatalogueTests
         Assert.Contains(t_hosts.Keys.Cast(Of String), Function(k) k.StartsWith(Environment.MachineName & "@"))
     End Sub
 End Class
+
+Public Class ProductListTests
+    <Fact>
+    Public Sub ProductList_IsReadByNameAndDescription()
+        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
+        CoreSetup.Write("gistemp/Gistaller/autosetup/Gistudio/ElencoProdotti.ini", "Ini_Lista", "Ini_Prodotto", "Nome=PAGHE",
+                        "Desc=Paghe e stipendi", "NomeProdotto=GISPAGHE", "Fine_Prodotto", "Ini_Prodotto", "Nome=SENZA", "Desc=Senza nome interno",
+                        "Fine_Prodotto", "Fine_Lista")
+        Assert.True(GistCore.Storage.Get_EleProdIni(gd, False))
+        Dim t_info As GisTypeLib.Structures.s__InfoProdotto = CType(gd.Product.ElencoProdotti("Paghe e stipendi"), GisTypeLib.Structures.s__InfoProdotto)
+        Assert.Equal("GISPAGHE", t_info.NomeInterno)
+        Assert.True(gd.Product.ElencoProdotti.ContainsKey("PAGHE"))
+        Assert.False(gd.Product.ElencoProdotti.ContainsKey("SENZA"))
+    End Sub
+End Class
