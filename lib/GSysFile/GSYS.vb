@@ -82,20 +82,20 @@ Public Class GSYS
     Public Function GistallerSysRead(Optional ByVal p_log As StreamWriter = Nothing) As Boolean
         m_log = p_log
         Try
-            Return Read()
+            Log("read " & GetGistallerSysPath)
+            m_lines = New List(Of String)(File.ReadAllLines(GetGistallerSysPath))
+            Return Parse()
+        Catch ex As Exception
+            m_data = Nothing
+            Return Fail(ex.Message)
         Finally
             m_log = Nothing
         End Try
     End Function
 
-    Private Function Read() As Boolean
+    ''' <summary>Fills the system data from the lines in memory.</summary>
+    Private Function Parse() As Boolean
         m_data = New Structures.s__gistallersys
-        Try
-            Log("read " & GetGistallerSysPath)
-            m_lines = New List(Of String)(File.ReadAllLines(GetGistallerSysPath))
-        Catch ex As Exception
-            Return Fail(ex.Message)
-        End Try
         With m_data
             .GISTALLERSYSLines = m_lines.ToArray
             .LineCount = m_lines.Count
@@ -176,9 +176,12 @@ Public Class GSYS
             Next
             File.WriteAllLines(GetGistallerSysPath, t_out)
             Log("write " & GetGistallerSysPath)
+            m_lines = t_out
+            Return Parse()
         Catch ex As Exception
             Return Fail(ex.Message)
+        Finally
+            m_log = Nothing
         End Try
-        Return GistallerSysRead(p_log)
     End Function
 End Class
