@@ -149,7 +149,7 @@ Public Module Aliaser
 					lv_string = lv_string.Replace("${GISTbase}", p_GlobalData.Paths.Gistaller_P.GistBaseDir)
 					' The product description becomes a single folder name: "Foo (A/B)" gives
 					' "Foo__A_B_".
-					lv_string = lv_string.Replace("${GISTtmp}", System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.GistallerTmpDir, p_GlobalData.Product.InfoProdottoAttivo.Desc.Replace(" ", "_").Replace("/", "_").Replace("(", "_").Replace(")", "_")))
+					If lv_string.Contains("${GISTtmp}") Then lv_string = lv_string.Replace("${GISTtmp}", System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.GistallerTmpDir, p_GlobalData.Product.InfoProdottoAttivo.Desc.Replace(" ", "_").Replace("/", "_").Replace("(", "_").Replace(")", "_")))
 
 					lv_string = lv_string.Replace("${GIStmp}", lv_GIStmp)
 

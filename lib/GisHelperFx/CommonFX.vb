@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.Security.AccessControl
+Imports System.Security.Principal
 Imports GisTypeLib.Structures
 
 ''' <summary>Helpers shared by GistCore, GistClient and gisupdate.</summary>
@@ -42,4 +44,26 @@ Public Module CommonFX
             Return False
         End Try
     End Function
+
+    ''' <summary>Gives the Administrators group Full Control of p_dirpath (with p_recursive, inherited below it).</summary>
+    Public Sub CFX_SetAdminGroupRights(ByVal p_dirpath As String, ByVal p_recursive As Boolean)
+        SetGroupFullControl(p_dirpath, WellKnownSidType.BuiltinAdministratorsSid, p_recursive)
+    End Sub
+
+    ''' <summary>Gives the Users group Full Control of p_dirpath (with p_recursive, inherited below it).</summary>
+    Public Sub CFX_SetUserGroupRights(ByVal p_dirpath As String, ByVal p_recursive As Boolean)
+        SetGroupFullControl(p_dirpath, WellKnownSidType.BuiltinUsersSid, p_recursive)
+    End Sub
+
+    Private Sub SetGroupFullControl(ByVal p_dirpath As String, ByVal p_group As WellKnownSidType, ByVal p_recursive As Boolean)
+        Dim t_inherit As InheritanceFlags = If(p_recursive, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, InheritanceFlags.None)
+        Try
+            Dim t_acl As DirectorySecurity = Directory.GetAccessControl(p_dirpath)
+            t_acl.AddAccessRule(New FileSystemAccessRule(New SecurityIdentifier(p_group, Nothing), FileSystemRights.FullControl,
+                                                         t_inherit, PropagationFlags.None, AccessControlType.Allow))
+            Directory.SetAccessControl(p_dirpath, t_acl)
+        Catch ex As PlatformNotSupportedException
+            ' No Windows access lists here (Mono on Unix): the folder keeps its own permissions.
+        End Try
+    End Sub
 End Module

@@ -1,0 +1,85 @@
+''' <summary>The client install as App.exe runs it, and the TMY collection inside RunInstall.</summary>
+Public Class ClientInstallTests
+
+    Const k__LayersKey As String = "home/.mono/registry/CurrentUser/software/microsoft/windows nt/currentversion/appcompatflags/layers/values.xml"
+
+    <Fact>
+    Public Sub AppInstallsThePackForTheUnattendedSigla()
+        Using t As New ClientTree
+            t.Write(k__LayersKey, "<values>", "<value name=""" & t.BT & "/Gistart\Gistart.exe"" type=""string"">RUNASADMIN</value>", "</values>")
+
+            Assert.Equal(0, t.RunApp())
+
+            Assert.True(t.Exists("run/unzipped/sub/b.txt"))
+            Assert.False(t.Exists("run/unzipped/old.txt"))
+            Assert.False(t.Exists("run/other"))
+            Assert.Equal("hello" & vbLf & t.GisTemp & vbLf, t.Read("gistemp/ran.txt"))
+            Dim t_sigla As String = t.Read("bt/GiDesk/DEMO/ini/sigla.ini")
+            Assert.Contains("Version=9032", t_sigla)
+            Assert.Contains("NomeServer=srv01", t_sigla)
+            Assert.Contains("Id=S_DEMO", t.Read("bt/GiDesk/Gis/ini/gismenu_app.ini"))
+            Assert.Contains("V_GISERVER=2024.1.0.0", t.Read("bt/GiDesk/Gis/ver/v_server.ini"))
+            Assert.True(t.Exists("bt/GiDesk/Gis/ver/dvd.ini"))
+            Assert.Contains("@PROP::GIDESKCOBOL=9032", t.Read("win/GISTALLER_V7.SYS"))
+            Assert.Contains("GISJREC864", t.Read("reg/LocalMachine/system/currentcontrolset/control/session manager/environment/values.xml"))
+            Assert.Equal(36, t.Read("bt/giserver/ini/gis.guid").Length)
+            Assert.True(t.Exists("bt/giserver/ini/systeminfo.ini"))
+            Assert.NotEmpty(Directory.GetFiles(Path.Combine(t.Root, "home"), "*.lnk", SearchOption.AllDirectories))
+            Assert.DoesNotContain("Gistart.exe", t.Read(k__LayersKey))
+            Assert.False(t.Exists("gistemp/Gistaller.logs"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AFailingSetupProgramEndsTheRunWithAnError()
+        Using t As New ClientTree
+            t.Setup("exit 3")
+
+            Assert.Equal(501 Mod 256, t.RunApp())
+
+            Assert.Contains("(badexitcode)", t.Read("gistemp/Gistaller.logs/logclient/Gistaller.log"))
+            Assert.False(t.Exists("bt/GiDesk/Gis/ver/v_server.ini"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RunInstallWithTmyPostsTheScrambledPackToTheCollectionServer()
+        Using t As New ClientTree
+            t.Write("gistemp/GisUpdates/gisroot.ini", "[GIS]", "GisRoot=" & Path.Combine(t.Root, "gisroot"))
+            t.Write("gistemp/GisUpdates/infogiserver.ini", "[giserver]", "giserverDir=C:\GIS\giserver")
+            t.Write("gisroot/GiStorico/.GPIACU/tly.w", "tally")
+            Environment.SetEnvironmentVariable("TEMP", t.GisTemp)
+            Environment.SetEnvironmentVariable("SystemRoot", Path.Combine(t.Root, "win"))
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(t.Root, "reg"))
+            Environment.CurrentDirectory = Path.Combine(t.Root, "run")
+            Dim gd As New GistCore.GlobalData
+            gd.AssignDefaultGlobalValues()
+            Assert.True(GistCore.Storage.Get_GISTALLERSYS(gd))
+            GistCore.Logging.StartLog("default")
+            gd.ReAssignGlobalVars()
+            Assert.True(GistCore.Storage.Get_GistSettings(gd))
+            Assert.True(GistCore.Storage.Get_ProductPacks(True, gd.Paths.Gistaller_P.GistAppliProLstPath, gd))
+            gd.ActiveGIS.InfoSiglaToInstall.Nome = "DEMO"
+            gd.Product.PackProdottoAttivo = CType(gd.Product.ProductPacks.GetByIndex(0), GisTypeLib.Structures.s__ProductPacking)
+            gd.Product.GistallerProduct = GisTypeLib.Enums.e__GistallerProduct.GiServer
+            gd.bTMYenabled = True
+            Dim t_received As String = Path.Combine(t.Root, "received")
+            Using t_receiver As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TmyReceiver.exe") &
+                                                                                  """ http://127.0.0.1:8089/tmy/ """ & t_received & """") With {
+                                                              .UseShellExecute = False, .RedirectStandardOutput = True})
+                Assert.Equal("listening", t_receiver.StandardOutput.ReadLine())
+                Try
+                    Assert.True(GistClient.ClientInstaller.RunInstall(gd))
+                Finally
+                    t_receiver.Kill()
+                End Try
+            End Using
+
+            Dim t_posted As String = Assert.Single(Directory.GetFiles(Path.Combine(t_received, "TMY")))
+            Assert.Matches("^[0-9A-Fa-f]{32}$", Path.GetFileName(t_posted))
+            Assert.Equal(New Byte() {22, 1}, File.ReadAllBytes(t_posted).Take(2).ToArray())
+            Assert.False(t.Exists("bt/GiDesk/DEMO/.tmy"))
+            Assert.False(t.Exists("bt/GiDesk/DEMO/.tly"))
+        End Using
+    End Sub
+End Class

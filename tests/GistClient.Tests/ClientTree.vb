@@ -1,0 +1,107 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' A client machine for one install: $R/win the system file, $R/gistemp GISTEMP and TEMP with the
+''' installer's autosetup tree and the CLIPACK pack, $R/bt the BTech root, $R/run the current folder
+''' holding client.zip and setup.sh; $R/home and $R/reg the Mono registry.
+''' </summary>
+Public Class ClientTree
+    Implements IDisposable
+
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "gistclient_" & Guid.NewGuid.ToString("N"))
+    Public ReadOnly Property GisTemp As String = Path.Combine(Root, "gistemp")
+    Public ReadOnly Property BT As String = Path.Combine(Root, "bt")
+
+    Public Sub New()
+        Directory.CreateDirectory(Path.Combine(Root, "gistemp/Gistaller.logs/logclient"))
+        Directory.CreateDirectory(Path.Combine(Root, "bt/giserver/ini"))
+        Write("win/GISTALLER_V7.SYS", "[SECTION_OS]", "@PROP::OSPA=64", "[SECTION_DIRECTORY]", "@PROP::TEMP=" & GisTemp,
+              "@PROP::SYSTEMDRIVE=", "@PROP::SYSTEMDIR=" & BT, "@PROP::APPLIDRIVE=", "@PROP::APPLIDIR=" & Path.Combine(Root, "gisroot"),
+              "[SECTION_COBOL]", "@PROP::GIDESKCOBOL=7032", "@PROP::GIDESKCOBOL_LASTRUN=9032", "@PROP::SERVERCOBOL=7032",
+              "@PROP::SERVERCOBOL_LASTRUN=9032", "[SECTION_OPTIONS]", "@PROP::DEBUGLEVEL=0", "[SECTION_INSPRODUCT]")
+        Write("gistemp/Gistaller.boot/GistSettings.ini", "[COBOL]", "SetLine=@PROP::SERVERCOBOL=9032", "[Unattended]", "IsOn=true",
+              "Sigla=DEMO", "NomeServer=srv01", "[GisLive]", "IsOn=true")
+        Write("gistemp/Gistaller/autosetup/dvd.ini", "[DVD]")
+        For Each t_menu As String In {"gismenu_base.ini", "gismenu_app_server.ini"}
+            Write("gistemp/Gistaller/autosetup/Gistaller/WinOS/ini/" & t_menu, "Ini_Menu", "Ini_Nodo", "Id=APPNET", "Fine_Nodo", "Fine_Menu")
+        Next
+        Write("gistemp/Gistaller/autosetup/Gistudio/AP/Prodotti.lst", "Prodotto=CLIPACK")
+        Write("gistemp/Gistaller/autosetup/Gistudio/AP/CLIPACK/ini/CLIPACK.ini", "Ini_Prodotto", "Name=CLIPACK", "PackDesc=Client test pack",
+              "TipoGist=ba", "VersioneProdotto=2024.1.0.0", "ACURTiniPath=${GISTUDIO}/LS_FILE/ini/ACURT.ini", "COBOLLOADnome=GISLOAD",
+              "ListaArchivi_Ini",
+              "Archivio_Ini", "Desc=Client files", "InstallGroup=GRP_giscommon", "InstallManager=null", "InstallCondition=null",
+              "ListViewShow_Enabled=False", "UpdateMode=standard", "PreDelete=!del!", "ZipFilePath=client.zip", "UnzipDir=unzipped",
+              "PostActions=CLIrebootAtEnd:N", "SetupLineCmd=setup.sh", "SetupLineParms=hello", "SetupLineMode=%wait", "SetupDeleteAfter=null",
+              "Archivio_Fine",
+              "Archivio_Ini", "Desc=Other files", "InstallGroup=GRP_other", "InstallManager=null", "InstallCondition=False.x",
+              "ListViewShow_Enabled=False", "UpdateMode=standard", "PreDelete=!nodel!", "ZipFilePath=other.zip", "UnzipDir=other",
+              "PostActions=null", "SetupLineCmd=null", "SetupLineParms=null", "SetupLineMode=null", "SetupDeleteAfter=null",
+              "Archivio_Fine",
+              "ListaArchivi_Fine", "Fine_Prodotto")
+        Write("run/unzipped/old.txt", "old")
+        Using t_zip As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(Path.Combine(Root, "run/client.zip"), IO.Compression.ZipArchiveMode.Create)
+            For Each t_entry As String In {"a.txt", "sub/b.txt"}
+                Using t_out As New StreamWriter(t_zip.CreateEntry(t_entry).Open())
+                    t_out.Write(t_entry)
+                End Using
+            Next
+        End Using
+        Setup("echo ""$@"" > ran.txt", "pwd >> ran.txt")
+    End Sub
+
+    ''' <summary>Writes a text file below Root, creating its folder.</summary>
+    Public Function Write(ByVal p_relpath As String, ByVal ParamArray p_lines() As String) As String
+        Dim t_path As String = Path.Combine(Root, p_relpath)
+        Directory.CreateDirectory(Path.GetDirectoryName(t_path))
+        File.WriteAllLines(t_path, p_lines)
+        Return t_path
+    End Function
+
+    ''' <summary>The pack's setup program: an executable shell script with these lines.</summary>
+    Public Sub Setup(ByVal ParamArray p_lines() As String)
+        Dim t_path As String = Path.Combine(Root, "run/setup.sh")
+        File.WriteAllText(t_path, "#!/bin/sh" & vbLf & String.Join(vbLf, p_lines) & vbLf)
+        Process.Start("chmod", "+x """ & t_path & """").WaitForExit()
+    End Sub
+
+    Public Function Read(ByVal p_relpath As String) As String
+        Return File.ReadAllText(Path.Combine(Root, p_relpath))
+    End Function
+
+    Public Function Exists(ByVal p_relpath As String) As Boolean
+        Return File.Exists(Path.Combine(Root, p_relpath)) OrElse Directory.Exists(Path.Combine(Root, p_relpath))
+    End Function
+
+    ''' <summary>
+    ''' Runs App.exe in $R/run as the boot script would, pressing Return on every box it shows;
+    ''' returns the exit code.
+    ''' </summary>
+    Public Function RunApp() As Integer
+        Dim t_psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App.exe") & """") With {
+            .UseShellExecute = False, .WorkingDirectory = Path.Combine(Root, "run")}
+        For Each t_var As String() In {New String() {"TEMP", GisTemp}, New String() {"SystemRoot", Path.Combine(Root, "win")},
+                                       New String() {"HOME", Path.Combine(Root, "home")}, New String() {"MONO_REGISTRY_PATH", Path.Combine(Root, "reg")},
+                                       New String() {"MONO_IOMAP", "all"}}
+            t_psi.EnvironmentVariables(t_var(0)) = t_var(1)
+        Next
+        Using t_proc As Process = Process.Start(t_psi)
+            Dim t_deadline As Date = Date.Now.AddMinutes(3)
+            Do Until t_proc.WaitForExit(500) OrElse Date.Now > t_deadline
+                Try
+                    Process.Start(New ProcessStartInfo("xdotool", "key Return") With {.UseShellExecute = False}).WaitForExit()
+                Catch ex As ComponentModel.Win32Exception
+                End Try
+            Loop
+            If Not t_proc.HasExited Then t_proc.Kill()
+            t_proc.WaitForExit()
+            Return t_proc.ExitCode
+        End Using
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            If Environment.GetEnvironmentVariable("KEEP") Is Nothing Then Directory.Delete(Root, True)
+        Catch ex As Exception
+        End Try
+    End Sub
+End Class
