@@ -16,6 +16,7 @@ Public Module CoreSetup
         Next
         Environment.SetEnvironmentVariable("TEMP", GisTemp)
         Environment.SetEnvironmentVariable("SystemRoot", Path.Combine(Root, "win"))
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "reg"))
         WriteSystemFile()
     End Sub
 
@@ -43,5 +44,23 @@ Public Module CoreSetup
         gd.ReAssignGlobalVars()
         Assert.True(GistCore.Storage.Get_GistSettings(gd))
         Return gd
+    End Function
+
+    ''' <summary>Runs p_call while pressing Return on every box it shows.</summary>
+    Public Function AnsweringBoxes(Of T)(ByVal p_call As Func(Of T)) As T
+        Dim t_done As Boolean = False
+        Dim t_presser As New Threading.Thread(Sub()
+                                                  Do Until t_done
+                                                      Threading.Thread.Sleep(500)
+                                                      Process.Start(New ProcessStartInfo("xdotool", "key Return") With {.UseShellExecute = False}).WaitForExit()
+                                                  Loop
+                                              End Sub)
+        t_presser.Start()
+        Try
+            Return p_call()
+        Finally
+            t_done = True
+            t_presser.Join()
+        End Try
     End Function
 End Module
