@@ -48,16 +48,7 @@ Public Class ClientInstallTests
             t.Write("gistemp/GisUpdates/gisroot.ini", "[GIS]", "GisRoot=" & Path.Combine(t.Root, "gisroot"))
             t.Write("gistemp/GisUpdates/infogiserver.ini", "[giserver]", "giserverDir=C:\GIS\giserver")
             t.Write("gisroot/GiStorico/.GPIACU/tly.w", "tally")
-            Environment.SetEnvironmentVariable("TEMP", t.GisTemp)
-            Environment.SetEnvironmentVariable("SystemRoot", Path.Combine(t.Root, "win"))
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(t.Root, "reg"))
-            Environment.CurrentDirectory = Path.Combine(t.Root, "run")
-            Dim gd As New GistCore.GlobalData
-            gd.AssignDefaultGlobalValues()
-            Assert.True(GistCore.Storage.Get_GISTALLERSYS(gd))
-            GistCore.Logging.StartLog("default")
-            gd.ReAssignGlobalVars()
-            Assert.True(GistCore.Storage.Get_GistSettings(gd))
+            Dim gd As GistCore.GlobalData = t.NewGlobalData()
             Assert.True(GistCore.Storage.Get_ProductPacks(True, gd.Paths.Gistaller_P.GistAppliProLstPath, gd))
             gd.ActiveGIS.InfoSiglaToInstall.Nome = "DEMO"
             gd.Product.PackProdottoAttivo = CType(gd.Product.ProductPacks.GetByIndex(0), GisTypeLib.Structures.s__ProductPacking)

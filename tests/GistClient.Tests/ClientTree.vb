@@ -8,6 +8,11 @@
 Public Class ClientTree
     Implements IDisposable
 
+    ''' <summary>
+    ''' TEMP and the machine registry of in-process runs: GistCore and Mono keep the folders they
+    ''' first meet, so every tree of this process shares them.
+    ''' </summary>
+    Shared ReadOnly ProcessTemp As String = Path.Combine(Path.GetTempPath(), "gistclient_" & Guid.NewGuid.ToString("N"))
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "gistclient_" & Guid.NewGuid.ToString("N"))
     Public ReadOnly Property GisTemp As String = Path.Combine(Root, "gistemp")
     Public ReadOnly Property BT As String = Path.Combine(Root, "bt")
@@ -96,6 +101,22 @@ Public Class ClientTree
             t_proc.WaitForExit()
             Return t_proc.ExitCode
         End Using
+    End Function
+
+    ''' <summary>GistCore set up in this process as App does it, on this machine's files.</summary>
+    Public Function NewGlobalData() As GistCore.GlobalData
+        Directory.CreateDirectory(Path.Combine(ProcessTemp, "Gistaller.logs/logclient"))
+        Environment.SetEnvironmentVariable("TEMP", ProcessTemp)
+        Environment.SetEnvironmentVariable("SystemRoot", Path.Combine(Root, "win"))
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(ProcessTemp, "reg"))
+        Environment.CurrentDirectory = Path.Combine(Root, "run")
+        Dim gd As New GistCore.GlobalData
+        gd.AssignDefaultGlobalValues()
+        Assert.True(GistCore.Storage.Get_GISTALLERSYS(gd))
+        GistCore.Logging.StartLog(Path.Combine(GisTemp, "Gistaller.logs/logclient/Gistaller.log"))
+        gd.ReAssignGlobalVars()
+        Assert.True(GistCore.Storage.Get_GistSettings(gd))
+        Return gd
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
