@@ -1,6 +1,6 @@
 ' Stand-in for the COBOL runtime and thin client (wrun32.exe, acuthin.exe) with the server's Gistaller
 ' COBOL programs, which these machines lack. ACURT.Gistaller.ini names it as THINCMD, THINLOCALCMD or
-' CVMCMD*; it is started with "... <fx> <delim> <parms> ..." in GISTEMP, does the plain
+' CVMCMD*; it is started with "... <fx> <delim> '<parms> <drive> <BT dir> <GISTEMP>'", does the plain
 ' file work the command names on this machine, writes the answer Gistaller reads under
 ' <GISTEMP>/Gistaller.tmp/rtnparms and exits 0. It runs no COBOL: there are no sessions to count
 ' and no COBOL code to patch.
@@ -10,14 +10,12 @@ Module AcuRuntime
     Function Main(ByVal args As String()) As Integer
         Dim t_at As Integer = Array.FindIndex(args, Function(a) a.StartsWith("f6X(") OrElse a.StartsWith("f10X("))
         Dim t_fx As String = args(t_at).Substring(args(t_at).IndexOf("(") + 1).TrimEnd(")"c)
-        Dim t_parms() As String = args(t_at + 2).Split(args(t_at + 1).ToCharArray)
-        ' The BT folder argument ends with a backslash, which Mono reads as an escape and so joins it
-        ' with GISTEMP: GISTEMP is taken from the working folder (THINWDIR=%gistemp%) and the
-        ' server's BT folder from its own system file.
-        Dim t_gistemp As String = Environment.CurrentDirectory
-        Dim t_sys() As String = File.ReadAllLines(Path.Combine(Environment.GetEnvironmentVariable("SystemRoot"), "GISTALLER_V7.SYS"))
-        Dim t_bt As String = Array.Find(t_sys, Function(l) l.StartsWith("@PROP::SYSTEMDRIVE=")).Substring(19) &
-                             Array.Find(t_sys, Function(l) l.StartsWith("@PROP::SYSTEMDIR=")).Substring(17)
+        ' Mono reads a backslash in the arguments as an escape, so the template quotes '<parms>': the
+        ' caller's parameters, the drive, the BT folder and GISTEMP then arrive whole in one argument.
+        Dim t_rest() As String = String.Join(" ", args, t_at + 2, args.Length - t_at - 2).Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+        Dim t_parms() As String = t_rest(0).Replace("\", "/").Split(args(t_at + 1).ToCharArray)
+        Dim t_gistemp As String = t_rest(t_rest.Length - 1).Replace("\", "/")
+        Dim t_bt As String = t_rest(t_rest.Length - 2).Replace("\", "/")
         Dim t_rtndir As String = Path.Combine(t_gistemp, "Gistaller.tmp", "rtnparms")
         Dim t_answer As String = "0"
         Try
@@ -28,11 +26,11 @@ Module AcuRuntime
                 Case "EseguiShell"
                     Dim t_cmd() As String = t_parms(0).Split("|"c)
                     If t_cmd(0) <> "w_CLEARDIR" Then Throw New NotSupportedException(t_cmd(0))
-                    Dim t_dir As String = String.Join(" ", t_parms).Substring(t_cmd(0).Length + 1).Trim.Replace("\", "/")
+                    Dim t_dir As String = String.Join(" ", t_parms).Substring(t_cmd(0).Length + 1)
                     If Directory.Exists(t_dir) Then Directory.Delete(t_dir, True)
                     Directory.CreateDirectory(t_dir)
                 Case "CopiaCS", "Wupdater"
-                    File.Copy(t_parms(1).Replace("\", "/"), t_parms(2).Replace("\", "/"), True)
+                    File.Copy(t_parms(1), t_parms(2), True)
                 Case "TrasfInfos"
                     ' The server's sigle are the folders of giserver/dbp/sigle; its ini files go along.
                     Dim t_info As String = Path.Combine(t_gistemp, "Gistaller.tmp", "infoserver")

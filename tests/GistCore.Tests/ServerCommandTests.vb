@@ -6,10 +6,10 @@ Imports GisTypeLib
 ''' </summary>
 Public Class ServerCommandTests
 
-    Private Shared Function ServerGlobalData() As GistCore.GlobalData
+    Public Shared Function ServerGlobalData() As GistCore.GlobalData
         Dim t_bin As String = AppDomain.CurrentDomain.BaseDirectory
         CoreSetup.Write("gistemp/Gistaller/autosetup/Gistaller/WinOS/ini/ACURT.Gistaller.ini", "[GISTALLER]",
-                        "THINCMD=" & Path.Combine(t_bin, "AcuRuntime.exe"), "THINPARMS_8032=<server> <porta> <caller><fx> <delim> <parms>", "THINWDIR=%gistemp%")
+                        "THINCMD=" & Path.Combine(t_bin, "AcuRuntime.exe"), "THINPARMS_8032=<server> <porta> <caller><fx> <delim> '<parms>'", "THINWDIR=%gistemp%")
         For Each t_dir As String In {"gistemp/Gistaller.tmp/rtnparms", "gistemp/Gistaller.locks", "gistemp/Gistaller.logs/logserver", "bt/giserver/bin"}
             Directory.CreateDirectory(Path.Combine(CoreSetup.Root, t_dir))
         Next
