@@ -6,6 +6,8 @@ Public Class ClientInstallTests
     <Fact>
     Public Sub AppInstallsThePackForTheUnattendedSigla()
         Using t As New ClientTree
+            t.Write("gistemp/Gistaller.locks/Gistaller.lock", "lock")
+            t.Write("gistemp/GSysFile.log", "log")
             t.Write(k__LayersKey, "<values>", "<value name=""" & t.BT & "/Gistart\Gistart.exe"" type=""string"">RUNASADMIN</value>", "</values>")
 
             Assert.Equal(0, t.RunApp())
@@ -27,6 +29,9 @@ Public Class ClientInstallTests
             Assert.NotEmpty(Directory.GetFiles(Path.Combine(t.Root, "home"), "*.lnk", SearchOption.AllDirectories))
             Assert.DoesNotContain("Gistart.exe", t.Read(k__LayersKey))
             Assert.False(t.Exists("gistemp/Gistaller.logs"))
+            Assert.False(t.Exists("gistemp/Gistaller.boot"))
+            Assert.False(t.Exists("gistemp/Gistaller.locks/Gistaller.lock"))
+            Assert.False(t.Exists("gistemp/GSysFile.log"))
         End Using
     End Sub
 

@@ -82,7 +82,12 @@ Public Class ClientTree
     ''' returns the exit code.
     ''' </summary>
     Public Function RunApp() As Integer
-        Dim t_psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App.exe") & """") With {
+        Return Run("App.exe")
+    End Function
+
+    ''' <summary>Runs a program of the test folder as RunApp does.</summary>
+    Public Function Run(ByVal p_exe As String, ByVal ParamArray p_args() As String) As Integer
+        Dim t_psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, p_exe) & """ " & String.Join(" ", p_args)) With {
             .UseShellExecute = False, .WorkingDirectory = Path.Combine(Root, "run")}
         For Each t_var As String() In {New String() {"TEMP", GisTemp}, New String() {"SystemRoot", Path.Combine(Root, "win")},
                                        New String() {"HOME", Path.Combine(Root, "home")}, New String() {"MONO_REGISTRY_PATH", Path.Combine(Root, "reg")},

@@ -1,0 +1,41 @@
+''' <summary>Terminate.AbEnd ends the process, so each case runs in a child (AbEndRunner.exe) on its own tree.</summary>
+Public Class EndOfRunTests
+
+    <Fact>
+    Public Sub CriticalError_LogsAndLeavesEverythingInPlace()
+        Using t As New ClientTree
+            t.Write("gistemp/Gistaller.locks/Gistaller.lock", "lock")
+            Assert.Equal(501 Mod 256, t.Run("AbEndRunner.exe", "2147483615", "boom"))
+            Dim t_log As String = t.Read("gistemp/Gistaller.logs/logclient/Gistaller.log")
+            Assert.Contains("[>>>CRITICAL ERROR<<<]", t_log)
+            Assert.Contains("p_UImsg: boom", t_log)
+            Assert.True(t.Exists("gistemp/Gistaller.locks/Gistaller.lock"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ManualUpdate_ShowsItsFormCleansUpAndStartsTheMenu()
+        Using t As New ClientTree
+            t.Write("gistemp/Gistaller.locks/Gistaller.lock", "lock")
+            t.Write("gistemp/Gistaller.tmp/x.tmp", "x")
+            ' GiDeskMenu.exe is not on this machine: starting it fails, which ends the run with 1.
+            Assert.Equal(1, t.Run("AbEndRunner.exe", "0", "manual"))
+            Assert.False(t.Exists("gistemp/Gistaller.locks/Gistaller.lock"))
+            Assert.False(t.Exists("gistemp/Gistaller.tmp"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Restart_RelaunchesThePreGisScript()
+        Using t As New ClientTree
+            Dim t_script As String = t.Write("gistemp/Gistaller.tmp/PreGis.cmd", "#!/bin/sh", "echo ""$@"" > """ & Path.Combine(t.Root, "restarted.txt") & """")
+            Process.Start("chmod", "+x """ & t_script & """").WaitForExit()
+            Assert.Equal(0, t.Run("AbEndRunner.exe", "2147483647", "again"))
+            For t_wait As Integer = 1 To 20
+                If t.Exists("restarted.txt") Then Exit For
+                Threading.Thread.Sleep(250)
+            Next
+            Assert.Equal("RESTART", t.Read("restarted.txt").Trim())
+        End Using
+    End Sub
+End Class
