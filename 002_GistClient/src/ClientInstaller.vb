@@ -1190,7 +1190,7 @@ Public Module ClientInstaller
 								Return False
 							End If
 						Case Else
-							GistCore.Terminate.AbEnd(p_globaldata, 1, Nothing, Nothing, Nothing, "p_GlobalData.Modes.GistallerType sconosciuto: " & p_globaldata.Modes.GistallerType.ToString)
+							GistCore.Terminate.AbEnd(p_globaldata, 1, Nothing, Nothing, Nothing, "p_GlobalData.ActiveGIS.GisLayout sconosciuto: " & p_globaldata.ActiveGIS.GisLayout.ToString)
 					End Select
 
 				Case GisTypeLib.Enums.e__GistallerType.BaseAggiornamento

@@ -185,9 +185,8 @@ Public Module Aliaser
 						Dim t_length As Integer = 0
 
 						Logging.Writelog("searching name in range " & t_ininame.ToString & " to " & (t_ininame + 32).ToString)
-						' Looks at most 33 characters after the colon. Each "}" found overwrites
-						' t_endname, so the name ends before the last "}" in that window. With no
-						' "}", t_endname stays 0 and the check below aborts.
+						' Looks at most 33 characters after the colon; the name ends before the first
+						' "}". With no "}", t_endname stays 0 and the check below aborts.
 						For i As Integer = t_ininame To t_ininame + 32
 							If i >= lv_string.Length Then
 								Logging.Writelog("s is over, length: " & lv_string.Length.ToString)
@@ -195,6 +194,7 @@ Public Module Aliaser
 							End If
 							If lv_string.Substring(i, 1) = "}" Then
 								t_endname = i - 1
+								Exit For
 							End If
 						Next
 

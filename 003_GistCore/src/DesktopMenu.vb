@@ -1126,7 +1126,7 @@ Public Module DesktopMenu
 
                     Select Case p_GlobalData.UpdatingCOBOL.Version
                         Case Is = 7032
-                            .SetValue = "<connection>" & t_temp & p_GlobalData.ActiveGIS.InfoSiglaToInstall.Nome
+                            .SetValue = "<connection>" & t_temp & t_signame
 
                         Case Is = 8032
                             .SetValue = "--accept --register <connection>" & t_temp & t_signame

@@ -19,6 +19,7 @@ Public Module InstalledInfos
             ' Keys come from folder names in one directory, so Add does not meet duplicates here.
             p_GlobalData.ActiveGIS.Installazioni = New Hashtable(128)
             p_GlobalData.ActiveGIS.InstallazioniRiordinate = New SortedList(128)
+            p_GlobalData.ActiveGIS.LocalNames = New SortedList(64)
 
             If Not GetInstallationInfo_SiglaIni(p_GlobalData) Then
                 Logging.Writelog(Boolean.FalseString)

@@ -1018,6 +1018,7 @@ Public Module RemoteDataTransport_COPY
                                     If Not RemoteExecute.ExecServerSideCommand(p_GlobalData, "f6X(CopiaCS)", ",", t_remoteinifile, Nothing) Then
                                         Logging.Writelog(Boolean.FalseString)
                                         Logging.PopLog()
+                                        myform.Close()
                                         Return False
                                     End If
                                 Case Else
@@ -1031,6 +1032,7 @@ Public Module RemoteDataTransport_COPY
                                             If Not RemoteExecute.ExecServerSideCommand(p_GlobalData, "f6X(CopiaCS)", ",", t_remoteinifile, Nothing) Then
                                                 Logging.Writelog(Boolean.FalseString)
                                                 Logging.PopLog()
+                                                myform.Close()
                                                 Return False
                                             End If
                                     End Select

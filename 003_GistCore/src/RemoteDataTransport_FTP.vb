@@ -576,18 +576,21 @@ Public Module RemoteDataTransport_FTP
             If Not CreaDirStorico(p_GlobalData, p_GlobalData.Product.PackProdottoAttivo) Then
                 Logging.Writelog(Boolean.FalseString)
                 Logging.PopLog()
+                FTPserver_Disconnect(p_GlobalData)
                 Return False
             End If
 
             If Not CopiaListeSuStorico(p_GlobalData, p_GlobalData.Product.PackProdottoAttivo) Then
                 Logging.Writelog(Boolean.FalseString)
                 Logging.PopLog()
+                FTPserver_Disconnect(p_GlobalData)
                 Return False
             End If
 
             If Not CopiaPreGiserver_Helper(p_GlobalData) Then
                 Logging.Writelog(Boolean.FalseString)
                 Logging.PopLog()
+                FTPserver_Disconnect(p_GlobalData)
                 Return False
             End If
 

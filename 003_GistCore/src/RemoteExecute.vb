@@ -271,8 +271,6 @@ Public Module RemoteExecute
                 PopLog()
                 Return False
             End If
-            '*** flag controlli aggiornamento
-            p_GlobalData.UIforms.IsInfoDbpRead = True
             ' Local and remote transfers leave differently named files. Local ones are grouped per
             ' sigla (*.MLini), remote ones are not (*.Mini). Both paths rename *.Sini to *.ini.
             If p_GlobalData.Modes.UseLocalInstaller Then
@@ -286,6 +284,8 @@ Public Module RemoteExecute
                 PopLog()
                 Return False
             End If
+            '*** flag controlli aggiornamento
+            p_GlobalData.UIforms.IsInfoDbpRead = True
             writelog(Boolean.TrueString)
             PopLog()
             Return True
@@ -336,7 +336,7 @@ Public Module RemoteExecute
                     ' file to AB01.ini. The rename happens at once, so each .MLini file is listed
                     ' only under the first sigla in the list whose name it starts with.
                     t_writer.WriteLine("Prodotto=" & t_itemName.Name.Replace(".MLini", String.Empty))
-                    File.Move(t_itemName.FullName, t_itemName.FullName.Replace("MLini", "ini"))
+                    File.Move(t_itemName.FullName, Path.ChangeExtension(t_itemName.FullName, "ini"))
                 Next t_itemName
                 ' The list is framed by Ini_ListaProdotti and Fine_ListaProdotti. When no file
                 ' matches, an empty frame is still written.
@@ -345,7 +345,7 @@ Public Module RemoteExecute
                 '       trasforma *.sini in *.ini
                 Dim t_singleSigleIni As FileInfo() = t_direzione.GetFiles("*.Sini")
                 For Each t_itemName As FileInfo In t_singleSigleIni
-                    File.Move(t_itemName.FullName, t_itemName.FullName.Replace("Sini", "ini"))
+                    File.Move(t_itemName.FullName, Path.ChangeExtension(t_itemName.FullName, "ini"))
                 Next t_itemName
             Loop
             t_stream.Close()
@@ -385,14 +385,14 @@ Public Module RemoteExecute
                 ' Example: ABC.Mini writes "Prodotto=ABC" and becomes ABC.ini.
                 t_writer.WriteLine("Prodotto=" & t_itemName.Name.Replace(".Mini", String.Empty))
                 '       trasforma gli Mini in ini
-                File.Move(t_itemName.FullName, t_itemName.FullName.Replace("Mini", "ini"))
+                File.Move(t_itemName.FullName, Path.ChangeExtension(t_itemName.FullName, "ini"))
             Next t_itemName
             t_writer.WriteLine("Fine_ListaProdotti")
             t_writer.Close()
             Dim t_singleSigleIni As FileInfo() = t_direzione.GetFiles("*.Sini")
             For Each t_itemName As FileInfo In t_singleSigleIni
                 '       trasforma i Sini in ini
-                File.Move(t_itemName.FullName, t_itemName.FullName.Replace("Sini", "ini"))
+                File.Move(t_itemName.FullName, Path.ChangeExtension(t_itemName.FullName, "ini"))
             Next t_itemName
             If Not Get_Gisini(p_GlobalData, p_GlobalData.Paths.GisiniTmpPath) Then
                 writelog(Boolean.FalseString)
@@ -986,8 +986,8 @@ Public Module RemoteExecute
                 End With
                 writelog(t_thincmd)
                 writelog(t_thinparms)
-                .Start()
                 If Not RegisterAcucorpCheckedServer(p_GlobalData) Then AbEnd(p_GlobalData, 1, Nothing, Nothing, Nothing, "Unable to register checked server: " & p_GlobalData.UIforms.NomeIpServer)
+                .Start()
                 Dim t_elapsedTime As Integer = 0
                 Do
                     Application.DoEvents()
@@ -1505,6 +1505,7 @@ Public Module RemoteExecute
             writelog("ClearRemoteDirectory (remove & make)")
             Dim t_shellcommand As String = String.Empty
             t_shellcommand = "w_CLEARDIR|" & p_dirpath
+            t_shellcommand = Aliaser.SynResolver_Shell(t_shellcommand, p_globaldata)
             ' Spaces become commas, so the command holds no spaces; the <parms> substitution later
             ' appends further values separated by spaces. Example: "D:\gis tmp" gives
             ' "w_CLEARDIR|D:\gis,tmp".
@@ -1512,7 +1513,6 @@ Public Module RemoteExecute
             ' Padded to 128 characters with spaces. PadRight never truncates, so a longer command
             ' stays as long as it is.
             t_shellcommand = t_shellcommand.PadRight(128, " "c)
-            t_shellcommand = Aliaser.SynResolver_Shell(t_shellcommand, p_globaldata)
             writelog("delete & remake remotedir ...")
             writelog(t_shellcommand)
             Select Case p_globaldata.Modes.UseLocalInstaller

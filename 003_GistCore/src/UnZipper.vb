@@ -97,6 +97,11 @@ Public Class UnZipper
             ' instead of the archived time.
             l_fz.ExtractZip(t_ZippedPath, t_UnzippingDir, ICSharpCode.SharpZipLib.Zip.FastZip.Overwrite.Always, Nothing, String.Empty, String.Empty, False)
             System.Windows.Forms.Application.DoEvents()
+            If m_CriticalError Then
+                Logging.Writelog([Boolean].FalseString)
+                Logging.PopLog()
+                Return False
+            End If
             ' traccio fine comando
             Logging.Writelog([Boolean].TrueString)
             Logging.PopLog()

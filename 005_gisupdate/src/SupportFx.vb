@@ -283,11 +283,11 @@ Module SupportFx
                         .EntryName = "Version"
                         .DefaultValue = "0.0.0.0"
                         _installedversion = .GetValue()
-                        .SectionName = "PREGISERVER"
+                        .SectionName = "PREGIDESK"
                         .EntryName = "MinimalVersion"
                         .DefaultValue = "0.0.0.0"
                         .GetValue()
-                        .SectionName = "PREGISERVER"
+                        .SectionName = "PREGIDESK"
                         .EntryName = "FileTimeVersion"
                         .DefaultValue = "0"
                         _installedversionft = .GetValue()

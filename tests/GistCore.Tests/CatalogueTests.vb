@@ -65,6 +65,17 @@ Public Class CatalogueTests
     End Sub
 
     <Fact>
+    Public Sub Unzip_ReportsAFileItCannotWrite()
+        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
+        CoreSetup.Write("zipbad/a.txt", "a")
+        Dim t_zip As String = Path.Combine(CoreSetup.Root, "bad.zip")
+        GistCore.Zipper.ZipDir(Path.Combine(CoreSetup.Root, "zipbad"), t_zip)
+        Dim t_out As String = Path.Combine(CoreSetup.Root, "unzipbad")
+        Directory.CreateDirectory(Path.Combine(t_out, "a.txt"))
+        Assert.False(CoreSetup.AnsweringBoxes(Function() New GistCore.UnZipper().UnZipDirectory(gd, t_out, t_zip, Nothing)))
+    End Sub
+
+    <Fact>
     Public Sub PCList_HoldsThisMachine()
         Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
         Dim t_hosts As SortedList = GistCore.CoreSupportFx.GetPCList(gd)

@@ -34,10 +34,11 @@ Public Class ServerCommandTests
     End Sub
 
     <Fact>
-    Public Sub ClearRemoteDirectory_EmptiesTheFolder()
+    Public Sub ClearRemoteDirectory_EmptiesTheFolderBelowARootWithSpaces()
         Dim gd As GistCore.GlobalData = ServerGlobalData()
-        Dim t_junk As String = CoreSetup.Write("srv/GiStorico/GISPAGHE/old.txt", "old")
-        Assert.True(GistCore.RemoteExecute.ClearRemoteDirectory(gd, Path.GetDirectoryName(t_junk)))
+        gd.Ini.gisrootini.GisAppliRootPath = Path.Combine(CoreSetup.Root, "srv root")
+        Dim t_junk As String = CoreSetup.Write("srv root/GiStorico/GISPAGHE/old.txt", "old")
+        Assert.True(GistCore.RemoteExecute.ClearRemoteDirectory(gd, "${GISTUDIO}/GiStorico/GISPAGHE"))
         Assert.False(File.Exists(t_junk))
         Assert.True(Directory.Exists(Path.GetDirectoryName(t_junk)))
     End Sub
