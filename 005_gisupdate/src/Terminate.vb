@@ -74,6 +74,8 @@ Module Terminate
       t_dumper.Flush()
       t_dumper.Close()
       '===========================  結束  ===========================
+      ' The run's lock goes too; before AssignVar there is no lock path yet.
+      If File.Exists(gv_gistlockpath) Then File.Delete(gv_gistlockpath)
       Environment.Exit(p_errno)
     Catch ex As Exception
       ' Exit code 6004 means that even the dump could not be written.

@@ -30,12 +30,15 @@ Public Class CheckVersionTests
     End Sub
 
     <Fact>
-    Public Sub StartErrors_MissingGistempOrUnknownFunction_EndWithTheirCodes()
+    Public Sub StartErrors_EndWithTheirCodesAndLeaveNoLock()
         Using r As New GisUpdateRun
             Assert.Equal(5001 And 255, r.RunWith(Path.Combine(r.Root, "nogistemp"), "Interactive", "N", "f6X(ckver)", "null", "null"))
             Assert.Contains("p_errno:  5001", File.ReadAllText(Path.Combine(r.Root, "run/C:/gisupdatedump.log")))
             Assert.Equal(1, r.Run("Interactive", "N", "f6X(nothing)", "null", "null"))
             Assert.Equal("1", r.Answer())
+            Directory.Delete(Path.Combine(r.GisTemp, "Gistaller.tmp/rtnparms"), True)
+            Assert.Equal(4002 And 255, r.Run("Interactive", "N", "f6X(ckver)", "null", "null"))
+            Assert.Empty(Directory.GetFiles(Path.Combine(r.GisTemp, "Gistaller.locks")))
         End Using
     End Sub
 End Class
