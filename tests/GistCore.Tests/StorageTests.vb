@@ -26,6 +26,9 @@ Public Class StorageTests
         Assert.Contains("@PROP::SERVERCOBOL=9232", t_sys)
         Assert.Contains("@PROP::SERVERCOBOL_LASTRUN=8032", t_sys)
         Assert.Contains(Konstants.k__gsyswarn08, t_sys)
+
+        Assert.True(GistCore.Storage.SetBack_GISTALLERSYS_GIDESKCOBOL(gd))
+        Assert.Contains("@PROP::GIDESKCOBOL_LASTRUN=9032", File.ReadAllText(gd.gv_GSYS.GetGistallerSysPath))
     End Sub
 End Class
 
