@@ -397,7 +397,7 @@ Public Module RemoteDataTransport_FTP
             pr_UPDdestdir = Aliaser.SynResolver(pc_UPDremotedir, p_GlobalData, e__TipoSubst.Ftp)
 
             'svuotamento directory se esiste
-            If Not RemoteExecute.ClearRemoteDirectory(p_GlobalData, pc_UPDremotedir) Then
+            If Not RemoteExecute.ClearRemoteDirectory(p_GlobalData, pr_UPDdestdir) Then
                 Logging.Writelog(Boolean.FalseString)
                 Logging.PopLog()
                 Return False

@@ -78,7 +78,7 @@ Module GiServerStandardPatching
                     Select Case File.Exists(gv_VserverFilepath)
                         Case True
                             Logging.Writelog("Found: " & gv_VserverFilepath)
-                            ' This call alone decides whether the server program is skipped.
+                            ' This call alone decides whether the server program needs its patch.
                             l_skipServerProgram = SupportFx.IsPatchVersionXGEPatchVersionY(gv_VserverFilepath, GlobalData.arg_giserverVersionLine)
 
                             ' This block only logs which package layout is present; it never
@@ -129,8 +129,7 @@ Module GiServerStandardPatching
                             Logging.Writelog("Found: " & gv_VgideskFilepath)
                             l_skipDeskProgram = SupportFx.IsPatchVersionXGEPatchVersionY(gv_VgideskFilepath, GlobalData.arg_GideskVersionLine)
 
-                        ' A missing desk version file counts as desk up to date, so the desk
-                        ' program is skipped.
+                        ' A missing desk version file counts as a desk that needs its patch.
                         Case False
                             Logging.Writelog("Not Found: " & gv_VgideskFilepath)
                             l_skipDeskProgram = True
@@ -143,8 +142,8 @@ Module GiServerStandardPatching
             End Select
 
             ' The result packs two flags into a code: "4" + server flag + desk flag, where 1 means
-            ' that program is skipped. Both skipped gives "411", server only "410", desk only
-            ' "401", neither "400".
+            ' that program needs its patch (the l_skip* flags hold IsPatchVersionXGEPatchVersionY).
+            ' Both gives "411", server only "410", desk only "401", neither "400".
             If (l_skipServerProgram And l_skipDeskProgram) Then
                 Logging.Writelog("returning: 411")
                 Logging.PopLog()
