@@ -147,6 +147,8 @@ Public Module Logging
                 GistallerLogFile.Close()
                 Dim finfo As New System.IO.FileInfo(GistallerLogFilePath)
                 GistallerLogFile = New IO.StreamWriter(GistallerLogFilePath, True)
+                ' Cleared so that the two lines below are written by this nested Writelog.
+                PendingWrite = False
                 Writelog("CheckLogSize: " & finfo.Length.ToString)
                 GistallerLogFile.AutoFlush = True
                 If finfo.Length > sizelimit Then

@@ -159,6 +159,7 @@ Friend Module GiStoricoHelper
 
             If IO.Directory.Exists(_installhistorydir) = False Then
                 Writelog("!!Bad, Non trovo: " & _installhistorydir)
+                PopLog()
                 Return False
             End If
 

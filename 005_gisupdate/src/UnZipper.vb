@@ -52,6 +52,7 @@ Module UnZipper
   ''' </summary>
   Function UnZipDirectory(ByVal p_UnzippingDir As String, ByVal p_ZippedPath As String, ByVal p_logfile As StreamWriter) As Boolean
     Try
+      PushLog()
       t_LogWriter = p_logfile
       t_LogWriter.WriteLine("UnZipDirectory")
       t_LogWriter.WriteLine("UnzippingDir: " & p_UnzippingDir)

@@ -58,10 +58,14 @@ Public Class CatalogueTests
         Assert.Equal("b", File.ReadAllText(Path.Combine(t_out, "sub/b.txt")).Trim)
         Assert.True(Directory.Exists(Path.Combine(t_out, "empty")))
         GistCore.Logging.Writelog("zip done")
+        For t_line As Integer = 1 To 16385
+            GistCore.Logging.Writelog("line " & t_line)
+        Next
         GistCore.Logging.StopLog()
         Dim t_log As String = File.ReadAllText(Path.Combine(CoreSetup.GisTemp, "Gistaller.logs/logclient/test.log"))
         Assert.Matches("\d\d\.\d\d\.\d\d\.\d\d\d - \[ \d\]\.*zip done", t_log)
         Assert.Contains("Chiusura Logfile Gistaller", t_log)
+        Assert.Contains("CheckLogSize: ", t_log)
     End Sub
 
     <Fact>
