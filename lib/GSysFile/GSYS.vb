@@ -52,10 +52,8 @@ Public Class GSYS
     End Function
 
     Private Function TagValue(ByVal p_tag As String) As String
-        For Each t_line As String In m_lines
-            If t_line.StartsWith(p_tag, StringComparison.OrdinalIgnoreCase) Then Return t_line.Substring(p_tag.Length).Trim
-        Next
-        Return String.Empty
+        Dim t_values As String() = TagValues(p_tag)
+        Return If(t_values.Length > 0, t_values(0), String.Empty)
     End Function
 
     Private Function TagValues(ByVal p_tag As String) As String()

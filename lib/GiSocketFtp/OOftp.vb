@@ -96,10 +96,13 @@ Public Class OOftp
 
     ''' <summary>Creates each folder of the '|' list, and its parents; an existing folder is no error.</summary>
     Public Function CreaDirRemota() As Boolean
+        ' The list names parents first, so each folder is asked for once.
+        Dim t_done As New HashSet(Of String)
         For Each t_dir As String In DirRemota.Split("|"c)
             Dim t_path As String = String.Empty
             For Each t_part As String In RemotePath(t_dir).Split({"/"c}, StringSplitOptions.RemoveEmptyEntries)
                 t_path &= "/" & t_part
+                If Not t_done.Add(t_path) Then Continue For
                 Dim t_req As FtpWebRequest = Request(t_path, WebRequestMethods.Ftp.MakeDirectory)
                 If Not Execute(t_req) AndAlso Not Execute(Request(t_path & "/", WebRequestMethods.Ftp.ListDirectory)) Then Return False
             Next

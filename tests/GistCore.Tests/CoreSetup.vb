@@ -9,6 +9,8 @@ Public Module CoreSetup
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "gistcore_" & Guid.NewGuid.ToString("N"))
     Public ReadOnly GisTemp As String = Path.Combine(Root, "gistemp")
     Public ReadOnly BT As String = Path.Combine(Root, "bt")
+    ''' <summary>gisupdate.exe and the libraries it is deployed with on a server.</summary>
+    Public ReadOnly UpdaterFiles As String() = {"gisupdate.exe", "GisHelperFx.dll", "GisIniFile.dll", "GisTypeLib.dll", "GSysFile.dll", "GiSystemInfo.dll", "ICSharpCode.SharpZipLib.dll"}
 
     Sub New()
         For Each t_dir As String In {"gistemp/Gistaller.logs/logclient", "gistemp/Gistaller.boot", "gistemp/Gistaller.tmp", "win", "bt/giserver/ini"}

@@ -13,7 +13,7 @@ Public Class ServerCommandTests
         For Each t_dir As String In {"gistemp/Gistaller.tmp/rtnparms", "gistemp/Gistaller.locks", "gistemp/Gistaller.logs/logserver", "bt/giserver/bin"}
             Directory.CreateDirectory(Path.Combine(CoreSetup.Root, t_dir))
         Next
-        For Each t_file As String In {"gisupdate.exe", "GisHelperFx.dll", "GisIniFile.dll", "GisTypeLib.dll", "GSysFile.dll", "GiSystemInfo.dll", "ICSharpCode.SharpZipLib.dll"}
+        For Each t_file As String In CoreSetup.UpdaterFiles
             File.Copy(Path.Combine(t_bin, t_file), Path.Combine(CoreSetup.BT, "giserver/bin", t_file), True)
         Next
         File.Delete(Path.Combine(CoreSetup.GisTemp, "Gistaller.boot/GistSettings.ini"))

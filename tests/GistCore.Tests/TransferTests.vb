@@ -80,7 +80,7 @@ Public Class TransferTests
         CoreSetup.Write("gistemp/Gistaller.tmp/infoserver/infogiserver.ini", "[giserver]", "giserverDir=" & t_server)
         CoreSetup.Write("gistemp/Gistaller.tmp/infoserver/GIS.ini", "[GIS]", "OS=WinOS")
         CoreSetup.Write("gistemp/Gistaller/autosetup/GisWindows.exe", "exe")
-        For Each t_file As String In {"gisupdate.exe", "GisHelperFx.dll", "GisIniFile.dll", "GisTypeLib.dll", "GSysFile.dll", "GiSystemInfo.dll", "ICSharpCode.SharpZipLib.dll"}
+        For Each t_file As String In CoreSetup.UpdaterFiles
             CoreSetup.Write("gistemp/Gistaller/autosetup/Gistaller/WinOS/bin/" & t_file, t_file)
         Next
         CoreSetup.Write("gistemp/Gistaller/autosetup/Gistaller/WinOS/code/GIST0006.acu", "6")
