@@ -5,7 +5,6 @@ Public Class CatalogueTests
 
     <Fact>
     Public Sub ProductPacks_AreReadFromTheInstallerList()
-        CoreSetup.WriteSystemFile()
         CoreSetup.Write(AP & "Prodotti.lst", "Prodotto=CLIPACK")
         CoreSetup.Write(AP & "CLIPACK/ini/CLIPACK.ini", "Ini_Prodotto", "Name=CLIPACK", "PackDesc=Client test pack", "TipoGist=ba",
                         "VersioneProdotto=2024.1.0.0", "ACURTiniPath=${GISTUDIO}/LS_FILE/ini/ACURT.ini", "COBOLLOADnome=GISLOAD",

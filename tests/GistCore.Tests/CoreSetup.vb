@@ -19,7 +19,6 @@ Public Module CoreSetup
         Environment.SetEnvironmentVariable("TEMP", GisTemp)
         Environment.SetEnvironmentVariable("SystemRoot", Path.Combine(Root, "win"))
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "reg"))
-        WriteSystemFile()
     End Sub
 
     Public Sub WriteSystemFile()
@@ -37,8 +36,14 @@ Public Module CoreSetup
         Return t_path
     End Function
 
-    ''' <summary>GistCore's own start: defaults, system file, log, paths, settings.</summary>
-    Public Function NewGlobalData() As GistCore.GlobalData
+    ''' <summary>
+    ''' GistCore's own start: defaults, system file, log, paths, settings; on a fresh system file and
+    ''' a GistSettings.ini of these lines (none: no such file).
+    ''' </summary>
+    Public Function NewGlobalData(ByVal ParamArray p_settings() As String) As GistCore.GlobalData
+        WriteSystemFile()
+        File.Delete(Path.Combine(GisTemp, "Gistaller.boot/GistSettings.ini"))
+        If p_settings.Length > 0 Then Write("gistemp/Gistaller.boot/GistSettings.ini", p_settings)
         Dim gd As New GistCore.GlobalData
         gd.AssignDefaultGlobalValues()
         Assert.True(GistCore.Storage.Get_GISTALLERSYS(gd))

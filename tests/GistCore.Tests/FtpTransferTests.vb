@@ -49,6 +49,7 @@ Public Class FtpTransferTests
         gd.ActiveGIS.GisLayout = Enums.e__GisLayout.Is_A_RemoteUnx
         gd.Product.GistallerProduct = Enums.e__GistallerProduct.AcuGT
         CoreSetup.Write("gistemp/Gistaller.tmp/infoserver/gisroot.ini", "[GIS]", "GisRoot=" & p_server.Folder)
+        CoreSetup.Write("gistemp/Gistaller.tmp/infoserver/GIS.ini", "[GIS]", "OS=WinOS")
         gd.Ini.gisrootini.GisAppliRootPath = p_server.Folder
         p_server.WriteIni(Path.Combine(gd.Paths.GisTmpInfoserverDir, "srv01_ftp.ini"), p_password)
         TransferTests.AddPack(gd)

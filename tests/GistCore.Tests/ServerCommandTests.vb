@@ -16,7 +16,6 @@ Public Class ServerCommandTests
         For Each t_file As String In CoreSetup.UpdaterFiles
             File.Copy(Path.Combine(t_bin, t_file), Path.Combine(CoreSetup.BT, "giserver/bin", t_file), True)
         Next
-        File.Delete(Path.Combine(CoreSetup.GisTemp, "Gistaller.boot/GistSettings.ini"))
         Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
         gd.ActiveGIS.GisLayout = Enums.e__GisLayout.Is_A_EmptySite
         gd.ActiveGIS.InfoSiglaToInstall.Nome = "DEMO"

@@ -4,12 +4,10 @@ Public Class StorageTests
 
     <Fact>
     Public Sub SystemFileAndSettings_AreReadAndTheCobolTagsWrittenBack()
-        CoreSetup.WriteSystemFile()
-        CoreSetup.Write("gistemp/Gistaller.boot/GistSettings.ini", "[COBOL]", "SetLine=@PROP::SERVERCOBOL=9032",
+        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData("[COBOL]", "SetLine=@PROP::SERVERCOBOL=9032",
                         "[Unattended]", "IsOn=true", "Sigla=DEMO", "NomeServer=srv01", "TipoClient=acucvm",
                         "[GisLive]", "IsOn=true", "Modo=auto", "AcuThinServerNameIP=srv01",
                         "[MultInstaller]", "ListaNomi=A,B,", "MUILayout=Is_A_ClientSite", "MUIForceLocalInstaller=false")
-        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
         Assert.Equal(CoreSetup.GisTemp, gd.gv_GSYS.GetGistallerSysData.GISTEMP)
         Assert.Equal("DEMO", gd.GistSettings.Unattended.Sigla)
         Assert.Equal(Enums.e__TipoClent.CVM, gd.GistSettings.Unattended.TipoClient)
@@ -74,10 +72,8 @@ Public Class StorageWritersTests
 
     <Fact>
     Public Sub MultiInstallQueue_MovesToTheNextProductAndIsWrittenBack()
-        CoreSetup.WriteSystemFile()
-        CoreSetup.Write("gistemp/Gistaller.boot/GistSettings.ini", "[COBOL]", "SetLine=@PROP::SERVERCOBOL=9032",
+        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData("[COBOL]", "SetLine=@PROP::SERVERCOBOL=9032",
                         "[MultInstaller]", "IsFirstRun=false", "NomeIpServer=srv01", "Sigla=DEMO", "ListaNomi=GISPAGHE,GISCONT,", "MUILayout=Is_A_ClientSite", "MUIForceLocalInstaller=false")
-        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
 
         Assert.True(GistCore.Storage.Update_GistSettingsMultiList(gd))
         Assert.Equal("GISCONT", gd.GistSettings.MultInstaller.PRODUCT_NextInstallName)
@@ -87,7 +83,6 @@ Public Class StorageWritersTests
         Dim t_settings As String = File.ReadAllText(gd.Paths.GistSettingsIniPath)
         Assert.Contains("ListaNomi=GISCONT,", t_settings)
         Assert.Contains("MUILayout=Is_A_ClientSite", t_settings)
-        File.Delete(gd.Paths.GistSettingsIniPath)
     End Sub
 
     <Fact>
