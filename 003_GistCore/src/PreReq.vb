@@ -43,7 +43,7 @@ Public Module PreReq
                 Dim _unzipper As New UnZipper
                 Dim t_UnzippingDir02 As String
                 Dim t_setupcmd As String
-                t_UnzippingDir02 = SynResolver_Shell(p_arkivepack.UnzipDir, p_GlobalData)
+                t_UnzippingDir02 = SynResolver(p_arkivepack.UnzipDir, p_GlobalData, GisTypeLib.Enums.e__TipoSubst.Sistema)
                 WriteLog("p_arkivepack.UnzipDir: " & p_arkivepack.UnzipDir)
                 WriteLog("t_UnzippingDir: " & t_UnzippingDir02)
 

@@ -16,7 +16,7 @@ Public Module RemoteDataTransport_COPY
 
     ''' <summary>
     ''' Highest index of the ACURT ini loop in CopyFile_ACURTx, so four names are tried. Indexes 0
-    ''' to 2 give ACURT.0.ini to ACURT.2.ini, and index 3 gives ACURT.gistaller.ini.
+    ''' to 2 give ACURT.0.ini to ACURT.2.ini, and index 3 gives ACURT.Gistaller.ini.
     ''' </summary>
     Private Const m_lastini As Integer = 3
 
@@ -985,12 +985,12 @@ Public Module RemoteDataTransport_COPY
 
             Dim nini As Integer
             ' The fourth name is tied to the literal 3 below, not to m_lastini, so changing
-            ' m_lastini alone does not move ACURT.gistaller.ini.
+            ' m_lastini alone does not move ACURT.Gistaller.ini.
             For nini = 0 To m_lastini
                 myform.Refresh()
 
                 If nini = 3 Then
-                    t_acurtini = "ACURT.gistaller.ini"
+                    t_acurtini = Konstants.k__ACURTGistallerini
                 Else
                     t_acurtini = "ACURT." & nini.ToString & ".ini"
                 End If

@@ -67,6 +67,9 @@ Module ApplInstaller
         gSetupLineCmd = "null"
         gSetupLineParms = "null"
         gSetupLineMode = "null"
+        gClientSite = False
+        gServerSiteWin = False
+        gServerSiteUnx = False
         If Not Storage.AddOn_ReadINIpack_Common(p_packini) Then Return False
         If Not gServerSiteWin Then
             Writelog("non per il server Windows: " & gAddOnName)

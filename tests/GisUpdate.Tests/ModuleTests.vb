@@ -12,8 +12,8 @@ Public Class ModuleTests
         r.Write(t_ini & "mod1.ini", "gAddOnName=mod1", "gServerSiteWin=True", "gAddOnVersionFileName=${GISERVER}\mod1\mod1.ver",
                 "gUnzipDir=${GISERVER}\mod1", "gSetupLineCmd=null", "gVfileInstallPath=${GISERVER}\ver\mod1.ver")
         ' a pack for the client site only is left alone
-        r.Zip("gisroot/GiStorico/GISBASE/H1/GISBASE/ARKIVE/cli.zip", "c.txt", "c")
-        r.Write(t_ini & "cli.ini", "gAddOnName=cli", "gClientSite=True", "gUnzipDir=${GISERVER}\cli")
+        r.Zip("gisroot/GiStorico/GISBASE/H1/GISBASE/ARKIVE/desk.zip", "c.txt", "c")
+        r.Write(t_ini & "desk.ini", "gAddOnName=desk", "gClientSite=True", "gUnzipDir=${GISERVER}\desk")
     End Sub
 
     <Fact>
@@ -29,7 +29,7 @@ Public Class ModuleTests
             Assert.Equal("0", r.Answer())
             Assert.True(r.Exists("bt/giserver/mod1/m.txt"))
             Assert.True(r.Exists("bt/giserver/ver/mod1.ver"))
-            Assert.False(r.Exists("bt/giserver/cli/c.txt"))
+            Assert.False(r.Exists("bt/giserver/desk/c.txt"))
             Assert.True(r.Exists("gisroot/GiStorico/GISBASE/Install.ini/H1.ini"))
             Assert.False(r.Exists(t_old))
             Assert.False(Directory.Exists(Path.Combine(r.GisRoot, "GiStorico/GISBASE/H1")))

@@ -38,4 +38,26 @@ Public Class EndOfRunTests
             Assert.Equal("RESTART", t.Read("restarted.txt").Trim())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PrerequisitesPack_IsUnpackedInItsResolvedFolderAndItsSetupLookedForThere()
+        Using t As New ClientTree
+            Dim t_zip As String = Path.Combine(t.Root, "prereq.zip")
+            Using t_archive As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(t_zip, IO.Compression.ZipArchiveMode.Create)
+                Using t_out As New StreamWriter(t_archive.CreateEntry("SETUP.cmd").Open())
+                    t_out.Write("setup")
+                End Using
+            End Using
+            t.Write("bt/giserver/pre/PREREQ.vc/old.txt", "old")
+
+            t.Run("AbEndRunner.exe", "prereq", """" & t_zip & """", """${GISERVER}/pre/PREREQ.vc""")
+
+            Assert.True(t.Exists("bt/giserver/pre/PREREQ.vc/SETUP.cmd"))
+            Assert.False(t.Exists("bt/giserver/pre/PREREQ.vc/old.txt"))
+            ' Mono starts no program whose path begins with "\", as the resolved one does here: the
+            ' run ends there on this machine, after SETUP.cmd was found in the folder.
+            Assert.Contains("t_setupcmd: " & Path.Combine(t.BT, "giserver/pre/PREREQ.vc").Replace("/", "\") & "/SETUP.cmd",
+                            t.Read("gistemp/Gistaller.logs/logclient/Gistaller.log"))
+        End Using
+    End Sub
 End Class

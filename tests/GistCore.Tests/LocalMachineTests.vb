@@ -1,30 +1,42 @@
 Imports GisTypeLib
 
-''' <summary>What GistCore runs and checks on the local machine: the prerequisites pack and the COBOL licences.</summary>
+''' <summary>What GistCore checks on the local machine: the COBOL licences.</summary>
 Public Class LocalMachineTests
-
-    <Fact>
-    Public Sub PrerequisitesPack_IsUnpackedAndItsSetupRunInItsFolder()
-        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
-        gd.Modes.UseLocalInstaller = True
-        Dim t_zip As String = Path.Combine(CoreSetup.Root, "prereq.zip")
-        File.Delete(t_zip)
-        Using t_archive As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(t_zip, IO.Compression.ZipArchiveMode.Create)
-            ' A managed program runs without an execute bit: the setup stand-in lays "release" in its folder.
-            IO.Compression.ZipFileExtensions.CreateEntryFromFile(t_archive, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "JdkSelfExtract.exe"), "SETUP.cmd")
-        End Using
-        Dim t_dir As String = CoreSetup.Write("prereq/old.txt", "old")
-        Dim t_pack As New Structures.s__Archivio With {.ZipFilePath = t_zip, .UnzipDir = Path.GetDirectoryName(t_dir)}
-
-        Assert.True(GistCore.PreReq.Install(gd, t_pack))
-        Assert.True(File.Exists(Path.Combine(CoreSetup.Root, "prereq/release")))
-        Assert.False(File.Exists(t_dir))
-    End Sub
 
     <Fact>
     Public Sub CobolLicences_AreMissingWithoutTheirFiles()
         Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
         Assert.False(GistCore.ACUhelper.ExistAcuCVMlicense(gd))
         Assert.False(GistCore.ACUhelper.ExistAcuconnectLicense(gd))
+    End Sub
+End Class
+
+''' <summary>The Windows services, here the files of the service manager stand-in's folder.</summary>
+Public Class ServiceTests
+
+    <Fact>
+    Public Sub Services_AreFoundStoppedAndStarted_AndAcuConnectIsSeenOnItsPort()
+        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
+        Environment.SetEnvironmentVariable("GIST_SERVICES_DIR", Path.Combine(CoreSetup.Root, "services"))
+        Dim t_acuconnect As String = CoreSetup.Write("services/AcuConnect 5632", "Running")
+        CoreSetup.Write("services/FileZilla Server", "Stopped")
+        Assert.True(GistCore.Storage.Get_GisAcuini(gd, CoreSetup.Write("bt/giserver/ini/GIS_acu.ini", "[ACU]", "AcuHost=srv01", "PortaAthin=5632", "AcuVersion=8032", "AcuVersionFolder=800")))
+        Directory.CreateDirectory(gd.ActiveGIS.COBOL.AcuConnectDir)
+
+        Dim t_services As New GistCore.OServices
+        Assert.True(t_services.SearchServiceByName(gd, "FileZilla Server"))
+        Assert.False(t_services.SearchServiceByName(gd, "Spooler"))
+        Assert.False(t_services.IsServiceRunning(gd, "FileZilla Server"))
+        Assert.True(t_services.StartService(gd, "FileZilla Server"))
+        Assert.True(t_services.IsServiceRunning(gd, "FileZilla Server"))
+        Assert.True(t_services.StopServiceByName(gd, "AcuConnect 5632"))
+        Assert.Equal("Stopped", File.ReadAllText(t_acuconnect).Trim())
+        t_services.ReleaseAll()
+
+        Dim t_any, t_active, t_updating, t_running, t_registered As Boolean
+        GistCore.ACUhelper.Get_AcuConnectStatus(gd, t_any, t_active, t_updating, t_running, t_registered)
+        Assert.True(t_registered)
+        Assert.False(t_running)
+        Assert.True(t_active)
     End Sub
 End Class

@@ -86,6 +86,7 @@ Public Class TransferTests
         CoreSetup.Write("gistemp/Gistaller/autosetup/Gistaller/WinOS/code/GIST0006.acu", "6")
         CoreSetup.Write("gistemp/Gistaller/autosetup/Gistaller/WinOS/code/GIST0007.acu", "7")
         CoreSetup.Write("gistemp/Gistaller/autosetup/Gistaller/WinOS/ini/ACURT.0.ini", "[ACU]")
+        CoreSetup.Write("gistemp/Gistaller/autosetup/Gistaller/WinOS/ini/ACURT.Gistaller.ini", "[GISTALLER]")
 
         Assert.True(GistCore.RemoteDataTransport_COPY.CopyFile_MasterUpdater(gd))
         Assert.True(GistCore.RemoteDataTransport_COPY.CopyFile_ACURTx(gd, gd.Product.PackProdottoAttivo))
@@ -95,5 +96,6 @@ Public Class TransferTests
         Assert.True(File.Exists(Path.Combine(t_server, "bin/GisWindows.exe")))
         Assert.True(File.Exists(Path.Combine(t_server, "code/GIST0007.acu")))
         Assert.True(File.Exists(Path.Combine(t_server, "ini/ACURT.0.ini")))
+        Assert.True(File.Exists(Path.Combine(t_server, "ini/ACURT.Gistaller.ini")))
     End Sub
 End Class
