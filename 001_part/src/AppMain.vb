@@ -1,7 +1,8 @@
 ''' <summary>
 ''' The client install program: GistCore set up from the system file and GistSettings.ini, the
-''' first pack of the application product list installed by GistClient for the sigla and server of
-''' the [Unattended] section, and the run ended by Terminate.AbEnd.
+''' first pack of the application product list (with its product from the product list and the
+''' server's ini files seeded by Set_Pre) installed by GistClient for the sigla and server of the
+''' [Unattended] section, and the run ended by Terminate.AbEnd.
 ''' </summary>
 Module AppMain
 
@@ -11,16 +12,22 @@ Module AppMain
         Dim t_ok As Boolean = GistCore.Storage.Get_GISTALLERSYS(gd)
         GistCore.Logging.StartLog("default")
         gd.ReAssignGlobalVars()
-        t_ok = t_ok AndAlso GistCore.Storage.Get_GistSettings(gd) _
+        t_ok = t_ok AndAlso GistCore.Storage.Get_GistSettings(gd) AndAlso gd.GistSettings.Unattended.IsOn _
             AndAlso GistCore.Storage.Get_ProductPacks(True, gd.Paths.Gistaller_P.GistAppliProLstPath, gd) _
-            AndAlso gd.Product.ProductPacks.Count > 0
+            AndAlso gd.Product.ProductPacks.Count > 0 _
+            AndAlso GistCore.Storage.Get_EleProdIni(gd, False)
         If Not t_ok Then GistCore.Terminate.AbEnd(gd, 1, Nothing, Nothing, Nothing, "Nessun pacchetto da installare")
 
         With gd.GistSettings.Unattended
             gd.ActiveGIS.InfoSiglaToInstall.Nome = .Sigla
-            gd.UIforms.NomeIpServer = If(.NomeServer = "Manual", .IPserver, .NomeServer)
+            gd.UIforms.NomeIpServer = If(.NomeServer = GisTypeLib.Enums.e__AutoManual.Manuale.ToString, .IPserver, .NomeServer)
         End With
         gd.Product.PackProdottoAttivo = CType(gd.Product.ProductPacks.GetByIndex(0), GisTypeLib.Structures.s__ProductPacking)
+        ' The pack's product: the one whose internal name is the pack's folder name.
+        For Each t_info As GisTypeLib.Structures.s__InfoProdotto In gd.Product.ElencoProdotti.Values
+            If t_info.NomeInterno = gd.Product.PackProdottoAttivo.Name Then gd.Product.SelectedName = t_info.Desc
+        Next
+        gd.Product.InfoProdottoAttivo = CType(gd.Product.ElencoProdotti(gd.Product.SelectedName), GisTypeLib.Structures.s__InfoProdotto)
         gd.Modes.GistallerType = gd.Product.PackProdottoAttivo.Gistallertype
         Select Case gd.Modes.GistallerType
             Case GisTypeLib.Enums.e__GistallerType.BaseCompleta, GisTypeLib.Enums.e__GistallerType.BaseAggiornamento
@@ -28,6 +35,8 @@ Module AppMain
             Case Else
                 gd.Product.GistallerProduct = GisTypeLib.Enums.e__GistallerProduct.Applicativo
         End Select
+        gd.bTMYenabled = CBool(If(System.Configuration.ConfigurationManager.AppSettings("TMYenabled"), Boolean.FalseString))
+        If Not GistCore.Storage.Set_Pre(gd) Then GistCore.Terminate.AbEnd(gd, 1, Nothing, Nothing, Nothing, "File ini del server non leggibili")
 
         Dim t_frm As New frm_Applicativo
         t_frm.bCanClose = False

@@ -1,4 +1,4 @@
-''' <summary>The client install as App.exe runs it, and the TMY collection inside RunInstall.</summary>
+''' <summary>The client install as App.exe runs it, with the TMY collection inside RunInstall.</summary>
 Public Class ClientInstallTests
 
     Const k__LayersKey As String = "home/.mono/registry/CurrentUser/software/microsoft/windows nt/currentversion/appcompatflags/layers/values.xml"
@@ -12,13 +12,16 @@ Public Class ClientInstallTests
 
             Assert.Equal(0, t.RunApp())
 
-            Assert.True(t.Exists("run/unzipped/sub/b.txt"))
-            Assert.False(t.Exists("run/unzipped/old.txt"))
-            Assert.False(t.Exists("run/other"))
-            Assert.Equal("hello" & vbLf & t.GisTemp & vbLf, t.Read("gistemp/ran.txt"))
+            Assert.True(t.Exists("gistemp/unzipped/sub/b.txt"))
+            Assert.False(t.Exists("gistemp/unzipped/old.txt"))
+            Assert.False(t.Exists("gistemp/other"))
+            ' the setup saw the LiveSolve archive unzipped in ${GISTtmp}, the product's folder
+            Assert.Equal("hello" & vbLf & t.GisTemp & vbLf & "a.txt" & vbLf & "sub" & vbLf, t.Read("gistemp/ran.txt"))
             Dim t_sigla As String = t.Read("bt/GiDesk/DEMO/ini/sigla.ini")
             Assert.Contains("Version=9032", t_sigla)
             Assert.Contains("NomeServer=srv01", t_sigla)
+            Assert.Contains("PortaThin=5632", t_sigla)
+            Assert.Contains("OpzioniCVM=-c " & Path.Combine(t.Root, "gisroot").Replace("/", "\") & "\LS_FILE\ini\ACURT.ini", t_sigla)
             Assert.Contains("Id=S_DEMO", t.Read("bt/GiDesk/Gis/ini/gismenu_app.ini"))
             Assert.Contains("V_GISERVER=2024.1.0.0", t.Read("bt/GiDesk/Gis/ver/v_server.ini"))
             Assert.True(t.Exists("bt/GiDesk/Gis/ver/dvd.ini"))
@@ -40,32 +43,32 @@ Public Class ClientInstallTests
         Using t As New ClientTree
             t.Setup("exit 3")
 
-            Assert.Equal(501 Mod 256, t.RunApp())
+            Assert.Equal(1, t.RunApp())
 
             Assert.Contains("(badexitcode)", t.Read("gistemp/Gistaller.logs/logclient/Gistaller.log"))
+            Assert.False(t.Exists("bt/GiDesk/Gis/ver/v_server.ini"))
+
+            ' not unattended: nothing to install
+            t.Settings("IsOn=false")
+            Assert.Equal(1, t.RunApp())
+            Assert.Contains("Nessun pacchetto da installare", t.Read("gistemp/Gistaller.logs/logclient/Gistaller.log"))
             Assert.False(t.Exists("bt/GiDesk/Gis/ver/v_server.ini"))
         End Using
     End Sub
 
     <Fact>
-    Public Sub RunInstallWithTmyPostsTheScrambledPackToTheCollectionServer()
+    Public Sub AppWithTmyPostsTheScrambledPackToTheCollectionServer()
         Using t As New ClientTree
             t.Write("gistemp/GisUpdates/gisroot.ini", "[GIS]", "GisRoot=" & Path.Combine(t.Root, "gisroot"))
             t.Write("gistemp/GisUpdates/infogiserver.ini", "[giserver]", "giserverDir=C:\GIS\giserver")
             t.Write("gisroot/GiStorico/.GPIACU/tly.w", "tally")
-            Dim gd As GistCore.GlobalData = t.NewGlobalData()
-            Assert.True(GistCore.Storage.Get_ProductPacks(True, gd.Paths.Gistaller_P.GistAppliProLstPath, gd))
-            gd.ActiveGIS.InfoSiglaToInstall.Nome = "DEMO"
-            gd.Product.PackProdottoAttivo = CType(gd.Product.ProductPacks.GetByIndex(0), GisTypeLib.Structures.s__ProductPacking)
-            gd.Product.GistallerProduct = GisTypeLib.Enums.e__GistallerProduct.GiServer
-            gd.bTMYenabled = True
             Dim t_received As String = Path.Combine(t.Root, "received")
             Using t_receiver As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TmyReceiver.exe") &
                                                                                   """ http://127.0.0.1:8089/tmy/ """ & t_received & """") With {
                                                               .UseShellExecute = False, .RedirectStandardOutput = True})
                 Assert.Equal("listening", t_receiver.StandardOutput.ReadLine())
                 Try
-                    Assert.True(GistClient.ClientInstaller.RunInstall(gd))
+                    Assert.Equal(0, t.RunApp(True))
                 Finally
                     t_receiver.Kill()
                 End Try

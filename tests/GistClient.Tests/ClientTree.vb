@@ -2,8 +2,9 @@
 
 ''' <summary>
 ''' A client machine for one install: $R/win the system file, $R/gistemp GISTEMP and TEMP with the
-''' installer's autosetup tree and the CLIPACK pack, $R/bt the BTech root, $R/run the current folder
-''' holding client.zip and setup.sh; $R/home and $R/reg the Mono registry.
+''' installer's autosetup tree (the CLIPACK pack, the product list, the server's pre ini files, the
+''' COBOL runtime stand-in as thin client) and, as the current folder, client.zip and setup.sh;
+''' $R/bt the BTech root; $R/home and $R/reg the Mono registry.
 ''' </summary>
 Public Class ClientTree
     Implements IDisposable
@@ -24,9 +25,16 @@ Public Class ClientTree
               "@PROP::SYSTEMDRIVE=", "@PROP::SYSTEMDIR=" & BT, "@PROP::APPLIDRIVE=", "@PROP::APPLIDIR=" & Path.Combine(Root, "gisroot"),
               "[SECTION_COBOL]", "@PROP::GIDESKCOBOL=7032", "@PROP::GIDESKCOBOL_LASTRUN=9032", "@PROP::SERVERCOBOL=7032",
               "@PROP::SERVERCOBOL_LASTRUN=9032", "[SECTION_OPTIONS]", "@PROP::DEBUGLEVEL=0", "[SECTION_INSPRODUCT]")
-        Write("gistemp/Gistaller.boot/GistSettings.ini", "[COBOL]", "SetLine=@PROP::SERVERCOBOL=9032", "[Unattended]", "IsOn=true",
-              "Sigla=DEMO", "NomeServer=srv01", "[GisLive]", "IsOn=true")
+        Settings("IsOn=true")
+        Write("gistemp/Gistaller/autosetup/Gistaller/WinOS/ini/pre/GIS.ini", "[GIS]", "TrasportoDati=ftp", "OS=WinOS")
+        Write("gistemp/Gistaller/autosetup/Gistaller/WinOS/ini/pre/GIS_acu.ini", "[ACU]", "AcuHost=srv01", "PortaAthin=5632", "AcuVersion=9032", "AcuVersionFolder=900")
+        Write("gistemp/Gistaller/autosetup/Gistaller/WinOS/ini/pre/GIS_ftp.ini", "[FTP]", "gftp_NomeServer=${nomeserver}")
+        Write("gistemp/Gistaller/autosetup/Gistaller/WinOS/ini/pre/gisroot.ini", "[GIS]", "GisRoot=" & Path.Combine(Root, "gisroot"))
+        Write("gistemp/Gistaller/autosetup/Gistudio/ElencoProdotti.ini", "Ini_Lista", "Ini_Prodotto", "Nome=CLI", "Desc=Client test",
+              "NomeProdotto=CLIPACK", "Fine_Prodotto", "Fine_Lista")
         Write("gistemp/Gistaller/autosetup/dvd.ini", "[DVD]")
+        Write("gistemp/Gistaller/autosetup/Gistaller/WinOS/ini/ACURT.Gistaller.ini", "[GISTALLER]", "THINCMD=" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AcuRuntime.exe"),
+              "THINPARMS_9032=<server> <porta> <caller><fx> <delim> '<parms>'", "THINWDIR=%gistemp%")
         For Each t_menu As String In {"gismenu_base.ini", "gismenu_app_server.ini"}
             Write("gistemp/Gistaller/autosetup/Gistaller/WinOS/ini/" & t_menu, "Ini_Menu", "Ini_Nodo", "Id=APPNET", "Fine_Nodo", "Fine_Menu")
         Next
@@ -34,6 +42,10 @@ Public Class ClientTree
         Write("gistemp/Gistaller/autosetup/Gistudio/AP/CLIPACK/ini/CLIPACK.ini", "Ini_Prodotto", "Name=CLIPACK", "PackDesc=Client test pack",
               "TipoGist=ba", "VersioneProdotto=2024.1.0.0", "ACURTiniPath=${GISTUDIO}/LS_FILE/ini/ACURT.ini", "COBOLLOADnome=GISLOAD",
               "ListaArchivi_Ini",
+              "Archivio_Ini", "Desc=LiveSolve files", "InstallGroup=GRP_lsolve", "InstallManager=null", "InstallCondition=null",
+              "ListViewShow_Enabled=False", "UpdateMode=standard", "PreDelete=!nodel!", "ZipFilePath=client.zip", "UnzipDir=${GISTtmp}",
+              "PostActions=null", "SetupLineCmd=null", "SetupLineParms=null", "SetupLineMode=null", "SetupDeleteAfter=null",
+              "Archivio_Fine",
               "Archivio_Ini", "Desc=Client files", "InstallGroup=GRP_giscommon", "InstallManager=null", "InstallCondition=null",
               "ListViewShow_Enabled=False", "UpdateMode=standard", "PreDelete=!del!", "ZipFilePath=client.zip", "UnzipDir=unzipped",
               "PostActions=CLIrebootAtEnd:N", "SetupLineCmd=setup.sh", "SetupLineParms=hello", "SetupLineMode=%wait", "SetupDeleteAfter=null",
@@ -43,15 +55,21 @@ Public Class ClientTree
               "PostActions=null", "SetupLineCmd=null", "SetupLineParms=null", "SetupLineMode=null", "SetupDeleteAfter=null",
               "Archivio_Fine",
               "ListaArchivi_Fine", "Fine_Prodotto")
-        Write("run/unzipped/old.txt", "old")
-        Using t_zip As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(Path.Combine(Root, "run/client.zip"), IO.Compression.ZipArchiveMode.Create)
+        Write("gistemp/unzipped/old.txt", "old")
+        Using t_zip As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(Path.Combine(GisTemp, "client.zip"), IO.Compression.ZipArchiveMode.Create)
             For Each t_entry As String In {"a.txt", "sub/b.txt"}
                 Using t_out As New StreamWriter(t_zip.CreateEntry(t_entry).Open())
                     t_out.Write(t_entry)
                 End Using
             Next
         End Using
-        Setup("echo ""$@"" > ran.txt", "pwd >> ran.txt")
+        Setup("echo ""$@"" > ran.txt", "pwd >> ran.txt", "ls Gistaller.tmp/Client_test >> ran.txt")
+    End Sub
+
+    ''' <summary>GistSettings.ini with this [Unattended] IsOn line, for the sigla DEMO on the server srv01.</summary>
+    Public Sub Settings(ByVal p_ison As String)
+        Write("gistemp/Gistaller.boot/GistSettings.ini", "[COBOL]", "SetLine=@PROP::SERVERCOBOL=9032", "[Unattended]", p_ison,
+              "Sigla=DEMO", "IPserver=srv01", "[GisLive]", "IsOn=true", "[MultInstaller]", "MUILayout=Is_A_ClientSite")
     End Sub
 
     ''' <summary>Writes a text file below Root, creating its folder.</summary>
@@ -64,7 +82,7 @@ Public Class ClientTree
 
     ''' <summary>The pack's setup program: an executable shell script with these lines.</summary>
     Public Sub Setup(ByVal ParamArray p_lines() As String)
-        Dim t_path As String = Path.Combine(Root, "run/setup.sh")
+        Dim t_path As String = Path.Combine(GisTemp, "setup.sh")
         File.WriteAllText(t_path, "#!/bin/sh" & vbLf & String.Join(vbLf, p_lines) & vbLf)
         Process.Start("chmod", "+x """ & t_path & """").WaitForExit()
     End Sub
@@ -78,17 +96,20 @@ Public Class ClientTree
     End Function
 
     ''' <summary>
-    ''' Runs App.exe in $R/run as the boot script would, pressing Return on every box it shows;
-    ''' returns the exit code.
+    ''' Runs App.exe in GISTEMP as the boot script would, with TMY on or off in its App.exe.config,
+    ''' pressing Return on every box it shows; returns the exit code.
     ''' </summary>
-    Public Function RunApp() As Integer
+    Public Function RunApp(Optional ByVal p_tmy As Boolean = False) As Integer
+        File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App.exe.config"),
+                          "<configuration><appSettings><add key=""GiSocketHttp.PostUrl"" value=""http://127.0.0.1:8089/tmy/"" />" &
+                          "<add key=""TMYenabled"" value=""" & p_tmy.ToString & """ /></appSettings></configuration>")
         Return Run("App.exe")
     End Function
 
     ''' <summary>Runs a program of the test folder as RunApp does.</summary>
     Public Function Run(ByVal p_exe As String, ByVal ParamArray p_args() As String) As Integer
         Dim t_psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, p_exe) & """ " & String.Join(" ", p_args)) With {
-            .UseShellExecute = False, .WorkingDirectory = Path.Combine(Root, "run")}
+            .UseShellExecute = False, .WorkingDirectory = GisTemp}
         For Each t_var As String() In {New String() {"TEMP", GisTemp}, New String() {"SystemRoot", Path.Combine(Root, "win")},
                                        New String() {"HOME", Path.Combine(Root, "home")}, New String() {"MONO_REGISTRY_PATH", Path.Combine(Root, "reg")},
                                        New String() {"MONO_IOMAP", "all"}}
@@ -114,7 +135,7 @@ Public Class ClientTree
         Environment.SetEnvironmentVariable("TEMP", ProcessTemp)
         Environment.SetEnvironmentVariable("SystemRoot", Path.Combine(Root, "win"))
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(ProcessTemp, "reg"))
-        Environment.CurrentDirectory = Path.Combine(Root, "run")
+        Environment.CurrentDirectory = GisTemp
         Dim gd As New GistCore.GlobalData
         gd.AssignDefaultGlobalValues()
         Assert.True(GistCore.Storage.Get_GISTALLERSYS(gd))
