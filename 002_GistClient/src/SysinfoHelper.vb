@@ -284,7 +284,8 @@ Module SysinfoHelper
             Logging.Writelog("GetMyIP()")
 
             Dim t_client As New WebClient()
-            Dim t_data As String = t_client.DownloadString("http://checkip.dyndns.org")
+            Dim t_url As String = If(System.Configuration.ConfigurationManager.AppSettings("SysinfoHelper.CheckIPUrl"), "http://checkip.dyndns.org")
+            Dim t_data As String = t_client.DownloadString(t_url)
             Dim t_reg As String = "Address:(.+)/body"
             Dim t_str = Text.RegularExpressions.Regex.Matches(t_data, t_reg)(0).ToString
             t_str = t_str.Replace("Address:", String.Empty).Replace("</body", String.Empty).Trim()

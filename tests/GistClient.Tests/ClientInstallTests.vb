@@ -66,17 +66,35 @@ Public Class ClientInstallTests
             Using t_receiver As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TmyReceiver.exe") &
                                                                                   """ http://127.0.0.1:8089/tmy/ """ & t_received & """") With {
                                                               .UseShellExecute = False, .RedirectStandardOutput = True})
-                Assert.Equal("listening", t_receiver.StandardOutput.ReadLine())
-                Try
-                    Assert.Equal(0, t.RunApp(True))
-                Finally
-                    t_receiver.Kill()
-                End Try
+                Using t_checkip As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CheckIpService.exe") &
+                                                                                     """ http://127.0.0.1:8090/") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                    Assert.Equal("listening", t_receiver.StandardOutput.ReadLine())
+                    Assert.Equal("listening", t_checkip.StandardOutput.ReadLine())
+                    Try
+                        Assert.Equal(0, t.RunApp(True))
+                    Finally
+                        t_receiver.Kill()
+                        t_checkip.Kill()
+                    End Try
+                End Using
             End Using
 
             Dim t_posted As String = Assert.Single(Directory.GetFiles(Path.Combine(t_received, "TMY")))
             Assert.Matches("^[0-9A-Fa-f]{32}$", Path.GetFileName(t_posted))
             Assert.Equal(New Byte() {22, 1}, File.ReadAllBytes(t_posted).Take(2).ToArray())
+            ' The zip inside, each byte unmasked as RepackTly masks it, holds the address the service saw.
+            Dim t_bytes As Byte() = File.ReadAllBytes(t_posted).Skip(2).ToArray()
+            Dim t_zip(t_bytes.Length - 1) As Byte
+            Dim t_blocks As Integer = (t_bytes.Length Mod 1024) + 1
+            For idx As Integer = 0 To t_bytes.Length - 1
+                Dim t_key2 As Integer = ((idx + 1) Mod 255) + 1
+                t_zip(idx) = CByte(t_bytes(idx) Xor (1 + ((idx + 1) * t_blocks) Mod 255) Xor (1 + (t_key2 * (((t_key2 * t_blocks) Mod 512) + 1)) Mod 255) Xor
+                                   If(idx = 0, 0, t_bytes(idx - 1)))
+            Next
+            Using t_archive As New IO.Compression.ZipArchive(New MemoryStream(t_zip)),
+                  t_myip As New StreamReader(t_archive.Entries.Single(Function(e) e.Name = "myip.ini").Open())
+                Assert.Equal("127.0.0.1", t_myip.ReadLine())
+            End Using
             Assert.False(t.Exists("bt/GiDesk/DEMO/.tmy"))
             Assert.False(t.Exists("bt/GiDesk/DEMO/.tly"))
         End Using

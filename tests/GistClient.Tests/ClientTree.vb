@@ -102,6 +102,7 @@ Public Class ClientTree
     Public Function RunApp(Optional ByVal p_tmy As Boolean = False) As Integer
         File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App.exe.config"),
                           "<configuration><appSettings><add key=""GiSocketHttp.PostUrl"" value=""http://127.0.0.1:8089/tmy/"" />" &
+                          "<add key=""SysinfoHelper.CheckIPUrl"" value=""http://127.0.0.1:8090/"" />" &
                           "<add key=""TMYenabled"" value=""" & p_tmy.ToString & """ /></appSettings></configuration>")
         Return Run("App.exe")
     End Function
