@@ -63,27 +63,22 @@ Public Class ClientInstallTests
             t.Write("gistemp/GisUpdates/infogiserver.ini", "[giserver]", "giserverDir=C:\GIS\giserver")
             t.Write("gisroot/GiStorico/.GPIACU/tly.w", "tally")
             Dim t_received As String = Path.Combine(t.Root, "received")
-            Using t_receiver As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TmyReceiver.exe") &
-                                                                                  """ http://127.0.0.1:8089/tmy/ """ & t_received & """") With {
-                                                              .UseShellExecute = False, .RedirectStandardOutput = True})
-                Using t_checkip As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CheckIpService.exe") &
-                                                                                     """ http://127.0.0.1:8090/") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-                    Assert.Equal("listening", t_receiver.StandardOutput.ReadLine())
-                    Assert.Equal("listening", t_checkip.StandardOutput.ReadLine())
-                    Try
-                        Assert.Equal(0, t.RunApp(True))
-                    Finally
-                        t_receiver.Kill()
-                        t_checkip.Kill()
-                    End Try
-                End Using
+            Using t_receiver As Process = t.StartServer("TmyReceiver.exe", "http://127.0.0.1:8089/tmy/", """" & t_received & """"),
+                  t_checkip As Process = t.StartServer("CheckIpService.exe", "http://127.0.0.1:8090/")
+                Try
+                    Assert.Equal(0, t.RunApp(True))
+                Finally
+                    t_receiver.Kill()
+                    t_checkip.Kill()
+                End Try
             End Using
 
             Dim t_posted As String = Assert.Single(Directory.GetFiles(Path.Combine(t_received, "TMY")))
             Assert.Matches("^[0-9A-Fa-f]{32}$", Path.GetFileName(t_posted))
-            Assert.Equal(New Byte() {22, 1}, File.ReadAllBytes(t_posted).Take(2).ToArray())
+            Dim t_post As Byte() = File.ReadAllBytes(t_posted)
+            Assert.Equal(New Byte() {22, 1}, t_post.Take(2).ToArray())
             ' The zip inside, each byte unmasked as RepackTly masks it, holds the address the service saw.
-            Dim t_bytes As Byte() = File.ReadAllBytes(t_posted).Skip(2).ToArray()
+            Dim t_bytes As Byte() = t_post.Skip(2).ToArray()
             Dim t_zip(t_bytes.Length - 1) As Byte
             Dim t_blocks As Integer = (t_bytes.Length Mod 1024) + 1
             For idx As Integer = 0 To t_bytes.Length - 1

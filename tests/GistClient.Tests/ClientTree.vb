@@ -130,6 +130,14 @@ Public Class ClientTree
         End Using
     End Function
 
+    ''' <summary>Starts a stand-in server of the test folder and waits until it says it listens.</summary>
+    Public Function StartServer(ByVal p_exe As String, ByVal ParamArray p_args() As String) As Process
+        Dim t_proc As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, p_exe) & """ " & String.Join(" ", p_args)) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        Assert.Equal("listening", t_proc.StandardOutput.ReadLine())
+        Return t_proc
+    End Function
+
     ''' <summary>GistCore set up in this process as App does it, on this machine's files.</summary>
     Public Function NewGlobalData() As GistCore.GlobalData
         Directory.CreateDirectory(Path.Combine(ProcessTemp, "Gistaller.logs/logclient"))
