@@ -242,8 +242,9 @@ Public Module Aliaser
 			' Environment variables are expanded after the loop, so their values are never scanned
 			' for ${...} tokens.
 			lv_string = SubstEnvVars(p_GlobalData, lv_string)
-			' Two passes collapse runs of up to four backslashes into one.
-			lv_string = lv_string.Replace("/", "\").Replace("\\", "\").Replace("\\", "\")
+			' Two passes collapse runs of up to four backslashes into one. A leading pair, a network
+			' share, stays a pair.
+			lv_string = If(lv_string.StartsWith("\\") OrElse lv_string.StartsWith("//"), "\", "") & lv_string.Replace("/", "\").Replace("\\", "\").Replace("\\", "\")
 			Logging.Writelog("resolved in: " & lv_string)
 			Logging.PopLog()
 			Return lv_string

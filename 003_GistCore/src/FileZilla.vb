@@ -131,8 +131,8 @@ Module FileZilla
             WriteLog(p_GlobalData.Paths.FZserverexe)
 
             '   se la directory non esiste, la crea
-            If Directory.Exists(p_GlobalData.Paths.giserver_P.giserverTmpDir) = False Then
-                Directory.CreateDirectory(p_GlobalData.Paths.giserver_P.giserverTmpDir)
+            If Directory.Exists(p_GlobalData.Paths.giserver_P.giserverTmpDir.Replace(ControlChars.Quote, String.Empty)) = False Then
+                Directory.CreateDirectory(p_GlobalData.Paths.giserver_P.giserverTmpDir.Replace(ControlChars.Quote, String.Empty))
             End If
 
 
@@ -256,8 +256,8 @@ Module FileZilla
             WriteLog(p_GlobalData.Paths.FZserverexe)
 
             '   se la directory non esiste, la crea
-            If Directory.Exists(p_GlobalData.Paths.giserver_P.giserverTmpDir) = False Then
-                Directory.CreateDirectory(p_GlobalData.Paths.giserver_P.giserverTmpDir)
+            If Directory.Exists(p_GlobalData.Paths.giserver_P.giserverTmpDir.Replace(ControlChars.Quote, String.Empty)) = False Then
+                Directory.CreateDirectory(p_GlobalData.Paths.giserver_P.giserverTmpDir.Replace(ControlChars.Quote, String.Empty))
             End If
 
 
@@ -551,8 +551,8 @@ Module FileZilla
             WriteLog(p_GlobalData.Paths.FZserverexe)
 
             '   se la directory non esiste, la crea
-            If Directory.Exists(p_GlobalData.Paths.giserver_P.giserverTmpDir) = False Then
-                Directory.CreateDirectory(p_GlobalData.Paths.giserver_P.giserverTmpDir)
+            If Directory.Exists(p_GlobalData.Paths.giserver_P.giserverTmpDir.Replace(ControlChars.Quote, String.Empty)) = False Then
+                Directory.CreateDirectory(p_GlobalData.Paths.giserver_P.giserverTmpDir.Replace(ControlChars.Quote, String.Empty))
             End If
 
 
@@ -655,8 +655,8 @@ Module FileZilla
             WriteLog(p_GlobalData.Paths.FZserverexe)
 
             '   se la directory non esiste, la crea
-            If Directory.Exists(p_GlobalData.Paths.giserver_P.giserverTmpDir) = False Then
-                Directory.CreateDirectory(p_GlobalData.Paths.giserver_P.giserverTmpDir)
+            If Directory.Exists(p_GlobalData.Paths.giserver_P.giserverTmpDir.Replace(ControlChars.Quote, String.Empty)) = False Then
+                Directory.CreateDirectory(p_GlobalData.Paths.giserver_P.giserverTmpDir.Replace(ControlChars.Quote, String.Empty))
             End If
 
 

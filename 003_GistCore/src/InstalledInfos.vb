@@ -367,6 +367,7 @@ Public Module InstalledInfos
 
             Dim _List As IDictionaryEnumerator = p_GlobalData.ActiveGIS.Installazioni.GetEnumerator
             p_GlobalData.ActiveGIS.SelectedServersCount = 0
+            p_GlobalData.ActiveGIS.SelectedServersNames = New String(128) {}
             While _List.MoveNext
                 Dim xinstall As s__Installation_SiglaIni = CType(_List.Value, s__Installation_SiglaIni)
 
@@ -453,6 +454,7 @@ Public Module InstalledInfos
             If Not IO.Directory.Exists(IO.Path.GetDirectoryName(p_GlobalData.Paths.GiDesk_P.GideskServerListIniPath)) Then
                 Logging.Writelog("non trovo la dir: " + IO.Path.GetDirectoryName(p_GlobalData.Paths.GiDesk_P.GideskServerListIniPath))
                 Logging.Writelog("assume defaults")
+                Logging.PopLog()
                 Return GetServerNameHistory_Defaults(p_GlobalData)
             End If
 

@@ -94,10 +94,13 @@ Public Class OServices
                         ' command and goes straight to Stop.
                         If p_precommand >= 128 Then
                             OSservice(i).ExecuteCommand(p_precommand)
-                            ' A fixed 5 s pause comes before the wait, and the wait itself has
-                            ' no timeout.
+                            ' A fixed 5 s pause comes before the wait, and the wait itself lasts
+                            ' at most 90 s.
                             Thread.Sleep(5000)
-                            OSservice(i).WaitForStatus(ServiceControllerStatus.Stopped)
+                            Try
+                                OSservice(i).WaitForStatus(ServiceControllerStatus.Stopped, New TimeSpan(0, 0, 90))
+                            Catch ex As System.ServiceProcess.TimeoutException
+                            End Try
                             If OSservice(i).Status = ServiceControllerStatus.Stopped Then
                                 Logging.Writelog("Running Service stopped by command: " & p_nome)
                                 Logging.Writelog(Boolean.TrueString)
@@ -155,8 +158,8 @@ Public Class OServices
     End Function
 
     ''' <summary>
-    ''' Paused and Stopped both lead to Start. Any other status, pending states included, counts
-    ''' as already running and returns True.
+    ''' Paused leads to Continue and Stopped to Start. Any other status, pending states included,
+    ''' counts as already running and returns True.
     ''' </summary>
     Public Function StartService(ByVal p_globaldata As GlobalData, ByVal p_nome As String) As Boolean
         Try
@@ -167,7 +170,7 @@ Public Class OServices
                 If OSservice(i).ServiceName = p_nome Then
                     If OSservice(i).Status.Equals(ServiceControllerStatus.Paused) Or OSservice(i).Status.Equals(ServiceControllerStatus.Stopped) Then
                         Logging.Writelog("Starting...")
-                        OSservice(i).Start()
+                        If OSservice(i).Status.Equals(ServiceControllerStatus.Paused) Then OSservice(i).Continue() Else OSservice(i).Start()
                         Logging.Writelog("Waiting (max 90s)...")
                         Dim t As New TimeSpan(0, 0, 90)
                         ' If 90 s pass first, WaitForStatus throws

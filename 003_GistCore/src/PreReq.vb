@@ -75,9 +75,9 @@ Public Module PreReq
                 ' creo istanza run e imposto parametri
                 Dim t_setup As New Process
                 With t_setup.StartInfo
-                    ' Setup receives the unzip folder and then, in quotes, the folder of the
-                    ' installer log.
-                    .Arguments = t_UnzippingDir02 & " " & """" & Path.GetDirectoryName(GistallerLogFilePath) & """"
+                    ' Setup receives the unzip folder and then the folder of the installer log,
+                    ' each in quotes.
+                    .Arguments = """" & t_UnzippingDir02 & """ """ & Path.GetDirectoryName(GistallerLogFilePath) & """"
                     .CreateNoWindow = True
                     .ErrorDialog = True
                     .FileName = t_setupcmd

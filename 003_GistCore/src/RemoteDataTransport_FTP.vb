@@ -862,7 +862,7 @@ Public Module RemoteDataTransport_FTP
             iss.Close()
             Dim t_isserverclient As Boolean
             t_isserverclient = False
-            If t_info.IndexOf("giserverDir=/opt/giserver") > 0 Then
+            If t_info.IndexOf("giserverDir=/opt/giserver") >= 0 Then
                 t_isserverclient = True
             End If
 

@@ -165,6 +165,7 @@ Public Module Storage
 , p_IsGistPackinglist _
 , t_productpack _
 ) Then
+                        t_File.Close()
                         WriteLog(Boolean.FalseString)
                         PopLog()
                         Return False
@@ -221,7 +222,8 @@ Public Module Storage
                         ' False. A new key whose NewVer is already mapped is skipped without a
                         ' message: the mapped pack is either an installer pack or the same pack
                         ' from a sigla loaded earlier. So among history sources the first one
-                        ' loaded keeps the entry.
+                        ' loaded keeps the entry, and stands for the skipped pack when the most
+                        ' recent one is marked.
                         Case False
                             'no install
                             'provo ad aggiungere solo se key non già presente
@@ -236,6 +238,7 @@ Public Module Storage
                                 'comunque aggiorna l'installed solo se Newvalue non è già nel rispettivo dictionary
                                 If p_GlobalData.Product.InstallerPacks.ContainsKey(t_NewVer) Then
                                     WriteLog("esiste come Product.InstallerPacks, non add")
+                                    t_gistleftkey = DirectCast(p_GlobalData.Product.InstallerPacks(t_NewVer), String)
                                 Else
                                     WriteLog("non esiste come Product.InstallerPacks, add")
                                     p_GlobalData.Product.ProductPacks.Add(t_key, t_productpack)
@@ -359,6 +362,7 @@ Public Module Storage
             End If
 
             Dim t_apathsubcount As String
+            Dim t_inipath As String = t_apath
             t_FileRead = New IO.StreamReader(t_apath)
             Dim t_prodan_check As Boolean = False
             While True
@@ -630,7 +634,7 @@ Public Module Storage
             t_FileRead.Close()
             ' The check looks at the state after the whole file, so one complete block anywhere is
             ' enough.
-            If t_prodan_check = False Then AbEnd(p_GlobalData, 1, Nothing, Nothing, Nothing, "Il file del prodotto contiene informazioni errate, path: " + t_apath)
+            If t_prodan_check = False Then AbEnd(p_GlobalData, 1, Nothing, Nothing, Nothing, "Il file del prodotto contiene informazioni errate, path: " + t_inipath)
             WriteLog(Boolean.TrueString)
             PopLog()
             Return True
@@ -754,6 +758,8 @@ Public Module Storage
                 PopLog()
                 Return False
             End If
+            WriteLog(Boolean.TrueString)
+            PopLog()
             Return True
         Catch ex As Exception
             AbEnd(p_GlobalData, 1, Nothing, GetTraceInfos(ex), ex.Message, Nothing)
@@ -1750,13 +1756,13 @@ Public Module Storage
                     p_GlobalData.UIforms.ServerNameHistory(i) = p_GlobalData.UIforms.ServerNameHistory(i + 1)
                 Next
                 t_listcount = p_GlobalData.UIforms.ServerNameHistoryCount - 1
-                p_GlobalData.UIforms.ServerNameHistory(t_listcount + 1) = String.Empty
+                p_GlobalData.UIforms.ServerNameHistory(t_listcount) = String.Empty
             Else
                 t_listcount = p_GlobalData.UIforms.ServerNameHistoryCount
             End If
 
             'caso limite con campo full
-            If t_listcount = p_GlobalData.UIforms.ServerNameHistory.GetUpperBound(0) Then
+            If t_listcount >= p_GlobalData.UIforms.ServerNameHistory.GetUpperBound(0) Then
                 WriteLog("history full")
                 t_listcount = p_GlobalData.UIforms.ServerNameHistory.GetUpperBound(0)
             End If

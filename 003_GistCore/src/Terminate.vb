@@ -56,7 +56,7 @@ Public Module Terminate
             ' 501. The lock and file removal helpers also ignore this code.
             If (p_Errno = 2147483615) Then
                 MsgBox("Si è verificata una grave anomalia in fase di installazione.", _
-                       MsgBoxStyle.Critical + MsgBoxStyle.SystemModal + MsgBoxStyle.Question, _
+                       MsgBoxStyle.Critical + MsgBoxStyle.SystemModal, _
                         GistallerTitle)
 
                 Writelog(">>>>>___________________________________________________________________________________________________")
@@ -169,7 +169,7 @@ Public Module Terminate
                         MsgBox("Chiusura forzata dall'utente.", MsgBoxStyle.Information + MsgBoxStyle.SystemModal, GistallerTitle)
 
                     Case Else
-                        MsgBox("Si è verificata un'anomalia in fase di installazione.", MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.SystemModal, GistallerTitle)
+                        MsgBox("Si è verificata un'anomalia in fase di installazione.", MsgBoxStyle.Critical + MsgBoxStyle.SystemModal, GistallerTitle)
                 End Select
             Else
                 If p_Errno = 0 Then
@@ -237,7 +237,7 @@ Public Module Terminate
 
                 ' A failed removal only shows a message; cleanup continues.
                 If RemoveRemoteTEMP(p_globaldata, p_Errno) = False Then
-                    MsgBox("Cancellazione dei file temporanei remoti non riuscita.", MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.SystemModal)
+                    MsgBox("Cancellazione dei file temporanei remoti non riuscita.", MsgBoxStyle.Critical + MsgBoxStyle.SystemModal)
                 End If
 
             End If

@@ -2,7 +2,7 @@
 ' whose GetServices() Mono does not implement. It keeps the members GistCore's OServices calls.
 ' The services are the files of one folder, named by the environment variable GIST_SERVICES_DIR:
 ' the file name is the service name, its first line the status (Running, Stopped, Paused, ...).
-' Start and Stop rewrite that line; no program stands behind a service, so a custom command
+' Start, Continue and Stop rewrite that line; no program stands behind a service, so a custom command
 ' (ExecuteCommand) changes nothing, and a status written by another process is seen on the next read.
 Imports System.IO
 
@@ -45,12 +45,18 @@ Namespace System.ServiceProcess
             End Get
         End Property
 
+        ''' <summary>As the service manager does, a service that is not stopped is not started.</summary>
         Public Sub Start()
+            If Status <> ServiceControllerStatus.Stopped Then Throw New InvalidOperationException("service " & ServiceName & " is " & Status.ToString())
             File.WriteAllText(m_path, ServiceControllerStatus.Running.ToString() & Environment.NewLine)
         End Sub
 
         Public Sub [Stop]()
             File.WriteAllText(m_path, ServiceControllerStatus.Stopped.ToString() & Environment.NewLine)
+        End Sub
+
+        Public Sub [Continue]()
+            File.WriteAllText(m_path, ServiceControllerStatus.Running.ToString() & Environment.NewLine)
         End Sub
 
         Public Sub ExecuteCommand(ByVal p_command As Integer)
@@ -70,6 +76,15 @@ Namespace System.ServiceProcess
         End Sub
 
         Public Sub Close()
+        End Sub
+    End Class
+
+    ''' <summary>What WaitForStatus throws when the time is over.</summary>
+    Public Class TimeoutException
+        Inherits Runtime.InteropServices.ExternalException
+
+        Public Sub New(ByVal p_message As String)
+            MyBase.New(p_message)
         End Sub
     End Class
 End Namespace

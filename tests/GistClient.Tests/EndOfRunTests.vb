@@ -48,16 +48,19 @@ Public Class EndOfRunTests
                     t_out.Write("setup")
                 End Using
             End Using
-            t.Write("bt/giserver/pre/PREREQ.vc/old.txt", "old")
+            t.Write("bt/giserver/pre/PREREQ vc/old.txt", "old")
 
-            t.Run("AbEndRunner.exe", "prereq", """" & t_zip & """", """${GISERVER}/pre/PREREQ.vc""")
+            t.Run("AbEndRunner.exe", "prereq", """" & t_zip & """", """${GISERVER}/pre/PREREQ vc""")
 
-            Assert.True(t.Exists("bt/giserver/pre/PREREQ.vc/SETUP.cmd"))
-            Assert.False(t.Exists("bt/giserver/pre/PREREQ.vc/old.txt"))
+            Assert.True(t.Exists("bt/giserver/pre/PREREQ vc/SETUP.cmd"))
+            Assert.False(t.Exists("bt/giserver/pre/PREREQ vc/old.txt"))
             ' Mono starts no program whose path begins with "\", as the resolved one does here: the
-            ' run ends there on this machine, after SETUP.cmd was found in the folder.
-            Assert.Contains("t_setupcmd: " & Path.Combine(t.BT, "giserver/pre/PREREQ.vc").Replace("/", "\") & "/SETUP.cmd",
-                            t.Read("gistemp/Gistaller.logs/logclient/Gistaller.log"))
+            ' run ends there on this machine, after SETUP.cmd was found in the folder and the
+            ' setup's arguments were set, the folder whole.
+            Dim t_dir As String = Path.Combine(t.BT, "giserver/pre/PREREQ vc").Replace("/", "\")
+            Dim t_log As String = t.Read("gistemp/Gistaller.logs/logclient/Gistaller.log")
+            Assert.Contains("t_setupcmd: " & t_dir & "/SETUP.cmd", t_log)
+            Assert.Contains(".Arguments........: """ & t_dir & """ """, t_log)
         End Using
     End Sub
 End Class

@@ -19,6 +19,26 @@ Public Class CatalogueTests
         Assert.Equal("Client test pack", t_pack.PackDesc)
         Assert.Equal("2024.1.0.0", t_pack.V_product)
         Assert.Equal(1, t_pack.ListaArchivi.Count)
+
+        ' history: the older pack is added, the one of the installer's version stands as the installer's
+        For Each t_ver As String In {"2024.0.0.0", "2024.1.0.0"}
+            CoreSetup.Write("gistemp/Gistaller.tmp/infoserver/H" & t_ver & ".ini", "Ini_Prodotto", "Name=CLIPACK", "PackDesc=Client test pack",
+                            "VersioneProdotto=" & t_ver, "Fine_Prodotto")
+        Next
+        Dim t_history As String = CoreSetup.Write("gistemp/Gistaller.tmp/infoserver/history.lst", "Prodotto=H2024.0.0.0", "Prodotto=H2024.1.0.0")
+        Assert.True(GistCore.Storage.Get_ProductPacks(False, t_history, gd))
+        Assert.Equal(2, gd.Product.ProductPacks.Count)
+        Assert.True(CType(gd.Product.ProductPacks("$AA_installatore_|Client test pack|2024.1.0.0"), Structures.s__ProductPacking).IsMostRecentInstalled)
+    End Sub
+
+    <Fact>
+    Public Sub AliasPaths_KeepEachLogNameApartAndANetworkShare()
+        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
+        Dim t_two As String = GistCore.Aliaser.SynResolver("${GISLOGFILE:a}/${GISLOGFILE:b}", gd, Enums.e__TipoSubst.Sistema)
+        Assert.DoesNotContain("}", t_two)
+        Assert.Matches("a_\d+\\.*b_\d+$", t_two)
+        gd.Ini.gisrootini.GisAppliRootPath = "\\srv\gis"
+        Assert.Equal("\\srv\gis\x", GistCore.Aliaser.SynResolver("${GISTUDIO}/x", gd, Enums.e__TipoSubst.Sistema))
     End Sub
 
     <Fact>
@@ -34,14 +54,30 @@ Public Class CatalogueTests
 
     <Fact>
     Public Sub InstalledSigle_AreListedAndEmptyFoldersDropped()
-        CoreSetup.Write("bt/GiDesk/SIG1/ini/sigla.ini", "[GIDESK]", "TipoClient=acucvm", "Connessione=LA")
+        If Directory.Exists(Path.Combine(CoreSetup.BT, "GiDesk")) Then Directory.Delete(Path.Combine(CoreSetup.BT, "GiDesk"), True)
+        CoreSetup.Write("bt/GiDesk/SIG1/ini/sigla.ini", "[GIDESK]", "TipoClient=acucvm", "Connessione=LA", "[giserver]", "NomeServer=srv01")
         Directory.CreateDirectory(Path.Combine(CoreSetup.BT, "GiDesk/OLD"))
         Directory.CreateDirectory(Path.Combine(CoreSetup.BT, "giserver/ini/loc"))
         Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
         Assert.True(GistCore.InstalledInfos.GetInstallationInfo(gd))
+        Assert.True(GistCore.InstalledInfos.GetInstallationInfo(gd))
         Assert.True(gd.ActiveGIS.Installazioni.ContainsKey("SIG1"))
+        Assert.Equal(1, gd.ActiveGIS.LocalNames.Count)
+        Assert.Equal(1, gd.ActiveGIS.SelectedServersCount)
         Assert.False(Directory.Exists(Path.Combine(CoreSetup.BT, "GiDesk/OLD")))
         Assert.Contains("SIG1", File.ReadAllText(Path.Combine(CoreSetup.BT, "giserver/ini/loc/listasigle.ini")))
+    End Sub
+
+    <Fact>
+    Public Sub ClientSiglaIni_ThinOptionsNameTheGivenSigla()
+        Dim gd As GistCore.GlobalData = CoreSetup.NewGlobalData()
+        gd.Modes.GistallerType = Enums.e__GistallerType.NET_LOCALS_ONLY
+        gd.UpdatingCOBOL.Version = Enums.e__COBOL.COBOL_7032
+        gd.ActiveGIS.InfoSiglaToInstall.Nome = "SIG1"
+        Dim t_ini As String = CoreSetup.Write("bt/GiDesk/CLI2/ini/sigla.ini", "[ACUCORP]", "OpzioniThin=old")
+        CoreSetup.Write("bt/GiDesk/Gis/ini/sigla.ini", "[GIDESK]", "Versione=3.4.0000.0000")
+        Assert.True(GistCore.DesktopMenu.UpdateSiglaIni_Sigla(gd, False, "CLI2"))
+        Assert.Matches("OpzioniThin=.*<connection> -w CLI2\s", File.ReadAllText(t_ini))
     End Sub
 
     <Fact>

@@ -20,6 +20,8 @@ Public Class ServiceTests
         Environment.SetEnvironmentVariable("GIST_SERVICES_DIR", Path.Combine(CoreSetup.Root, "services"))
         Dim t_acuconnect As String = CoreSetup.Write("services/AcuConnect 5632", "Running")
         CoreSetup.Write("services/FileZilla Server", "Stopped")
+        Dim t_paused As String = CoreSetup.Write("services/GisPaused", "Paused")
+        Dim t_commanded As String = CoreSetup.Write("services/GisCommanded", "Running")
         Assert.True(GistCore.Storage.Get_GisAcuini(gd, CoreSetup.Write("bt/giserver/ini/GIS_acu.ini", "[ACU]", "AcuHost=srv01", "PortaAthin=5632", "AcuVersion=8032", "AcuVersionFolder=800")))
         Directory.CreateDirectory(gd.ActiveGIS.COBOL.AcuConnectDir)
 
@@ -31,6 +33,11 @@ Public Class ServiceTests
         Assert.True(t_services.IsServiceRunning(gd, "FileZilla Server"))
         Assert.True(t_services.StopServiceByName(gd, "AcuConnect 5632"))
         Assert.Equal("Stopped", File.ReadAllText(t_acuconnect).Trim())
+        Assert.True(t_services.StartService(gd, "GisPaused"))
+        Assert.Equal("Running", File.ReadAllText(t_paused).Trim())
+        ' a custom command that leaves the service running is followed by a plain stop
+        Assert.True(t_services.StopServiceByName(gd, "GisCommanded", 128))
+        Assert.Equal("Stopped", File.ReadAllText(t_commanded).Trim())
         t_services.ReleaseAll()
 
         Dim t_any, t_active, t_updating, t_running, t_registered As Boolean

@@ -96,6 +96,18 @@ Public Class StorageWritersTests
         gd.UIforms.NomeIpServer = "srv02"
         Assert.True(GistCore.Storage.Update_ServerNamesHistory(gd))
         Assert.Equal({"[LRU]", "S00=srv02", "S01=srv01"}, File.ReadAllLines(gd.Paths.GiDesk_P.GideskServerListIniPath).Take(3).ToArray())
+        ' a full history drops its last name for a new one, and moves a known one to the top
+        For t_ix As Integer = 0 To 32
+            gd.UIforms.ServerNameHistory(t_ix) = "srv" & t_ix
+        Next
+        gd.UIforms.ServerNameHistoryCount = 33
+        For Each t_name As String In {"srvnew", "srv5"}
+            gd.UIforms.NomeIpServer = t_name
+            Assert.True(GistCore.Storage.Update_ServerNamesHistory(gd))
+            Assert.Equal(33, gd.UIforms.ServerNameHistoryCount)
+            Assert.Equal(t_name, gd.UIforms.ServerNameHistory(0))
+        Next
+        Assert.Equal("srvnew", gd.UIforms.ServerNameHistory(1))
 
         Environment.CurrentDirectory = CoreSetup.Root
         gd.Paths.HomeDir = "home"
