@@ -749,8 +749,8 @@ Module GiServerStandardPatching
             'ReadInfo, Unzip, Install, etc.. till no other packs to install (normal)
             For ciclo As Integer = 0 To r_onfile_zp.Length - 1
                 ' Each pack runs install, setup and post-actions before the next pack starts. A
-                ' pack skipped for another OS still returns True, so setup and post-actions still
-                ' run for it.
+                ' pack skipped for another OS returns True with no setup and no post-actions left
+                ' to run.
                 If Not ArkivePatch_InstallOnePack(r_arkiveini, r_onfile_zp(ciclo)) Then
                     Logging.Writelog(Boolean.FalseString)
                     Logging.PopLog()
@@ -807,6 +807,8 @@ Module GiServerStandardPatching
                     If gv_GSYS.GetGistallerSysData.IsWinOSx64 Then
                         'la patch non e' per questo ambiente
                         Logging.Writelog("NOT for WinOSx64, TARGET gOS is: " & gOS)
+                        gSetupLineCmd = "null"
+                        gPostActions = "null"
                         Logging.Writelog(Boolean.TrueString)
                         Logging.PopLog()
                         Return True
@@ -815,6 +817,8 @@ Module GiServerStandardPatching
                     If Not gv_GSYS.GetGistallerSysData.IsWinOSx64 Then
                         'la patch non e' per questo ambiente
                         Logging.Writelog("NOT for WinOSx32, TARGET gOS is: " & gOS)
+                        gSetupLineCmd = "null"
+                        gPostActions = "null"
                         Logging.Writelog(Boolean.TrueString)
                         Logging.PopLog()
                         Return True
@@ -825,6 +829,8 @@ Module GiServerStandardPatching
                         'nota: le arkipatch WinOSx64 e x32 non sono mai ANY = x ambedue
                         'Solo quelle espresse come WinOS in giserverinstall.txt mp-section can be of ANY-of-3
                         Logging.Writelog("NOT for WinOS, TARGET gOS is: " & gOS)
+                        gSetupLineCmd = "null"
+                        gPostActions = "null"
                         Logging.Writelog(Boolean.TrueString)
                         Logging.PopLog()
                         Return True

@@ -772,9 +772,8 @@ Module GiServerTecnoPatching
             ' Each pack is described by an ini in this folder that has the pack's name.
             t_inidir = Path.Combine(gv_BaseUdir, "ini")
             Dim t_ix As Integer
-            ' Setup and post actions run after every pack. That includes a pack that
-            ' ArkivePatch_InstallOnePack skipped for another platform, because a skip also returns
-            ' True.
+            ' Setup and post actions run after every pack. A pack that ArkivePatch_InstallOnePack
+            ' skipped for another platform returns True with neither left to run.
             For t_ix = 0 To t_zipfiles.Length - 1
                 If Not ArkivePatch_InstallOnePack(t_inidir, t_zipfiles( t_ix)) Then
                     Logging.Writelog(Boolean.FalseString)
@@ -835,6 +834,8 @@ Module GiServerTecnoPatching
             Case "WinOSx32"
                 If gv_GSYS.GetGistallerSysData.IsWinOSx64 Then
                     Logging.Writelog("NOT for WinOSx64, TARGET gOS is: " & gOS)
+                    gSetupLineCmd = "null"
+                    gPostActions = "null"
                     Logging.Writelog(Boolean.TrueString)
                     Logging.PopLog()
                     Return TRUE
@@ -843,6 +844,8 @@ Module GiServerTecnoPatching
             Case "WinOSx64"
                 If  Not gv_GSYS.GetGistallerSysData.IsWinOSx64 Then
                     Logging.Writelog("NOT for WinOSx32, TARGET gOS is: " & gOS)
+                    gSetupLineCmd = "null"
+                    gPostActions = "null"
                     Logging.Writelog(Boolean.TrueString)
                     Logging.PopLog()
                     Return TRUE
@@ -851,6 +854,8 @@ Module GiServerTecnoPatching
             Case "WinOS"
                 If  (gPA = "32" AndAlso gv_GSYS.GetGistallerSysData.IsWinOSx64) Then
                     Logging.Writelog("NOT for this WinOS, TARGET -> gOS:" & gOS & " -> gPA:" & gPA)
+                    gSetupLineCmd = "null"
+                    gPostActions = "null"
                     Logging.Writelog(Boolean.TrueString)
                     Logging.PopLog()
                     Return TRUE
@@ -858,6 +863,8 @@ Module GiServerTecnoPatching
 
                 If  (gPA = "64" AndAlso Not gv_GSYS.GetGistallerSysData.IsWinOSx64) Then
                     Logging.Writelog("NOT for this WinOS, TARGET -> gOS:" & gOS & " -> gPA:" & gPA)
+                    gSetupLineCmd = "null"
+                    gPostActions = "null"
                     Logging.Writelog(Boolean.TrueString)
                     Logging.PopLog()
                     Return TRUE
@@ -865,6 +872,8 @@ Module GiServerTecnoPatching
 
             Case Else
                 Logging.Writelog("NOT for this WinOS, TARGET -> gOS:" & gOS & " -> gPA:" & gPA)
+                gSetupLineCmd = "null"
+                gPostActions = "null"
                 Logging.Writelog(Boolean.TrueString)
                 Logging.PopLog()
                 Return TRUE

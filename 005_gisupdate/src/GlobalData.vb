@@ -169,12 +169,12 @@ Module GlobalData
                 "Gistaller.boot" + Konstants.k__dsp + "PreGis.ini"
             gv_gistlockpath = gv_GISTEMP + Konstants.k__dsp + _
                 "Gistaller.locks" + Konstants.k__dsp + "Gistaller.lock"
-            ' The timestamp is taken once, when this runs. Milliseconds are padded to three
-            ' digits, so 7 becomes "007".
+            ' The timestamp is taken once, when this runs. Its separators become dots, since a
+            ' file name holds no colon. Milliseconds are padded to three digits, so 7 becomes "007".
             gv_LogFilePath = gv_GISTEMP + Konstants.k__dsp + _
                 "Gistaller.logs" + Konstants.k__dsp + _
                 "logserver" + Konstants.k__dsp + _
-                "gisupdate_" + Now.ToLongTimeString() + "." + Now.Millisecond.ToString().PadLeft(3, "0"c) + ".log"
+                "gisupdate_" + Now.ToLongTimeString().Replace(":", ".") + "." + Now.Millisecond.ToString().PadLeft(3, "0"c) + ".log"
 
             gv_giserverdir = _
                 Fx_ComposeBTdir() & _

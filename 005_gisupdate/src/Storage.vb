@@ -46,7 +46,7 @@ Module Storage
                 If line Is Nothing Then Exit Do
                 Logging.Writelog("line> " & line)
 
-                parms = line.Split("=")
+                parms = line.Split("=".ToCharArray, 2)
                 Select Case parms(0)
                     Case "gUnzipDir"
                         gUnzipDir = SupportFx.SynResolver(parms(1))
@@ -181,7 +181,7 @@ Module Storage
                 If line Is Nothing Then Exit Do
                 Logging.Writelog("line> " & line)
 
-                parms = line.Split("=")
+                parms = line.Split("=".ToCharArray, 2)
                 Select Case parms(0)
                     Case "gUnzipDir"
                         ' In this file, values keep any double quotes because only SynResolver is

@@ -17,10 +17,10 @@ Module SupportFx
 
             Logging.Writelog("in: " & _path)
 
-            ' Replace("\\", "\") makes a single pass: it halves runs of backslashes and also
-            ' shortens a leading UNC "\\" to one backslash.
+            ' Replace("\\", "\") makes a single pass: it halves runs of backslashes. A leading UNC
+            ' "\\" stays.
             _path = _path.Replace("/", "\")
-            _path = _path.Replace("\\", "\")
+            _path = If(_path.StartsWith("\\"), "\", "") & _path.Replace("\\", "\")
 
             ' Tokens are case-sensitive, hence the two spellings of some names below. Each token
             ' ends in "}", so a shorter token such as ${GISERVER} never matches inside
@@ -80,9 +80,9 @@ Module SupportFx
 
             ' Separators are normalised again because inserted values can end in a backslash, or
             ' contain "/". For example, "C:\Gis\" & "\LS_FILE" gives a doubled separator that this
-            ' pass collapses.
+            ' pass collapses. A network share's leading pair stays.
             _path = _path.Replace("/", "\")
-            _path = _path.Replace("\\", "\")
+            _path = If(_path.StartsWith("\\"), "\", "") & _path.Replace("\\", "\")
 
             Logging.Writelog("out: " & _path)
             Logging.PopLog()
@@ -185,11 +185,11 @@ Module SupportFx
         Try
             Dim _btech_dir4cobol As String
 
-            ' When GISYSTEMDIR already starts with k__dsp, the result is k__dsp alone; otherwise
-            ' k__dsp is put in front of GISYSTEMDIR. An empty GISYSTEMDIR makes Substring throw
-            ' and ends in AbEnd.
+            ' When GISYSTEMDIR already starts with k__dsp, it is taken as it is; otherwise k__dsp is
+            ' put in front of GISYSTEMDIR. An empty GISYSTEMDIR makes Substring throw and ends in
+            ' AbEnd.
             If (GlobalData.gv_GSYS.GetGistallerSysData.GISYSTEMDIR.Substring(0, 1) = GisTypeLib.Konstants.k__dsp) Then
-                _btech_dir4cobol = GisTypeLib.Konstants.k__dsp
+                _btech_dir4cobol = GlobalData.gv_GSYS.GetGistallerSysData.GISYSTEMDIR
             Else
                 _btech_dir4cobol = GisTypeLib.Konstants.k__dsp & GlobalData.gv_GSYS.GetGistallerSysData.GISYSTEMDIR
             End If

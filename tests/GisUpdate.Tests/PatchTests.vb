@@ -30,6 +30,13 @@ Public Class PatchTests
             "[MPENTRY_03]", "SourceType=FILE", "SourceName=fix1.txt", "DestPath=${GISERVER}\x32.txt", "IfExistDelete=False", "IfExistSkip=False", "TargetOS=WinOSx32"),
         "WinOS/fix1.txt", "fix", "WinOS/dirfix/d.txt", "dir"}
 
+    ''' <summary>A pack for a 32-bit OS, whose setup would leave x32.out in GISTEMP, and which would restart the installer.</summary>
+    Private Shared Function Pack32(ByVal r As GisUpdateRun, ByVal p_dir As String, ByVal p_os As String) As String()
+        r.Write("gistemp/setup_x32.sh", "#!/bin/sh", "touch x32.out")
+        Return {p_dir & "/ARKIVE/pack32.zip", "@" & r.Zip("work/pack32.zip", "q.txt", "q"),
+                p_dir & "/ini/pack32.ini", PackIni(p_os, "gUnzipDir=${GISERVER}\pack32out", "gSetupLineCmd=sh", "gSetupLineParms=setup_x32.sh", "gPostActions=GISTrestart:S")}
+    End Function
+
     <Fact>
     Public Sub Uzgdk_ExtractsTheStoredMiniPatchInPlace()
         Using r As New GisUpdateRun
@@ -54,12 +61,12 @@ Public Class PatchTests
     <Fact>
     Public Sub Gsp_AppliesMiniPatchesAndPacks_RunsTheSetupAndRecordsTheVersion()
         Using r As New GisUpdateRun
-            Dim t_setup As String = r.Write("gistemp/setup_ok.sh", "#!/bin/sh", "pwd > setup.out")
+            Dim t_setup As String = r.Write("gistemp/setup_ok.sh", "#!/bin/sh", "pwd > setup.out", "echo $1 > setup.arg")
             Process.Start("chmod", "+x " & t_setup).WaitForExit()
             Dim t_files As String = r.Zip("work/files.zip", MpFiles)
             Dim t_pack As String = r.Zip("work/pack1.zip", "p.txt", "p")
-            r.Zip("gisroot/GiStorico/giserver/upd.zip", "giserver/mp/files.zip", "@" & t_files, "giserver/ARKIVE/pack1.zip", "@" & t_pack,
-                  "giserver/ini/pack1.ini", PackIni("gUnzipDir=${GISERVER}\pack1out", "gSetupLineCmd=sh", "gSetupLineParms=setup_ok.sh"))
+            r.Zip("gisroot/GiStorico/giserver/upd.zip", New String() {"giserver/mp/files.zip", "@" & t_files, "giserver/ARKIVE/pack1.zip", "@" & t_pack,
+                  "giserver/ini/pack1.ini", PackIni("gUnzipDir=${GISERVER}\pack1out", "gSetupLineCmd=sh", "gSetupLineParms=setup_ok.sh opt=1")}.Concat(Pack32(r, "giserver", "gOS=WinOSx32")).ToArray())
             r.Write("gisroot/GiStorico/giserver/giserverUpd.ini", "[PREGISERVER]", "SetupFileName=upd.zip", "Version=3.0.0.0")
 
             Assert.Equal(0, r.Run(Args("Remote", "f6X(gsp)", "GISBASE")))
@@ -69,6 +76,9 @@ Public Class PatchTests
             Assert.False(r.Exists("bt/giserver/x32.txt"))
             Assert.True(r.Exists("bt/giserver/pack1out/p.txt"))
             Assert.Equal(r.GisTemp, File.ReadAllText(Path.Combine(r.GisTemp, "setup.out")).Trim)
+            Assert.Equal("opt=1", File.ReadAllText(Path.Combine(r.GisTemp, "setup.arg")).Trim)
+            Assert.False(r.Exists("bt/giserver/pack32out/q.txt"))
+            Assert.False(r.Exists("gistemp/x32.out"))
             Assert.Contains("V_GISERVER=3.0.0.0", File.ReadAllText(Path.Combine(r.BT, "giserver/ver/v_server.ini")))
         End Using
     End Sub
@@ -102,16 +112,18 @@ Public Class PatchTests
             Dim t_files As String = r.Zip("work/files.zip", MpFiles)
             Dim t_pack As String = r.Zip("work/pack1.zip", "p.txt", "p")
             Dim t_sys As String = r.Zip("work/sys.zip", "prereq.txt", "pre")
-            r.Zip("gisroot/GiStorico/giserver_TECNO/tecno.zip", "giserver_TECNO/mp/files.zip", "@" & t_files,
+            r.Zip("gisroot/GiStorico/giserver_TECNO/tecno.zip", New String() {"giserver_TECNO/mp/files.zip", "@" & t_files,
                   "giserver_TECNO/ARKIVE/pack1.zip", "@" & t_pack, "giserver_TECNO/ini/pack1.ini", PackIni("gUnzipDir=${GISERVER}\pack1out", "gPA=64"),
                   "giserver_TECNO/ARKIVE/sys.zip", "@" & t_sys, "giserver_TECNO/ini/sys.ini", PackIni("gImanager=IM_SYSPRE"),
                   "giserver_TECNO/ARKIVE/jdk.exe", "@" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "JdkSelfExtract.exe"),
-                  "giserver_TECNO/ini/jdk.ini", PackIni("gImanager=IM_JDKSYS"))
+                  "giserver_TECNO/ini/jdk.ini", PackIni("gImanager=IM_JDKSYS")}.Concat(Pack32(r, "giserver_TECNO", "gPA=32")).ToArray())
 
             Assert.Equal(0, r.Run(Args("Remote", "f6X(gsp)", "GISTECNO")))
             Assert.Equal("2048", r.Answer())
             Assert.True(r.Exists("bt/giserver/ini/fix1.txt"))
             Assert.True(r.Exists("bt/giserver/pack1out/p.txt"))
+            Assert.False(r.Exists("bt/giserver/pack32out/q.txt"))
+            Assert.False(r.Exists("gistemp/x32.out"))
             Assert.True(r.Exists("bt/giserver/pre/TECNO.PREREQ/prereq.txt"))
             Assert.True(r.Exists("bt/giserver/jdk/jdk1.8.0/release"))
             Assert.True(r.Exists("bt/giserver/jdk/jdk1.8.0/version.ini"))
