@@ -142,22 +142,22 @@ Public Module Konstants
     Public Const k__filezillexe As String = "FileZilla.exe"
     Public Const k__GISftpini As String = "GIS_ftp.ini"
     Public Const k__ftp As String = "ftp"
-    '//    I__M__PRESET ... idem gistaller!
+    '//  IM PRESET ... idem gistaller!
     Public Const k__IM_PREREQ As String = "IM_PreReq"
     Public Const k__IM_SYSPRE As String = "IM_SYSPRE"
     Public Const k__IM_JDKSYS As String = "IM_JDKSYS"
     Public Const k__IM_JRESYS As String = "IM_JRESYS"
-    '//  G__R__O__U__P__S ... idem gistaller!
+    '//  GROUPS ... idem gistaller!
     Public Const k__GRP_FZserver As String = "GRP_filezillaserver"
     Public Const k__GRP_ACUconnect As String = "GRP_acuconnect"
     Public Const k__GRP_giscommon As String = "GRP_giscommon"
     Public Const k__GRP_lsolve As String = "GRP_lsolve"
-    '//  G__I__S __LI__VE__EXE
+    '//  GISLIVE exe
     Public Const k__lsolveproc As String = "LiveLet"
     Public Const k__lsolvename As String = "LiveResolve"
     Public Const k__lsolvexe As String = k__lsolvename & ".exe"
     Public Const k__lsolvedeskname As String = "Assistenza GIS"
-    '//  G__I __S __L__I __V__E __files
+    '//  GISLIVE files
     Public Const k__GAbadterminate As String = k__gisupdates & "\" & "GISLIVE.BadTerminate"
     Public Const k__GAinprogress As String = k__gisupdates & "\" & "GISLIVE.IsInProgress"
     '//  GIDESK sections
@@ -197,21 +197,21 @@ Public Module Konstants
     ''' </summary>
     Public Const k__GDstartexeAliasPath As String = "${GIDESKgis}" & "\" & "System" & "\" & k__gideskstartname & "\" & k__gideskstartexe
     Public Const k__GDstartbakAliasPath As String = "${GIDESKgis}" & "\" & "System" & "\" & k__gideskstartname & "\" & k__gideskstartbak
-    '//  G_I_S_AG_GIO_RNA
+    '//  GISAGGIORNA
     Public Const k__GisAggiorna As String = "GiSaggiorna"
-    '//  G_I_S_A__S__S__I__S_T
+    '//  GISASSIST
     Public Const k__GisAssistName As String = "GisAssist"
     Public Const k__GisAssistAsyncRun As String = k__GisAssistName & "\" & k__GisAssistName & ".exe"
     Public Const k__WASinprogress As String = k__GisAssistName & "\" & "WAS.IsInProgress"
-    '//  G_I__S__E_A__L__O__C__K
+    '//  GISEA lock
     Public Const k__GISealock As String = "GISea.lock"
-    '//  G__IS_DUM__PER
+    '//  GISDUMPER
     Public Const k__GISDUMPERpath As String = "C:" & "\" & "GISDUMPER.TXT"
-    '//  G_I__S__EXP__A__N_D_ (patch dir teporaneo)
+    '//  GISEXPAND (patch dir temporaneo)
     Public Const k__GISEXPAND As String = "$GISEXPAND$"
-    '//  G_I__S__A_L__L__DI__AG
+    '//  GISALLDIAG
     Public Const k__GISalldiag As String = "HSWDIAG*.flag"
-    '//  GIS TERVER
+    '//  GISERVER
     Public Const k__giserver_UiniName As String = "giserverUpd.ini"
     Public Const k__giserverMPini As String = "giserverMP.ini"
     Public Const k__giservername As String = "giserver"
@@ -236,7 +236,7 @@ Public Module Konstants
     Public Const k__gislivename As String = "GisLive"
     Public Const k__webclientupexe As String = "WebClientUpdate.exe"
     Public Const k__webclientupparmname As String = "webclientupdateParms.txt"
-    '//  G__I__S __M__E_N__U
+    '//  GISMENU
     Public Const k__gismenu_app As String = "gismenu_app.ini"
     Public Const k__gismenu_appl As String = "gismenu_app_locale.ini"
     Public Const k__gismenu_apps As String = "gismenu_app_server.ini"
@@ -257,7 +257,7 @@ Public Module Konstants
     Public Const k__sysinstdat As String = "SYSINFOINST.dat"
     Public Const k__servergpidat As String = "server_gpi.dat"
     Public Const k__satdat As String = "SAT.dat"
-    '//  V__E__R__S__I_O__N
+    '//  VERSION
     Public Const k__versioni As String = "version" & ".ini"
     Public Const k__ServerVersionIniName As String = "v_server.ini"
     Public Const k__SiglaIniName As String = "sigla.ini"
@@ -318,7 +318,7 @@ Public Module Konstants
     Public Const k__GideskJre7ENV As String = "GISJREC732"
     Public Const k__GideskJre8ENV As String = "GISJREC832"
     Public Const k__GideskJre8x64ENV As String = "GISJREC864"
-    '//  Gistaller.__I__N_I...
+    '//  Gistaller.INI ...
     Public Const k__igm_Continue As String = "A"
     Public Const k__igm_IsLastGisNextIsNull As String = "C"
     '//   ROOTMODE 
