@@ -3,7 +3,6 @@ Imports System.Net
 Imports Microsoft.Win32
 
 Imports GisTypeLib.Enums
-Imports GisTypeLib.Enums.GisPaths
 
 Imports GisTypeLib.Structures
 
@@ -475,7 +474,7 @@ Public Module RemoteExecute
                             'col termserv con ins.pcconfig con locale
                             t_remoteCommandMode = e__RemoteCommandMode.AcuThinLocale
                         Case Else
-                            AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, "Tipo di installazione sconosciuta", "bad layout, p_GlobalData.ActiveGIS.GisLayout: " & p_GlobalData.ActiveGIS.GisLayout.ToString)
+                            AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_CriticalError, Nothing, Nothing, "Tipo di installazione sconosciuta", "bad layout, p_GlobalData.ActiveGIS.GisLayout: " & p_GlobalData.ActiveGIS.GisLayout.ToString)
                     End Select
                 Case False
                     Select Case p_GlobalData.ActiveGIS.GisLayout
@@ -493,7 +492,7 @@ Public Module RemoteExecute
                                     If p_GlobalData.Modes.UIWizardMode = e__UIWizardMode.BynaryUpdate Then
                                         t_remoteCommandMode = e__RemoteCommandMode.AcuThinRemoto
                                     Else
-                                        AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #13#")
+                                        AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_CriticalError, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #13#")
                                     End If
                                 Case e__GistallerProduct.GiDesk
                                     '       COL METODO THINCLIENT
@@ -510,7 +509,7 @@ Public Module RemoteExecute
                                         t_remoteCommandMode = e__RemoteCommandMode.AcuThinLocale
                                     End If
                                 Case Else
-                                    AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #14#")
+                                    AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_CriticalError, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #14#")
                             End Select
                         Case e__GisLayout.Is_A_RemoteUnx, e__GisLayout.Is_A_WSlike, e__GisLayout.Is_A_TermServOnFS
                             'rdesk col termserv o installazione windows da citr/normale da cd 
@@ -528,12 +527,12 @@ Public Module RemoteExecute
                                     AbEnd(p_GlobalData, 1, Nothing, Nothing, "Tipo prodotto sconosciuto", "bad product, p_GlobalData.Product.GistallerProduct: " & p_GlobalData.Product.GistallerProduct.ToString)
                             End Select
                         Case Else
-                            AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, "Tipo di installazione sconosciuta", "bad layout, p_GlobalData.ActiveGIS.GisLayout: " & p_GlobalData.ActiveGIS.GisLayout.ToString)
+                            AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_CriticalError, Nothing, Nothing, "Tipo di installazione sconosciuta", "bad layout, p_GlobalData.ActiveGIS.GisLayout: " & p_GlobalData.ActiveGIS.GisLayout.ToString)
                     End Select
             End Select
             writelog("selected remote command mode: " & t_remoteCommandMode.ToString)
-            ' AcuThinClient runs the local thin client, CitrixMetaFrameThinClient the remote one,
-            ' and Console the CVM runtime.
+            ' AcuThinLocale runs the local thin client, AcuThinRemoto the remote one, and CVM the
+            ' CVM runtime.
             Select Case t_remoteCommandMode
                 Case e__RemoteCommandMode.AcuThinLocale
                     If StartLocalAcuThin(p_GlobalData, p_fx, p_delim, p_parms, p_form) Then
@@ -769,7 +768,7 @@ Public Module RemoteExecute
                 t_thinwdir = .GetValue
             End With
             ' The sentinel default is how a missing THINPARMS entry for this version is detected.
-            If t_thinparms = "<bad THINPARMS>" Then AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #15#")
+            If t_thinparms = "<bad THINPARMS>" Then AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_CriticalError, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #15#")
 
             ' %gsd% and %gistemp% are expanded before the angle-bracket tokens, and <parms> is
             ' replaced last. So a %...% or <...> token inside the caller's parameters is passed on

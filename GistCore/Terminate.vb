@@ -52,9 +52,9 @@ Public Module Terminate
             Writelog("debuglevel....: " & DebugLevel.ToString)
             Writelog("RecursionLevel: " & RecursionLevel.ToString)
 
-            ' errno 2147483615 skips all cleanup, leaves files and locks in place, and exits with
+            ' errno k__TERMINATE_CriticalError skips all cleanup, leaves files and locks in place, and exits with
             ' 501. The lock and file removal helpers also ignore this code.
-            If (p_Errno = 2147483615) Then
+            If (p_Errno = k__TERMINATE_CriticalError) Then
                 MsgBox("Si è verificata una grave anomalia in fase di installazione.", _
                        MsgBoxStyle.Critical + MsgBoxStyle.SystemModal, _
                         GistallerTitle)
@@ -103,9 +103,9 @@ Public Module Terminate
                 Exit Sub
             End If
 
-            ' errno 2147483647 hands over to AutoRestartGistaller, which ends the process itself
+            ' errno k__TERMINATE_AutoRestartGistaller hands over to AutoRestartGistaller, which ends the process itself
             ' with 0, or with 1 if relaunching fails.
-            If p_Errno = 2147483647 Then
+            If p_Errno = k__TERMINATE_AutoRestartGistaller Then
                 AutoRestartGistaller(p_globaldata, p_UImsg, p_LOGmsg, p_Errno)
                 Environment.Exit(503) ' 503
             End If
@@ -157,7 +157,7 @@ Public Module Terminate
             End If
 
 
-            ' With no UI message, errno picks the text: 0 shows the finish form, 2147483583 the
+            ' With no UI message, errno picks the text: 0 shows the finish form, k__TERMINATE_UserExit the
             ' user-close notice, and anything else the generic anomaly box.
             If p_UImsg Is Nothing Then
                 'NOP, UImsg is NOTHING
@@ -165,7 +165,7 @@ Public Module Terminate
                     Case 0
                         Dim t_FrmFinish As New frm_Finish
                         t_FrmFinish.ShowDialog()
-                    Case 2147483583
+                    Case k__TERMINATE_UserExit
                         MsgBox("Chiusura forzata dall'utente.", MsgBoxStyle.Information + MsgBoxStyle.SystemModal, GistallerTitle)
 
                     Case Else
@@ -201,7 +201,7 @@ Public Module Terminate
                 Environment.Exit(p_Errno)
             End If
 
-            ' Remote logs are fetched only for errors other than 2147483583, and this happens
+            ' Remote logs are fetched only for errors other than k__TERMINATE_UserExit, and this happens
             ' before the log stops.
             Select Case p_Errno
                 ' RestoreGiDeskStart returns 0 or ends the process, so p_Errno stays 0 after it.
@@ -212,7 +212,7 @@ Public Module Terminate
                     'Don't run CopyBackRemoteLogFiles at the end of install because this
                     'operation will be done with f6x(CopyBackLgs) while installing into /GISVB procedure
 
-                Case 2147483583
+                Case k__TERMINATE_UserExit
                     'Gistaller suddenly CLOSED by user, do not mess with sat old method...
                     'keep this NOP
 
@@ -252,7 +252,7 @@ Public Module Terminate
             ' GISTEMP.
             StopLog()
 
-            ' For errno 2147483583, or any other error without a UI message, this is a second box
+            ' For errno k__TERMINATE_UserExit, or any other error without a UI message, this is a second box
             ' after the one shown above.
             If p_Errno <> 0 AndAlso p_UImsg Is Nothing = True Then
                 'Installazione non è OK, avvisa se non è gia stato avvisato ...
@@ -405,14 +405,14 @@ Public Module Terminate
 
 
     ''' <summary>
-    ''' Codes 2147483615 and 1 keep the locks; 0 keeps them only at debug level; every other code
+    ''' Codes k__TERMINATE_CriticalError and 1 keep the locks; 0 keeps them only at debug level; every other code
     ''' removes them. Returns False only when the user declines a retry.
     ''' </summary>
     Public Function RemoveLockSetting(ByVal p_globaldata As GlobalData, ByVal p_MultinstallMode As Boolean, ByVal p_errno As Integer) As Boolean
 
         Try
             Select Case p_errno
-                Case 2147483615
+                Case k__TERMINATE_CriticalError
                     Return (True)
                 Case 1
                     Return (True)
@@ -422,7 +422,7 @@ Public Module Terminate
                     Else
                         'remove locks now
                     End If
-                Case 2147483647
+                Case k__TERMINATE_AutoRestartGistaller
                     'remove locks now
             End Select
 
@@ -461,10 +461,10 @@ Public Module Terminate
 
             Dim t_bootdir As String = p_GlobalData.gv_GSYS.GetGistallerSysData.GISTEMP & k__dsp & "Gistaller.boot" & k__dsp
             Dim t_GistallerBootFileIniBoot As String = t_bootdir & "gisboot.ini"
-            ' gisboot.ini stays for multi-install runs and for errno 2147483647. GistSettings.ini
+            ' gisboot.ini stays for multi-install runs and for errno k__TERMINATE_AutoRestartGistaller. GistSettings.ini
             ' below stays only for multi-install runs.
             If (File.Exists(t_GistallerBootFileIniBoot) = True And p_MultinstallMode = False _
-                And p_errno <> 2147483647) Then
+                And p_errno <> k__TERMINATE_AutoRestartGistaller) Then
                 'rimuovo il file di boot gisboot.ini
                 File.Delete(t_GistallerBootFileIniBoot)
             End If
@@ -502,15 +502,15 @@ Public Module Terminate
     End Function
 
     ''' <summary>
-    ''' Skips cleanup for 2147483647, 2147483615 and 1, and for 0 at debug level. Shows a progress
+    ''' Skips cleanup for k__TERMINATE_AutoRestartGistaller, k__TERMINATE_CriticalError and 1, and for 0 at debug level. Shows a progress
     ''' form while RGF_helper runs and closes it on every non-exception return.
     ''' </summary>
     Private Function RemoveGistallerFiles(ByVal p_globaldata As GlobalData, ByVal p_errno As Integer) As Boolean
         Try
             Select Case p_errno
-                Case 2147483647
+                Case k__TERMINATE_AutoRestartGistaller
                     Return (True)
-                Case 2147483615
+                Case k__TERMINATE_CriticalError
                     Return (True)
                 Case 1
                     Return (True)
@@ -569,10 +569,10 @@ Public Module Terminate
             ' Stays at this relative placeholder when the GISTALLER sys file is missing or
             ' unreadable. The test and giserver folders below then resolve against the current
             ' directory.
-            Dim t_ElvoVexDir As String = "UndefBTdir"
+            Dim t_BTechRootDir As String = "UndefBTdir"
             If t_GSYS.Exist(e__GSysFiles.GistallerSys, "UndefSigla") = True Then
                 If t_GSYS.GistallerSysRead() = True Then
-                    t_ElvoVexDir = t_GSYS.GetGistallerSysData.BTechRootDir
+                    t_BTechRootDir = t_GSYS.GetGistallerSysData.BTechRootDir
                 End If
             End If
 
@@ -630,9 +630,9 @@ Public Module Terminate
 
             'cancella dir di test cartella selezionata...
             'che per ora inseriamo in giserver\tmp
-            Dim t_testGisDir As String = t_ElvoVexDir & "$testgisdir.tmp"
+            Dim t_testGisDir As String = t_BTechRootDir & "$testgisdir.tmp"
 
-            ' ElvoVexRootDir is joined without a separator, so it must end with one: "D:\mire\"
+            ' BTechRootDir is joined without a separator, so it must end with one: "D:\mire\"
             ' gives "D:\mire\$testgisdir.tmp".
             If (Directory.Exists(t_testGisDir)) Then
 
@@ -657,7 +657,7 @@ Public Module Terminate
             p_Form.Refresh()
 
 
-            Dim t_giserverDir As String = t_ElvoVexDir & "giserver"
+            Dim t_giserverDir As String = t_BTechRootDir & "giserver"
             Dim t_giserverBinDir As String = t_giserverDir & k__dsp & "bin"
             Dim t_giserverTmpDir As String = t_giserverDir & k__dsp & "tmp"
 
@@ -684,7 +684,7 @@ Public Module Terminate
             p_Form.Refresh()
 
             Dim t_GistallerBootDir As String = p_globaldata.gv_GSYS.GetGistallerSysData.GISTEMP & k__dsp & "Gistaller.boot"
-            If (Directory.Exists(t_GistallerBootDir) = True And p_errno <> 2147483647) Then
+            If (Directory.Exists(t_GistallerBootDir) = True And p_errno <> k__TERMINATE_AutoRestartGistaller) Then
 
                 If DebugLevel = e__DebugLevel.ActivatePause Then
                     MsgBox("[DebugPause], Deleting t_GistallerBootDir: " & t_GistallerBootDir)
@@ -710,7 +710,7 @@ Public Module Terminate
             p_Form.Refresh()
 
             Dim t_GistallerTmpDir As String = p_globaldata.gv_GSYS.GetGistallerSysData.GISTEMP & k__dsp & "Gistaller.tmp"
-            If (Directory.Exists(t_GistallerTmpDir) = True And p_errno <> 2147483647) Then
+            If (Directory.Exists(t_GistallerTmpDir) = True And p_errno <> k__TERMINATE_AutoRestartGistaller) Then
 
                 ' Clears read-only flags first, because Directory.Delete throws on read-only
                 ' files.
@@ -728,7 +728,7 @@ Public Module Terminate
 
 
             Dim t_GistallerBILAmpDir As String = p_globaldata.gv_GSYS.GetGistallerSysData.GISTEMP & k__dsp & "GistallerBILA.tmp"
-            If (Directory.Exists(t_GistallerBILAmpDir) = True And p_errno <> 2147483647) Then
+            If (Directory.Exists(t_GistallerBILAmpDir) = True And p_errno <> k__TERMINATE_AutoRestartGistaller) Then
 
                 If DebugLevel = e__DebugLevel.ActivatePause Then
                     MsgBox("[DebugPause], Deleting t_GistallerBILAmpDir: " & t_GistallerBILAmpDir)
@@ -848,7 +848,7 @@ Public Module Terminate
             Select Case p_globaldata.Modes.UIWizardMode
                 Case e__UIWizardMode.GEstaller, e__UIWizardMode.Install_Autoselect, e__UIWizardMode.Install_Manualselect
 
-                    ' With errno 2147483647 RemoveGistallerFiles returns at once, so Gistaller.tmp
+                    ' With errno k__TERMINATE_AutoRestartGistaller RemoveGistallerFiles returns at once, so Gistaller.tmp
                     ' and PreGis.cmd stay in place.
                     RemoveGistallerFiles(p_globaldata, p_errno)
 
@@ -860,7 +860,7 @@ Public Module Terminate
 
             End Select
 
-            ' Locks go before the relaunch. With errno 2147483647, gisboot.ini is kept.
+            ' Locks go before the relaunch. With errno k__TERMINATE_AutoRestartGistaller, gisboot.ini is kept.
             RemoveLockSetting(p_globaldata, False, p_errno)
 
             ' Wait is False, so the timeout is ignored and the exit follows at once without
@@ -973,14 +973,14 @@ Public Module Terminate
                 Return True
             End If
 
-            ' 2147483647, 2147483615 and 1 skip removal. 0 and 2147483583 skip it only at debug
+            ' k__TERMINATE_AutoRestartGistaller, k__TERMINATE_CriticalError and 1 skip removal. 0 and k__TERMINATE_UserExit skip it only at debug
             ' level. Any other code returns False, which AbEnd reports as a failed removal.
             Select Case p_errno
-                Case 2147483647
+                Case k__TERMINATE_AutoRestartGistaller
                     Writelog(True.ToString)
                     PopLog()
                     Return (True)
-                Case 2147483615
+                Case k__TERMINATE_CriticalError
                     Writelog(True.ToString)
                     PopLog()
                     Return (True)
@@ -994,7 +994,7 @@ Public Module Terminate
                         PopLog()
                         Return (True)
                     End If
-                Case 2147483583
+                Case k__TERMINATE_UserExit
                     If DebugLevel = e__DebugLevel.NoTempFilesRemove Then
                         Writelog(True.ToString)
                         PopLog()
@@ -1066,11 +1066,11 @@ Public Module Terminate
 
 
             Select Case p_errno
-                Case 2147483647
+                Case k__TERMINATE_AutoRestartGistaller
                     Writelog(True.ToString)
                     PopLog()
                     Return (True)
-                Case 2147483615
+                Case k__TERMINATE_CriticalError
                     Writelog(True.ToString)
                     PopLog()
                     Return (True)

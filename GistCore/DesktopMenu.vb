@@ -128,29 +128,29 @@ Public Module DesktopMenu
             End If
 
             'sanatoria vecchie installazioni ... MIGRATION to runlevel
-            Dim t_readine As New System.IO.StreamReader(p_GlobalData.Paths.GiDesk_P.gismenuappinipath)
-            Dim t_swin As String
+            Dim t_menureader As New System.IO.StreamReader(p_GlobalData.Paths.GiDesk_P.gismenuappinipath)
+            Dim t_menutext As String
             ' Every Fine_Menu marker is removed before the content is written back, so the
             ' terminator can be appended once at the end, after the new node.
-            t_swin = t_readine.ReadToEnd.Replace("Fine_Menu", String.Empty)
-            t_readine.Close()
+            t_menutext = t_menureader.ReadToEnd.Replace("Fine_Menu", String.Empty)
+            t_menureader.Close()
 
             ' Opening the writer on the same path truncates the file. The old content survives
-            ' only through t_swin, which is why the file is read and closed first.
+            ' only through t_menutext, which is why the file is read and closed first.
             Dim t_gisapplifile As New System.IO.StreamWriter(p_GlobalData.Paths.GiDesk_P.gismenuappinipath)
 
             t_gisapplifile.AutoFlush = True
 
-            t_gisapplifile.WriteLine(t_swin.Trim)
+            t_gisapplifile.WriteLine(t_menutext.Trim)
 
             ' A node counts as present when "Sigla=<name>" is followed by a carriage return, a
             ' line feed or directly by "Fine_Nodo". Requiring that terminator keeps a longer name
             ' from matching a shorter one: with ABC to install, a line "Sigla=ABCD" does not stop
             ' ABC from being added. The match is case-sensitive.
             If 0 Or _
-                (t_swin.IndexOf("Sigla=" & p_GlobalData.ActiveGIS.InfoSiglaToInstall.Nome & vbCr) > 0) Or _
-                (t_swin.IndexOf("Sigla=" & p_GlobalData.ActiveGIS.InfoSiglaToInstall.Nome & vbLf) > 0) Or _
-                (t_swin.IndexOf("Sigla=" & p_GlobalData.ActiveGIS.InfoSiglaToInstall.Nome & "Fine_Nodo") > 0) Then
+                (t_menutext.IndexOf("Sigla=" & p_GlobalData.ActiveGIS.InfoSiglaToInstall.Nome & vbCr) > 0) Or _
+                (t_menutext.IndexOf("Sigla=" & p_GlobalData.ActiveGIS.InfoSiglaToInstall.Nome & vbLf) > 0) Or _
+                (t_menutext.IndexOf("Sigla=" & p_GlobalData.ActiveGIS.InfoSiglaToInstall.Nome & "Fine_Nodo") > 0) Then
                 'skip
             Else
 
@@ -506,7 +506,7 @@ Public Module DesktopMenu
 
             ' Here t_stdcommonstartup is the folder that receives the shortcut and
             ' t_stdpersonalstartup is the one cleaned. This is the reverse of how the common and
-            ' personal names are used in the methods above. For SpecificUser the shortcut goes to
+            ' personal names are used in the methods above. For OnlyThisUser the shortcut goes to
             ' the user's Startup folder.
             Select Case p_GlobalData.UIforms.UIoptions.UserSettings
                 Case Is = GisTypeLib.Enums.e__UserSettings.OnlyThisUser
@@ -808,7 +808,7 @@ Public Module DesktopMenu
                     t_file.WriteLine("Version=10032")
                 Case Else
                     Call Terminate.AbEnd(p_GlobalData, _
-                                         2147483615, _
+                                         Konstants.k__TERMINATE_CriticalError, _
                                          Nothing, _
                                          Nothing, _
                                          Nothing, _
@@ -842,7 +842,7 @@ Public Module DesktopMenu
 
                 Case Else
                     Call Terminate.AbEnd(p_GlobalData, _
-                                         2147483615, _
+                                         Konstants.k__TERMINATE_CriticalError, _
                                          Nothing, _
                                          Nothing, _
                                          Nothing, _
@@ -1142,7 +1142,7 @@ Public Module DesktopMenu
 
                         Case Else
                             Call Terminate.AbEnd(p_GlobalData, _
-                                                 2147483615, _
+                                                 Konstants.k__TERMINATE_CriticalError, _
                                                  Nothing, _
                                                  Nothing, _
                                                  Nothing, _
@@ -1272,7 +1272,7 @@ Public Module DesktopMenu
                 ' shared file is updated again only on success.
                 If Not .Commit() Then
                     Call Terminate.AbEnd(p_GlobalData, _
-                                         2147483615, _
+                                         Konstants.k__TERMINATE_CriticalError, _
                                          Nothing, _
                                          Nothing, _
                                          Nothing, _
@@ -1455,7 +1455,7 @@ Public Module DesktopMenu
 
                 If Not .Commit() Then
                     Call Terminate.AbEnd(p_GlobalData, _
-                                         2147483615, _
+                                         Konstants.k__TERMINATE_CriticalError, _
                                          Nothing, _
                                          Nothing, _
                                          Nothing, _

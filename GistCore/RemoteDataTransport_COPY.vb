@@ -242,7 +242,7 @@ Public Module RemoteDataTransport_COPY
 
             Dim gideskfixes() As String
             Dim t_exename As String
-            Dim t_productstorian_dir As String
+            Dim t_gideskstorico_dir As String
 
             Dim t_UPDlocalinifilepath As String = ""
 
@@ -289,16 +289,16 @@ Public Module RemoteDataTransport_COPY
             If (p_GlobalData.Patching.IsTECNO) Then
                 ' TECNO patching uses a separate GiDesk_TECNO folder. The same choice is repeated
                 ' for the upd and mp folders below, and all three must stay aligned.
-                t_productstorian_dir = System.IO.Path.Combine("${GISTUDIO}/GiStorico", "GiDesk_TECNO")
+                t_gideskstorico_dir = System.IO.Path.Combine("${GISTUDIO}/GiStorico", "GiDesk_TECNO")
             Else
-                t_productstorian_dir = System.IO.Path.Combine("${GISTUDIO}/GiStorico", "GiDesk")
+                t_gideskstorico_dir = System.IO.Path.Combine("${GISTUDIO}/GiStorico", "GiDesk")
             End If
-            t_productstorian_dir = Aliaser.SynResolver(t_productstorian_dir, p_GlobalData, Nothing)
+            t_gideskstorico_dir = Aliaser.SynResolver(t_gideskstorico_dir, p_GlobalData, Nothing)
             ' The whole GiDesk history folder, upd and mp included, is removed before anything is
             ' copied.
-            If System.IO.Directory.Exists(t_productstorian_dir) Then
-                Logging.Writelog("delete remote dir: " & t_productstorian_dir)
-                System.IO.Directory.Delete(t_productstorian_dir, True)
+            If System.IO.Directory.Exists(t_gideskstorico_dir) Then
+                Logging.Writelog("delete remote dir: " & t_gideskstorico_dir)
+                System.IO.Directory.Delete(t_gideskstorico_dir, True)
             End If
 
 #Region "fix GIDESK issue"
@@ -708,13 +708,13 @@ Public Module RemoteDataTransport_COPY
                             Logging.Writelog("Using proto: " & RemoteDataTransport.rdt_proto.ToString)
 
                             Dim t_files() As String = "xbin4upd.zip,setupxbin.shell".Split(","c)
-                            Dim cmno As Integer
-                            For cmno = 0 To t_files.Length - 1
-                                Logging.Writelog("t_files(f): " & t_files(cmno))
+                            Dim t_ifile As Integer
+                            For t_ifile = 0 To t_files.Length - 1
+                                Logging.Writelog("t_files(f): " & t_files(t_ifile))
                                 'risolvo per il caso locale
-                                t_locxebinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.UnxOS_BINpatcherSou, t_files(cmno))
+                                t_locxebinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.UnxOS_BINpatcherSou, t_files(t_ifile))
                                 t_remotexebinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Ini.infogiserverini.RemoteGiserverDir, "bin")
-                                t_remotexebinupdaterfrom = System.IO.Path.Combine(t_remotexebinupdaterfrom, t_files(cmno))
+                                t_remotexebinupdaterfrom = System.IO.Path.Combine(t_remotexebinupdaterfrom, t_files(t_ifile))
                                 ' Only the remote path is rewritten to slashes; the local source
                                 ' path is passed unchanged.
                                 t_remotexebinupdaterfrom = t_remotexebinupdaterfrom.Replace(k__dsp, "/")
@@ -726,7 +726,7 @@ Public Module RemoteDataTransport_COPY
                                 ' passed as separator. The flag marks the last file: xbin4upd.zip
                                 ' goes with "N," and setupxbin.shell with "S,". If files are
                                 ' added, "S," must stay on whichever comes last.
-                                If cmno = t_files.Length - 1 Then
+                                If t_ifile = t_files.Length - 1 Then
                                     'ultimo giro
                                     t_cmdcopy = "S," & t_locxebinupdaterfrom & "," & t_remotexebinupdaterfrom
                                 Else
@@ -751,15 +751,15 @@ Public Module RemoteDataTransport_COPY
                             ' same list is repeated for the local case below, and the two must
                             ' match.
                             Dim t_files() As String = "@a-GisWindows.exe,@b-gisupdate.exe,@b-GisHelperFx.dll,@b-GisIniFile.dll,@b-GisTypeLib.dll,@b-GSysFile.dll,@b-ICSharpCode.SharpZipLib.dll,@b-GiSystemInfo.dll".Split(","c)
-                            Dim cmno As Integer
-                            For cmno = 0 To t_files.Length - 1
-                                Logging.Writelog("t_files(f): " & t_files(cmno))
+                            Dim t_ifile As Integer
+                            For t_ifile = 0 To t_files.Length - 1
+                                Logging.Writelog("t_files(f): " & t_files(t_ifile))
                                 'risolvo per il caso locale
                                 Select Case True
-                                    Case t_files(cmno).StartsWith("@a-")
-                                        t_locxebinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.AutoSetupDir, t_files(cmno).Substring(3))
-                                    Case t_files(cmno).StartsWith("@b-")
-                                        t_locxebinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.WinOS_BINpatcherSou, t_files(cmno).Substring(3))
+                                    Case t_files(t_ifile).StartsWith("@a-")
+                                        t_locxebinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.AutoSetupDir, t_files(t_ifile).Substring(3))
+                                    Case t_files(t_ifile).StartsWith("@b-")
+                                        t_locxebinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.WinOS_BINpatcherSou, t_files(t_ifile).Substring(3))
                                     ' An unknown prefix stops the run with False, and files
                                     ' earlier in the list are already copied.
                                     Case Else
@@ -769,7 +769,7 @@ Public Module RemoteDataTransport_COPY
                                         Return False
                                 End Select
                                 t_remotexebinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Ini.infogiserverini.RemoteGiserverDir, "bin")
-                                t_remotexebinupdaterfrom = System.IO.Path.Combine(t_remotexebinupdaterfrom, t_files(cmno).Substring(3))
+                                t_remotexebinupdaterfrom = System.IO.Path.Combine(t_remotexebinupdaterfrom, t_files(t_ifile).Substring(3))
 
                                 Logging.Writelog("Copy: " & t_locxebinupdaterfrom)
 
@@ -795,15 +795,15 @@ Public Module RemoteDataTransport_COPY
                     Logging.Writelog("Is a local (winos)")
 
                     Dim t_files() As String = "@a-GisWindows.exe,@b-gisupdate.exe,@b-GisHelperFx.dll,@b-GisIniFile.dll,@b-GisTypeLib.dll,@b-GSysFile.dll,@b-ICSharpCode.SharpZipLib.dll,@b-GiSystemInfo.dll".Split(","c)
-                    Dim cmno As Integer
-                    For cmno = 0 To t_files.Length - 1
-                        Logging.Writelog("t_files(f): " & t_files(cmno))
+                    Dim t_ifile As Integer
+                    For t_ifile = 0 To t_files.Length - 1
+                        Logging.Writelog("t_files(f): " & t_files(t_ifile))
                         'risolvo per il caso locale
                         Select Case True
-                            Case t_files(cmno).StartsWith("@a-")
-                                t_locxebinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.AutoSetupDir, t_files(cmno).Substring(3))
-                            Case t_files(cmno).StartsWith("@b-")
-                                t_locxebinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.WinOS_BINpatcherSou, t_files(cmno).Substring(3))
+                            Case t_files(t_ifile).StartsWith("@a-")
+                                t_locxebinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.AutoSetupDir, t_files(t_ifile).Substring(3))
+                            Case t_files(t_ifile).StartsWith("@b-")
+                                t_locxebinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.WinOS_BINpatcherSou, t_files(t_ifile).Substring(3))
                             Case Else
                                 Logging.Writelog("Unknows Prefix")
                                 Logging.Writelog(Boolean.FalseString)
@@ -811,7 +811,7 @@ Public Module RemoteDataTransport_COPY
                                 Return False
                         End Select
                         t_remotexebinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Ini.infogiserverini.RemoteGiserverDir, "bin")
-                        t_remotexebinupdaterfrom = System.IO.Path.Combine(t_remotexebinupdaterfrom, t_files(cmno).Substring(3))
+                        t_remotexebinupdaterfrom = System.IO.Path.Combine(t_remotexebinupdaterfrom, t_files(t_ifile).Substring(3))
 
                         Logging.Writelog("Copy: " & t_locxebinupdaterfrom)
 
@@ -860,12 +860,12 @@ Public Module RemoteDataTransport_COPY
                             ' local take them from WinOS_CBLpatcherSou. On Unix the command path
                             ' is always used.
                             Dim t_files() As String = "GIST0006.acu,GIST0007.acu".Split(","c)
-                            Dim cmno As Integer
-                            For cmno = 0 To t_files.Length - 1
+                            Dim t_ifile As Integer
+                            For t_ifile = 0 To t_files.Length - 1
                                 'risolvo per il caso locale
-                                t_locxbinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.UnxOS_CBLpatcherSou, t_files(cmno))
+                                t_locxbinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.UnxOS_CBLpatcherSou, t_files(t_ifile))
                                 t_remotexbinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Ini.infogiserverini.RemoteGiserverDir, "code")
-                                t_remotexbinupdaterfrom = System.IO.Path.Combine(t_remotexbinupdaterfrom, t_files(cmno))
+                                t_remotexbinupdaterfrom = System.IO.Path.Combine(t_remotexbinupdaterfrom, t_files(t_ifile))
                                 t_remotexbinupdaterfrom = t_remotexbinupdaterfrom.Replace(k__dsp, "/")
 
                                 Logging.Writelog("Copy: " & t_locxbinupdaterfrom)
@@ -886,12 +886,12 @@ Public Module RemoteDataTransport_COPY
                             Logging.Writelog("Using proto: " & RemoteDataTransport.rdt_proto.ToString)
 
                             Dim t_files() As String = "GIST0006.acu,GIST0007.acu".Split(","c)
-                            Dim cmno As Integer
-                            For cmno = 0 To t_files.Length - 1
+                            Dim t_ifile As Integer
+                            For t_ifile = 0 To t_files.Length - 1
                                 'risolvo per il caso locale
-                                t_locxbinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.WinOS_CBLpatcherSou, t_files(cmno))
+                                t_locxbinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.WinOS_CBLpatcherSou, t_files(t_ifile))
                                 t_remotexbinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Ini.infogiserverini.RemoteGiserverDir, "code")
-                                t_remotexbinupdaterfrom = System.IO.Path.Combine(t_remotexbinupdaterfrom, t_files(cmno))
+                                t_remotexbinupdaterfrom = System.IO.Path.Combine(t_remotexbinupdaterfrom, t_files(t_ifile))
 
                                 Logging.Writelog("Copy: " & t_locxbinupdaterfrom)
                                 Logging.Writelog("  To: " & t_remotexbinupdaterfrom)
@@ -914,12 +914,12 @@ Public Module RemoteDataTransport_COPY
                     Logging.Writelog("local (winos)")
 
                     Dim t_files() As String = "GIST0006.acu,GIST0007.acu".Split(","c)
-                    Dim cmno As Integer
-                    For cmno = 0 To t_files.Length - 1
+                    Dim t_ifile As Integer
+                    For t_ifile = 0 To t_files.Length - 1
                         'risolvo per il caso locale
-                        t_locxbinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.WinOS_CBLpatcherSou, t_files(cmno))
+                        t_locxbinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Paths.Gistaller_P.WinOS_CBLpatcherSou, t_files(t_ifile))
                         t_remotexbinupdaterfrom = System.IO.Path.Combine(p_GlobalData.Ini.infogiserverini.RemoteGiserverDir, "code")
-                        t_remotexbinupdaterfrom = System.IO.Path.Combine(t_remotexbinupdaterfrom, t_files(cmno))
+                        t_remotexbinupdaterfrom = System.IO.Path.Combine(t_remotexbinupdaterfrom, t_files(t_ifile))
 
                         Logging.Writelog("Copy: " & t_locxbinupdaterfrom)
 
@@ -1071,11 +1071,11 @@ Public Module RemoteDataTransport_COPY
 
             ' Both names hold RemoteGiserverDir. The Unix target is joined with "/" and the
             ' Windows one with "\".
-            Dim t_settedize_dir As String = p_GlobalData.Ini.infogiserverini.RemoteGiserverDir
+            Dim t_remotegiserver_dir As String = p_GlobalData.Ini.infogiserverini.RemoteGiserverDir
             Dim t_nfoACU_full As String = p_GlobalData.Ini.infogiserverini.RemoteGiserverDir
 
             Storage.Get_Gisini(p_GlobalData, p_GlobalData.Paths.GisiniTmpPath)
-            Logging.Writelog("if unxos, remotedir: " & t_settedize_dir)
+            Logging.Writelog("if unxos, remotedir: " & t_remotegiserver_dir)
             Logging.Writelog("if winos, remotedir: " & t_nfoACU_full)
 
             Logging.Writelog("If Not Local Assume serverOS: " & p_GlobalData.Ini.GISini.OS.ToString)
@@ -1102,7 +1102,7 @@ Public Module RemoteDataTransport_COPY
                             Select Case p_GlobalData.Ini.GISini.OS
                                 Case e__eGisOSes.UnxOS
                                     Logging.Writelog("Remote is UnxOS")
-                                    t_cmdcopy = "n," & t_nfoACU_locfull & "," & t_settedize_dir & "/" & "code" & "/" & t_nfoACU_loc
+                                    t_cmdcopy = "n," & t_nfoACU_locfull & "," & t_remotegiserver_dir & "/" & "code" & "/" & t_nfoACU_loc
                                     If Not RemoteExecute.ExecServerSideCommand(p_GlobalData, "f6X(CopiaCS)", ",", t_cmdcopy, Nothing) Then
                                         Logging.Writelog(Boolean.FalseString)
                                         Logging.PopLog()

@@ -7,7 +7,6 @@ Option Strict Off
 Imports System.Windows.Forms
 Imports GisTypeLib.Structures
 Imports GisTypeLib.Enums
-Imports GisTypeLib.properties
 #End Region
 
 ''' <summary>
@@ -321,7 +320,7 @@ Public Module RemoteDataTransport
                     ' carries over, then aborts. If AbEnd returns, the function yields False.
                     rdt_proto = e__RDTprotocol.undefinded
                     WriteLog("Proto: " & rdt_proto.ToString)
-                    AbEnd(p_globaldata, 2147483615, , , , "Unable to detect transport protocol")
+                    AbEnd(p_globaldata, GisTypeLib.Konstants.k__TERMINATE_CriticalError, , , , "Unable to detect transport protocol")
             End Select
 
         Catch ex As Exception

@@ -853,13 +853,13 @@ Public Module RemoteDataTransport_FTP
             Dim pc_clientupdir_info As String
             pc_clientupdir_info = p_globaldata.Paths.ClientGisUpdatesDir & "\infogiserver.ini"
 
-            Dim iss As StreamReader
+            Dim t_inforeader As StreamReader
             ' infogiserver.ini must exist in ClientGisUpdatesDir. If it does not, the reader
             ' throws and the run ends in AbEnd.
-            iss = New StreamReader(pc_clientupdir_info)
+            t_inforeader = New StreamReader(pc_clientupdir_info)
             Dim t_info As String
-            t_info = iss.ReadToEnd
-            iss.Close()
+            t_info = t_inforeader.ReadToEnd
+            t_inforeader.Close()
             Dim t_isserverclient As Boolean
             t_isserverclient = False
             If t_info.IndexOf("giserverDir=/opt/giserver") >= 0 Then
@@ -911,7 +911,7 @@ Public Module RemoteDataTransport_FTP
                 pc_remotetlyacu_path = Aliaser.SynResolver(pc_remotetlyacu_path, p_globaldata, e__TipoSubst.Sistema)
                 Logging.Writelog("RESOLVED t_remotetlysto_path:" & pc_remotetlyacu_path)
 
-                ' In local mode the source path was resolved with NO_TYPE and is read straight
+                ' In local mode the source path was resolved with Sistema and is read straight
                 ' from the file system.
                 File.Copy(pc_remotetlyacu_path, pc_remotetlysto_path)
             Else

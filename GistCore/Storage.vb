@@ -532,9 +532,9 @@ Public Module Storage
                                             ' ZipFileName, e.g. the third archive "a.zip" gives
                                             ' "03a.zip". This keeps the SortedList in file order
                                             ' for up to 99 archives per section.
-                                            Dim zzz As String = num_archives.ToString.PadLeft(2, "0"c) + t_archivio.ZipFileName
-                                            p_productpacking.ListaArchivi.Add(zzz, t_archivio)
-                                            WriteLog("newarchive> " + zzz)
+                                            Dim t_archivekey As String = num_archives.ToString.PadLeft(2, "0"c) + t_archivio.ZipFileName
+                                            p_productpacking.ListaArchivi.Add(t_archivekey, t_archivio)
+                                            WriteLog("newarchive> " + t_archivekey)
                                             ' List-view items are keyed by InstallManager. Among
                                             ' archives with ListViewShow_Enabled=True each
                                             ' InstallManager must differ; a repeat makes Add throw
@@ -1233,7 +1233,7 @@ Public Module Storage
                 .PutValue()
                 ' A failed Commit goes to AbEnd with its own code. The value returned is
                 ' IsLastOpOk, which is checked separately.
-                If Not .Commit() Then AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, Nothing, "[>>>UNCOMMITTED<<<]")
+                If Not .Commit() Then AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_CriticalError, Nothing, Nothing, Nothing, "[>>>UNCOMMITTED<<<]")
                 WriteLog(.IsLastOpOk.ToString)
                 PopLog()
                 Return .IsLastOpOk

@@ -131,12 +131,11 @@ Public Module Logging
             If PendingWrite Then Exit Sub
             PendingWrite = True
 
-            Dim dett As String = p_Line
             ' For example, pushlevel 2 gives "[ 2]....." (2 × 2 + 1 = 5 dots), and level 0
             ' gives "[ 0].".
             Dim Tail As String = "[" & pushlevel.ToString.PadLeft(2) & "]" & (New String("."c, pushlevel * 2 + 1))
 
-            GistallerLogFile.WriteLine(Now.Hour.ToString.PadLeft(2, "0"c) & "." & Now.Minute.ToString.PadLeft(2, "0"c) & "." & Now.Second.ToString.PadLeft(2, "0"c) & "." & Now.Millisecond.ToString.PadLeft(3, "0"c) & " - " & Tail & dett)
+            GistallerLogFile.WriteLine(Now.Hour.ToString.PadLeft(2, "0"c) & "." & Now.Minute.ToString.PadLeft(2, "0"c) & "." & Now.Second.ToString.PadLeft(2, "0"c) & "." & Now.Millisecond.ToString.PadLeft(3, "0"c) & " - " & Tail & p_Line)
 
             checksizecount = checksizecount + 1
             ' The counter resets to 0, so the size is read once every 16385 written lines.
@@ -156,7 +155,7 @@ Public Module Logging
                     ' Cleared before AbEnd so the guard does not block logging during
                     ' termination.
                     PendingWrite = False
-                    Terminate.AbEnd(Nothing, 2147483615)
+                    Terminate.AbEnd(Nothing, GisTypeLib.Konstants.k__TERMINATE_CriticalError)
                 End If
             End If
 

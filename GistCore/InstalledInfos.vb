@@ -146,7 +146,7 @@ Public Module InstalledInfos
             While _readdict.MoveNext
                 Dim xread As s__Installation_SiglaIni = CType(_readdict.Value, s__Installation_SiglaIni)
                 Logging.Writelog("xinstall.Sigla: " + xread.Sigla)
-                Logging.Writelog("tipo..........: " + CType(xread.GiDesk.ClientType, e__GideskConfig).ToString)
+                Logging.Writelog("tipo..........: " + xread.GiDesk.ClientType.ToString)
                 If xread.GiDesk.ClientType = 0 Then
                     Logging.Writelog(Boolean.FalseString)
                     Logging.PopLog()
@@ -637,7 +637,7 @@ Public Module InstalledInfos
             While _List.MoveNext
                 Dim xinstall As s__Installation_SiglaIni = CType(_List.Value, s__Installation_SiglaIni)
                 Logging.Writelog("controllo sigla: " + xinstall.Sigla)
-                Logging.Writelog("tipo client....: " + CType(xinstall.GiDesk.ClientType, e__GideskConfig).ToString)
+                Logging.Writelog("tipo client....: " + xinstall.GiDesk.ClientType.ToString)
                 If xinstall.GiDesk.ClientType = e__GideskConfig.AcuCVM Then
                     Logging.Writelog("trovata sigla locale: " + xinstall.Sigla)
                     p_GlobalData.ActiveGIS.LocalNames.Add(xinstall.Sigla, xinstall)

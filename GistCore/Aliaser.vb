@@ -27,7 +27,6 @@ Public Module Aliaser
 			Dim serverdir As String = Fx_ComposeBTdir(p_GlobalData) & "giserver"
 			Dim cliendir As String = Fx_ComposeBTdir(p_GlobalData) & "GiDesk\" & p_GlobalData.ActiveGIS.InfoSiglaToInstall.Nome
 
-			Dim lv_path_out As String
 			Dim lv_path_in As String = p_path
 			Logging.Writelog("in: " & lv_path_in)
 			' Separators are normalised before substitution, so the folders put in by the tokens
@@ -37,15 +36,12 @@ Public Module Aliaser
 
 			lv_path_in = lv_path_in.Replace("${_mid}", System.IO.Path.Combine(serverdir, "ini") & "\mid.dat")
 			lv_path_in = lv_path_in.Replace("${_guid_s}", System.IO.Path.Combine(serverdir, "ini") & "\gis.guid")
-			lv_path_in = lv_path_in.Replace("${_guid_s}", System.IO.Path.Combine(serverdir, "ini") & "\gis.guid")
 			lv_path_in = lv_path_in.Replace("${_tly_clidir}", System.IO.Path.Combine(cliendir, ".tly"))
 			lv_path_in = lv_path_in.Replace("${_tmy_clidir}", System.IO.Path.Combine(cliendir, ".tmy"))
 
-			lv_path_out = lv_path_in
-
-			Logging.Writelog("out: " & lv_path_out)
+			Logging.Writelog("out: " & lv_path_in)
 			Logging.PopLog()
-			Return lv_path_out
+			Return lv_path_in
 		Catch ex As Exception
 			Terminate.AbEnd(p_GlobalData, 1, Nothing, Terminate.GetTraceInfos(ex), ex.Message, Nothing)
 			Return Nothing

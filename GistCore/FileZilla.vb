@@ -119,7 +119,7 @@ Module FileZilla
             PushLog()
             WriteLog(_PROC_)
 
-            Dim wFileZillaService As String = "FileZilla Server"
+            Dim wFileZillaService As String = GisTypeLib.Konstants.k__FZserviceName
 
             'Apro la maschera con le info
             Dim wFRM_Infos As New frm_Infos
@@ -244,7 +244,7 @@ Module FileZilla
             PushLog()
             WriteLog(_PROC_)
 
-            Dim wFileZillaService As String = "FileZilla Server"
+            Dim wFileZillaService As String = GisTypeLib.Konstants.k__FZserviceName
 
             'Apro la maschera con le info
             Dim wFRM_Infos As New frm_Infos
@@ -359,7 +359,7 @@ Module FileZilla
 
             Dim myservice As New OServices
 
-            Dim wFileZillaService As String = "FileZilla Server"
+            Dim wFileZillaService As String = GisTypeLib.Konstants.k__FZserviceName
 
             Dim wIsService As Boolean = False
             Dim wIsServiceRunning As Boolean = False
@@ -415,7 +415,7 @@ Module FileZilla
 
             ' The service name is repeated as a literal in every method of this module, so a
             ' change must be made in all of them.
-            Dim wFileZillaService As String = "FileZilla Server"
+            Dim wFileZillaService As String = GisTypeLib.Konstants.k__FZserviceName
 
             '   verifico lo stato del servizio
             Dim wIsServiceRunning As Boolean = myservice.IsServiceRunning(p_GlobalData, wFileZillaService)
@@ -442,7 +442,7 @@ Module FileZilla
 
             Dim myservice As New OServices
 
-            Dim wFileZillaService As String = "FileZilla Server"
+            Dim wFileZillaService As String = GisTypeLib.Konstants.k__FZserviceName
 
             '   verifico la presenza del servizio
             Dim wIsservice As Boolean = myservice.SearchServiceByName(p_GlobalData, wFileZillaService)
@@ -539,7 +539,7 @@ Module FileZilla
             PushLog()
             WriteLog(_PROC_)
 
-            Dim wFileZillaService As String = "FileZilla Server"
+            Dim wFileZillaService As String = GisTypeLib.Konstants.k__FZserviceName
 
             'Apro la maschera con le info
             Dim wFRM_Infos As New frm_Infos
@@ -642,7 +642,7 @@ Module FileZilla
             PushLog()
             WriteLog(_PROC_)
 
-            Dim wFileZillaService As String = "FileZilla Server"
+            Dim wFileZillaService As String = GisTypeLib.Konstants.k__FZserviceName
 
             '   start service
             'Apro la maschera con le info

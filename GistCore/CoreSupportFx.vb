@@ -132,7 +132,7 @@ Public Module CoreSupportFx
             Dim t_tks() As String
             ' At least four dot-separated numeric parts are required, or the Catch is reached. Any
             ' parts after the fourth are ignored.
-            t_tks = p_string.Split(System.Convert.ToChar("."))
+            t_tks = p_string.Split("."c)
             t_var.Major = System.Convert.ToInt32(t_tks(0))
             t_var.Minor = System.Convert.ToInt32(t_tks(1))
             t_var.BuildNumber = System.Convert.ToInt32(t_tks(2))
@@ -290,10 +290,10 @@ Public Module CoreSupportFx
 
     Public Function GetPCList(ByVal p_globaldata As GlobalData) As SortedList
 
-        Dim zz_infos As frm_Infos
+        Dim t_frminfos As frm_Infos
         Dim t_pcbrowser As GisBrowser.PCbrowser
         Dim t_HostList As SortedList
-        Dim t_hternal As ArrayList
+        Dim t_hostnames As ArrayList
         Dim t_name As String
 
         Try
@@ -301,9 +301,9 @@ Public Module CoreSupportFx
             WriteLog("GetPCList")
 
             ' "caricamento" ...
-            zz_infos = New frm_Infos()
-            zz_infos.StartPosition = FormStartPosition.CenterScreen
-            With zz_infos
+            t_frminfos = New frm_Infos()
+            t_frminfos.StartPosition = FormStartPosition.CenterScreen
+            With t_frminfos
                 .txt_Info.Text = "Ricerca server..."
                 .Show()
                 .Activate()
@@ -317,20 +317,20 @@ Public Module CoreSupportFx
             ' If the listing fails, this inner Try still lets the form close and returns whatever
             ' hosts were collected, possibly none.
             Try
-                t_hternal = t_pcbrowser.ListAll
-                For Each t_name In t_hternal
+                t_hostnames = t_pcbrowser.ListAll
+                For Each t_name In t_hostnames
                     ' Each host has its own Try, so one name that fails to resolve is logged and
                     ' skipped without losing the others.
                     Try
                         WriteLog("Resolving hostname: " + t_name)
                         Dim t_host As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(t_name)
-                        Dim TH As Int32 = t_host.AddressList.Length - 1
+                        Dim t_lastaddr As Int32 = t_host.AddressList.Length - 1
                         Dim t_ipAddress As System.Net.IPAddress
                         ' The first address is the default, used when the host has no IPv4
                         ' address. An empty address list throws here, and the host is skipped.
                         t_ipAddress = t_host.AddressList(0)
                         ' The first IPv4 address found is preferred over any IPv6 address.
-                        For t_xaddr = 0 To TH
+                        For t_xaddr = 0 To t_lastaddr
                             If t_host.AddressList(t_xaddr).AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork Then
                                 t_ipAddress = t_host.AddressList(t_xaddr)
                                 Exit For
@@ -351,7 +351,7 @@ Public Module CoreSupportFx
                                                ex.Message + ControlChars.NewLine)
             End Try
             ' The form is closed on both the success path and the listing-failure path.
-            zz_infos.Close()
+            t_frminfos.Close()
             WriteLog(Boolean.TrueString)
             PopLog()
             Return t_HostList
