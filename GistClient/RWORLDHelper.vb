@@ -51,12 +51,12 @@ Public Module RWORLDHelper
                 Return True
             End If
 
-            Dim frm_wait As New frm_Wait
-            frm_wait.txt_InfoRem.Text = "Chiusura client RWORLD ..."
+            Dim l_frmWait As New frm_Wait
+            l_frmWait.txt_InfoRem.Text = "Chiusura client RWORLD ..."
 
-            frm_wait.Show()
-            frm_wait.Activate()
-            frm_wait.Refresh()
+            l_frmWait.Show()
+            l_frmWait.Activate()
+            l_frmWait.Refresh()
 
             svcsignalPath = SYSPATHslash & "giserver\tecno\svcsignal"
             Logging.Writelog("svcsignalPath:" & svcsignalPath)
@@ -71,25 +71,25 @@ Public Module RWORLDHelper
 
                 ' Closed right away, because an open handle would make the File.Delete after the
                 ' wait fail.
-                Dim finfo As FileStream = File.Create(watchPath)
+                Dim watchStream As FileStream = File.Create(watchPath)
                 Logging.Writelog("watchPath:" & watchPath)
-                finfo.Close()
+                watchStream.Close()
 
                 ' The counter counts 256 ms sleeps, not seconds: 61 turns, about 15.6 s. Nothing
                 ' ends the loop early, so the full time always passes.
-                Dim waitsecs As Integer = 0
-                Dim waitmaxsecs As Integer = 60
+                Dim waitturns As Integer = 0
+                Dim waitmaxturns As Integer = 60
 
                 Do
 
                     ' Sleep blocks the UI thread, so the wait window is repainted by hand on each
                     ' turn.
-                    frm_wait.Activate()
-                    frm_wait.Refresh()
+                    l_frmWait.Activate()
+                    l_frmWait.Refresh()
                     Threading.Thread.Sleep(256)
 
-                    waitsecs += 1
-                    If waitsecs > waitmaxsecs Then
+                    waitturns += 1
+                    If waitturns > waitmaxturns Then
                         Exit Do
                     End If
 
@@ -97,7 +97,7 @@ Public Module RWORLDHelper
 
                 File.Delete(watchPath)
             End If
-            frm_wait.Close()
+            l_frmWait.Close()
 
             Logging.Writelog(Boolean.TrueString)
             Logging.PopLog()
@@ -134,16 +134,15 @@ Public Module RWORLDHelper
                 Return True
             End If
 
-            Dim frm_wait As New frm_Wait
-            frm_wait.txt_InfoRem.Text = "Riavvio client RWORLD ..."
+            Dim l_frmWait As New frm_Wait
+            l_frmWait.txt_InfoRem.Text = "Riavvio client RWORLD ..."
 
-            frm_wait.Show()
-            frm_wait.Activate()
-            frm_wait.Refresh()
+            l_frmWait.Show()
+            l_frmWait.Activate()
+            l_frmWait.Refresh()
 
             ' Set on this process before Start so the child process inherits it.
-            Dim t_GNC_USERDPRANGE As String = "1"
-            System.Environment.SetEnvironmentVariable("GNC_USERDPRANGE", t_GNC_USERDPRANGE)
+            System.Environment.SetEnvironmentVariable("GNC_USERDPRANGE", "1")
 
             ' Read from the machine-wide key rather than this process's environment, so the JRE
             ' choice follows the installed OS. Only "AMD64" picks the 64-bit JRE; any other value
@@ -194,9 +193,8 @@ Public Module RWORLDHelper
             Logging.Writelog("t_process.StartInfo.WorkingDirectory: " & t_process.StartInfo.WorkingDirectory)
             Logging.Writelog("process started...")
 
-            Dim t_gnclientstartedfilepath As String = t_gnwkdir & "\gnclient.started"
-            Dim waitsecs As Integer = 0
-            Dim waitmaxsecs As Integer = 60
+            Dim waitturns As Integer = 0
+            Dim waitmaxturns As Integer = 60
             ' Each turn checks for process exit before it checks the started marker, so a script
             ' that exits before the marker appears ends in AbEnd. The step is the same 256 ms as
             ' in the stop wait, about 15.6 s at most.
@@ -204,14 +202,14 @@ Public Module RWORLDHelper
                 If t_process.HasExited Then
                     Terminate.AbEnd(p_GlobalData, 1, Nothing, Nothing, "Il 'client RWORLD' non si è avviato.", "Il 'client RWORLD' non si è avviato.")
                 End If
-                If File.Exists(t_gnclientstartedfilepath) Then
+                If File.Exists(startedpath) Then
                     Exit Do
                 End If
                 Threading.Thread.Sleep(256)
-                frm_wait.Activate()
-                frm_wait.Refresh()
-                waitsecs += 1
-                If waitsecs > waitmaxsecs Then
+                l_frmWait.Activate()
+                l_frmWait.Refresh()
+                waitturns += 1
+                If waitturns > waitmaxturns Then
                     Terminate.AbEnd(p_GlobalData, 1, Nothing, Nothing, "Il 'client RWORLD' non si è avviato correttamente.", "Il 'client RWORLD' non si è avviato correttamente.")
                 End If
             Loop
@@ -230,7 +228,7 @@ Public Module RWORLDHelper
             Dim t_gnclientid As String = t_gnodeclientidcontent(1).Trim
             Logging.Writelog("gnclientid: " & t_gnclientid)
 
-            frm_wait.Close()
+            l_frmWait.Close()
 
             Logging.Writelog(Boolean.TrueString)
             Logging.PopLog()

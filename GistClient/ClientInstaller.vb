@@ -137,22 +137,22 @@ Public Module ClientInstaller
 
 			' Only slots 0 and 1 are filled and visited. To add a directory, fill the next slot
 			' and raise the loop bound.
-			Dim l_dirandachk(4) As String
-			l_dirandachk(0) = p_GlobalData.Paths.GiDesk_P.GiDeskDir
-			l_dirandachk(1) = p_GlobalData.Paths.giserver_P.giserver
+			Dim l_rightsdirs(4) As String
+			l_rightsdirs(0) = p_GlobalData.Paths.GiDesk_P.GiDeskDir
+			l_rightsdirs(1) = p_GlobalData.Paths.giserver_P.giserver
 
 			Dim l_seq As Int32
 			For l_seq = 0 To 1
 				l_frmWait.Activate()
 				l_frmWait.Refresh()
-				GistCore.Logging.Writelog("dir: " & l_dirandachk(l_seq))
+				GistCore.Logging.Writelog("dir: " & l_rightsdirs(l_seq))
 
 				' Directories that do not exist are skipped without error.
-				If System.IO.Directory.Exists(l_dirandachk(l_seq)) = True Then
+				If System.IO.Directory.Exists(l_rightsdirs(l_seq)) = True Then
 					GistCore.Logging.Writelog("set Full Control to Admin ... ")
-					GisHelperFx.CommonFX.CFX_SetAdminGroupRights(l_dirandachk(l_seq), False)
+					GisHelperFx.CommonFX.CFX_SetAdminGroupRights(l_rightsdirs(l_seq), False)
 					GistCore.Logging.Writelog("set Full Control to Users ... ")
-					GisHelperFx.CommonFX.CFX_SetUserGroupRights(l_dirandachk(l_seq), False)
+					GisHelperFx.CommonFX.CFX_SetUserGroupRights(l_rightsdirs(l_seq), False)
 				End If
 			Next
 
@@ -228,30 +228,28 @@ Public Module ClientInstaller
 				.Refresh()
 			End With
 
-			Dim p_arkivepack As GisTypeLib.Structures.s__Archivio
+			Dim l_arkivepack As GisTypeLib.Structures.s__Archivio
 			Dim l_arkinstallmode As GisTypeLib.Enums.e__ArkiveInstallMode
 
-			Dim sameobj As Object
 			Do While l_Enumerator.MoveNext
 				l_frmClient.pbar_ClientProgress.PerformStep()
 
-				sameobj = l_Enumerator.Value
-				p_arkivepack = CType(sameobj, GisTypeLib.Structures.s__Archivio)
-				GistCore.Logging.Writelog("Processing: " & p_arkivepack.Desc)
+				l_arkivepack = CType(l_Enumerator.Value, GisTypeLib.Structures.s__Archivio)
+				GistCore.Logging.Writelog("Processing: " & l_arkivepack.Desc)
 
 				'-------------------------------------------------------------------------
 				' Esamino un archivio del  PACK CORRENTE
 				'-------------------------------------------------------------------------
 
-				l_frmClient.lbl_Archivio.Text = p_arkivepack.Desc
+				l_frmClient.lbl_Archivio.Text = l_arkivepack.Desc
 				l_frmClient.lbl_Archivio.Refresh()
 
 				' init progress
 				l_frmClient.pbar_Archive.Minimum = 0
 				l_frmClient.pbar_Archive.Maximum = 100000
 				' The same rule applies to files: 400 files give a step of 250 out of 100000.
-				If p_arkivepack.Filecount <> 0 Then
-					l_frmClient.pbar_Archive.Step = 100000 / p_arkivepack.Filecount
+				If l_arkivepack.Filecount <> 0 Then
+					l_frmClient.pbar_Archive.Step = 100000 / l_arkivepack.Filecount
 				Else
 					l_frmClient.pbar_Archive.Step = 75000
 				End If
@@ -263,7 +261,7 @@ Public Module ClientInstaller
 				l_arkinstallmode = Nothing
 
 				GistCore.Logging.Writelog("Check for AutoListViewItem type")
-				Select Case p_arkivepack.AutoListView_Enabled
+				Select Case l_arkivepack.AutoListView_Enabled
 					Case True
 						'-------------------------------------------------------------------------
 						' autoitems del dialog
@@ -271,28 +269,28 @@ Public Module ClientInstaller
 						' check for manager 
 						' Ok ho una auto item selezionata: verifico se sono abilitati managers
 						'-------------------------------------------------------------------------
-						GistCore.Logging.Writelog("InstallCondition: " & p_arkivepack.InstallCondition)
+						GistCore.Logging.Writelog("InstallCondition: " & l_arkivepack.InstallCondition)
 						' Autoitems may not carry an InstallCondition; only empty or "null" pass.
-						Select Case p_arkivepack.InstallCondition
+						Select Case l_arkivepack.InstallCondition
 							Case String.Empty, "null"
 								' nop, continue
 							Case Else
-								GistCore.Terminate.AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, Nothing, "Install Condition unsupported for autoitems")
+								GistCore.Terminate.AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_CriticalError, Nothing, Nothing, Nothing, "Install Condition unsupported for autoitems")
 						End Select
 
 						' InstallManager must be a key of ListaAutoListViewItem even when it is
 						' empty or "null".
-						If p_GlobalData.Product.PackProdottoAttivo.ListaAutoListViewItem.ContainsKey(p_arkivepack.InstallManager) = False Then
-							GistCore.Terminate.AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #4#")
+						If p_GlobalData.Product.PackProdottoAttivo.ListaAutoListViewItem.ContainsKey(l_arkivepack.InstallManager) = False Then
+							GistCore.Terminate.AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_CriticalError, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #4#")
 						End If
 
-						GistCore.Logging.Writelog("Is AutoListViewItem, group: " & p_arkivepack.InstallGroup)
+						GistCore.Logging.Writelog("Is AutoListViewItem, group: " & l_arkivepack.InstallGroup)
 
 						' The archive is installed only if the user selected its InstallGroup in
 						' the dialog.
-						If p_GlobalData.UIforms.SelectedGroups.ContainsKey(p_arkivepack.InstallGroup) = True Then
+						If p_GlobalData.UIforms.SelectedGroups.ContainsKey(l_arkivepack.InstallGroup) = True Then
 							GistCore.Logging.Writelog("AutoListViewItem IS selected, check for manager")
-							Select Case p_arkivepack.InstallManager
+							Select Case l_arkivepack.InstallManager
 								Case String.Empty, "null"
 									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_StandardInstall
 								Case Else
@@ -314,8 +312,8 @@ Public Module ClientInstaller
 						' check for manager 
 						'-------------------------------------------------------------------------
 
-						GistCore.Logging.Writelog("InstallCondition: " & p_arkivepack.InstallCondition)
-						Select Case p_arkivepack.InstallCondition
+						GistCore.Logging.Writelog("InstallCondition: " & l_arkivepack.InstallCondition)
+						Select Case l_arkivepack.InstallCondition
 							Case String.Empty, "null"
 								' le archiviazioni senza condizione vengono
 								' sempre installate
@@ -323,7 +321,7 @@ Public Module ClientInstaller
 							Case Else
 								' A condition decides only between installing and skipping. When
 								' it holds, the mode is STANDARD even if an InstallManager is set.
-								If GistCore.CoreSupportFx.EvaluateCondition(p_GlobalData, p_arkivepack.InstallCondition) = True Then
+								If GistCore.CoreSupportFx.EvaluateCondition(p_GlobalData, l_arkivepack.InstallCondition) = True Then
 									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_StandardInstall
 								Else
 									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_NoInstall
@@ -334,7 +332,7 @@ Public Module ClientInstaller
 						' mode.
 						If l_arkinstallmode = Nothing Then
 							GistCore.Logging.Writelog("Check for manager")
-							Select Case p_arkivepack.InstallManager
+							Select Case l_arkivepack.InstallManager
 								Case String.Empty, "null"
 									l_arkinstallmode = GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_StandardInstall
 								Case Else
@@ -350,7 +348,7 @@ Public Module ClientInstaller
 				Select Case l_arkinstallmode
 
 					Case GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_Undefined
-						GistCore.Terminate.AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #5#")
+						GistCore.Terminate.AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_CriticalError, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #5#")
 					Case GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_NoInstall
 						l_frmClient.pbar_Archive.Value = (l_frmClient.pbar_Archive.Maximum / 2)
 						l_frmClient.pbar_Archive.Refresh()
@@ -367,25 +365,25 @@ Public Module ClientInstaller
 
 						' A manager that returns False makes the archive fall back to the standard
 						' unzip and setup.
-						If Arkives_ExecuteInstallManager(p_GlobalData, p_arkivepack) = True Then
+						If Arkives_ExecuteInstallManager(p_GlobalData, l_arkivepack) = True Then
 							GistCore.Logging.Writelog("IM executed, next pack")
 						Else
 							GistCore.Logging.Writelog("IM NOT executed, fallback to standard install")
-							If Arkives_ExecuteStandardInstall(p_GlobalData, p_arkivepack, l_frmClient) = False Then
+							If Arkives_ExecuteStandardInstall(p_GlobalData, l_arkivepack, l_frmClient) = False Then
 								GistCore.Logging.Writelog(Boolean.FalseString)
 								GistCore.Logging.PopLog()
 								Return False
 							End If
 						End If
 					Case GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_StandardInstall
-						If Arkives_ExecuteStandardInstall(p_GlobalData, p_arkivepack, l_frmClient) = False Then
+						If Arkives_ExecuteStandardInstall(p_GlobalData, l_arkivepack, l_frmClient) = False Then
 							GistCore.Logging.Writelog(Boolean.FalseString)
 							GistCore.Logging.PopLog()
 							Return False
 						End If
 
 					Case Else
-						GistCore.Terminate.AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #6#")
+						GistCore.Terminate.AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_CriticalError, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #6#")
 
 				End Select
 
@@ -393,17 +391,17 @@ Public Module ClientInstaller
 				' skipped archives may carry any values.
 				If l_arkinstallmode <> GisTypeLib.Enums.e__ArkiveInstallMode.earkinst_NoInstall Then
 
-					GistCore.Logging.Writelog("Check for special UpdateMode: " & p_arkivepack.UpdateMode)
+					GistCore.Logging.Writelog("Check for special UpdateMode: " & l_arkivepack.UpdateMode)
 					' Only the exact text "STANDARD" is accepted.
-					Select Case p_arkivepack.UpdateMode
+					Select Case l_arkivepack.UpdateMode
 						Case "STANDARD"
 							'OK
 						Case Else
-							GistCore.Terminate.AbEnd(p_GlobalData, 2147483615, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #7#")
+							GistCore.Terminate.AbEnd(p_GlobalData, GisTypeLib.Konstants.k__TERMINATE_CriticalError, Nothing, Nothing, Nothing, "[>>> Gistaller Internal Error <<<] #7#")
 					End Select
 
-					GistCore.Logging.Writelog("Check for special PostActions: " & p_arkivepack.PostActions)
-					Arkives_PostActions(p_GlobalData, p_arkivepack)
+					GistCore.Logging.Writelog("Check for special PostActions: " & l_arkivepack.PostActions)
+					Arkives_PostActions(p_GlobalData, l_arkivepack)
 
 				End If
 			Loop
@@ -670,15 +668,15 @@ Public Module ClientInstaller
 
 			Dim l_donotdeletelist() As String = Nothing
 
-			Dim l_t_array() As String = l_PreDeleteList.Split("!")
+			Dim l_predeleteparts() As String = l_PreDeleteList.Split("!")
 
 			' Exactly one "!" selects the exclusion format. Text with no "!", or with more than
 			' one, falls to the "|" list below.
-			If l_t_array.Length = 2 Then
+			If l_predeleteparts.Length = 2 Then
 
 				GistCore.Logging.Writelog("Check exclusion list")
 
-				Dim l_predeletedir As String = l_t_array(0)
+				Dim l_predeletedir As String = l_predeleteparts(0)
 				' A missing base directory means there is nothing to clean, and it counts as
 				' success.
 				If System.IO.Directory.Exists(l_predeletedir) = False Then
@@ -692,7 +690,7 @@ Public Module ClientInstaller
 
 					' Names are compared exactly, case included, against the entry's file name.
 					' Spaces after commas are not trimmed.
-					l_donotdeletelist = l_t_array(1).Split(",")
+					l_donotdeletelist = l_predeleteparts(1).Split(",")
 				End If
 
 				' Only the top level is listed. An excluded name protects a whole subfolder, and
@@ -896,16 +894,16 @@ Public Module ClientInstaller
 
 			' fix for data not consolidate on 3.5 clients
 			If l_arkive.SetupLineMode = "null" Then
-				l_arkive.SetupLineMode = "%wait,%newwin,%shell"
+				l_arkive.SetupLineMode = GisTypeLib.Konstants.k__def_setuplinemode
 			End If
 
 			GistCore.Logging.Writelog("Before Directive Check t_arkive.SetupLineCmd: " & l_arkive.SetupLineCmd)
 
 			' Directives are matched without regard to case, and only from the second character
 			' on. They are expected after the command path, e.g. "c:\x\setup.exe %ignorenotfound".
-			Dim l_IgnoreNofNfound As Boolean = CBool(l_arkive.SetupLineCmd.ToLower.IndexOf("%ignorenotfound") > 0)
+			Dim l_IgnoreNotFound As Boolean = l_arkive.SetupLineCmd.ToLower.IndexOf("%ignorenotfound") > 0
 
-			Dim l_NoClientUpdate As Boolean = CBool(l_arkive.SetupLineCmd.ToLower.IndexOf("%noclientupdate") > 0)
+			Dim l_NoClientUpdate As Boolean = l_arkive.SetupLineCmd.ToLower.IndexOf("%noclientupdate") > 0
 
 			' Removing the directives also lowercases the whole command. Windows file paths are
 			' not case-sensitive.
@@ -916,7 +914,7 @@ Public Module ClientInstaller
 
 			' File.Exists receives the whole cleaned command, so the not-found check only matches
 			' a bare path without arguments.
-			If l_IgnoreNofNfound = True AndAlso System.IO.File.Exists(l_arkive.SetupLineCmd) = False Then
+			If l_IgnoreNotFound = True AndAlso System.IO.File.Exists(l_arkive.SetupLineCmd) = False Then
 				GistCore.Logging.Writelog("(%ignorenotfound) && (setup line cmd not found) --> no ops, return true")
 				GistCore.Logging.Writelog(Boolean.TrueString)
 				GistCore.Logging.PopLog()
@@ -940,13 +938,13 @@ Public Module ClientInstaller
 				' found anywhere. The default "%wait,%newwin,%shell" turns on wait, window and
 				' shell execute.
 				.CreateNoWindow = Not (l_arkive.SetupLineMode.IndexOf("%newwin") > 0)
-				.ErrorDialog = CBool(l_arkive.SetupLineMode.IndexOf("%errdlg") > 0)
+				.ErrorDialog = l_arkive.SetupLineMode.IndexOf("%errdlg") > 0
 				.FileName = l_arkive.SetupLineCmd
 				.WindowStyle = System.Diagnostics.ProcessWindowStyle.Normal
 				' Quotes around GISTEMP are removed because the working directory must be a plain
 				' path.
 				.WorkingDirectory = p_globaldata.gv_GSYS.GetGistallerSysData.GISTEMP.Replace("""", String.Empty)
-				.UseShellExecute = CBool(l_arkive.SetupLineMode.IndexOf("%shell") > 0)
+				.UseShellExecute = l_arkive.SetupLineMode.IndexOf("%shell") > 0
 			End With
 
 			With l_Process.StartInfo
@@ -1015,24 +1013,24 @@ Public Module ClientInstaller
 			GistCore.Logging.PushLog()
 			GistCore.Logging.Writelog("GistClient - Arkives_PostActions")
 
-			Dim loops() As String
+			Dim l_postactions() As String
 			Dim l_seq As Int32
 			' Entries are comma-separated "name:value" pairs, e.g. "null" or "CLIrebootAtEnd:S". A
-			' CLIrebootAtEnd entry without ':' throws on l_loop(1) and ends in the Catch.
-			loops = p_arkive.PostActions.Split(",")
+			' CLIrebootAtEnd entry without ':' throws on l_postaction(1) and ends in the Catch.
+			l_postactions = p_arkive.PostActions.Split(",")
 
-			For l_seq = 0 To loops.Length - 1
-				Dim l_loop() As String = loops(l_seq).Split(":")
+			For l_seq = 0 To l_postactions.Length - 1
+				Dim l_postaction() As String = l_postactions(l_seq).Split(":")
 
-				GistCore.Logging.Writelog("Try postaction: " & l_loop(0))
-				Select Case l_loop(0)
+				GistCore.Logging.Writelog("Try postaction: " & l_postaction(0))
+				Select Case l_postaction(0)
 
 					' nop
 					Case "null"
 
 						' CliReboot at the end of execution
 					Case "CLIrebootAtEnd"
-						Select Case l_loop(1)
+						Select Case l_postaction(1)
 							Case "S"
 								' The flag is only ever raised here and never cleared, so one
 								' archive asking for a reboot is enough.

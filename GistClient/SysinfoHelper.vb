@@ -31,8 +31,8 @@ Module SysinfoHelper
                 File.Delete(t_versionfilepath)
             End If
 
-            Dim t_syspainfofilepath As String = CoreSupportFx.Fx_ComposeBTdir(p_GlobalData) & "giserver" & k__dsp & "ini" & k__dsp & "systeminfo.ini"
-            Dim sw As New StreamWriter(t_syspainfofilepath)
+            Dim t_sysinfofilepath As String = CoreSupportFx.Fx_ComposeBTdir(p_GlobalData) & "giserver" & k__dsp & "ini" & k__dsp & "systeminfo.ini"
+            Dim sw As New StreamWriter(t_sysinfofilepath)
             With sw
                 ' Date and time use the current culture's short formats, so their text varies with
                 ' regional settings.
