@@ -97,31 +97,31 @@ Module IMGR_JAVASYS
 
             Logging.Writelog("p_moduletype: " & p_moduletype)
 
-            Dim g_basedir As String = System.IO.Path.Combine(gv_giserverdir, p_moduletype)
-            g_basedir = System.IO.Path.Combine(g_basedir, m_jV.Item(p_moduletype))
-            Logging.Writelog("Install dir is: " & g_basedir)
+            Dim t_basedir As String = System.IO.Path.Combine(gv_giserverdir, p_moduletype)
+            t_basedir = System.IO.Path.Combine(t_basedir, m_jV.Item(p_moduletype))
+            Logging.Writelog("Install dir is: " & t_basedir)
 
             Logging.Writelog("If exist remove ...")
-            If Directory.Exists(g_basedir) Then
-                CFX_RemoveReadOnlyFlag(g_basedir, True)
-                Directory.Delete(g_basedir, True)
+            If Directory.Exists(t_basedir) Then
+                CFX_RemoveReadOnlyFlag(t_basedir, True)
+                Directory.Delete(t_basedir, True)
             End If
 
-            Directory.CreateDirectory(g_basedir)
+            Directory.CreateDirectory(t_basedir)
 
-            Dim g_aex As String = Path.Combine(g_basedir, System.IO.Path.GetFileName(p_arkivepath))
-            Logging.Writelog("copy: " & p_arkivepath & " in: " & g_aex)
+            Dim t_installerexe As String = Path.Combine(t_basedir, System.IO.Path.GetFileName(p_arkivepath))
+            Logging.Writelog("copy: " & p_arkivepath & " in: " & t_installerexe)
 
-            File.Copy(p_arkivepath, g_aex)
+            File.Copy(p_arkivepath, t_installerexe)
 
             Dim p As New Process
             With p.StartInfo
                 .Arguments = String.Empty
                 .CreateNoWindow = True
                 .ErrorDialog = False
-                .FileName = g_aex
+                .FileName = t_installerexe
                 .WindowStyle = ProcessWindowStyle.Hidden
-                .WorkingDirectory = g_basedir
+                .WorkingDirectory = t_basedir
                 .UseShellExecute = False
             End With
             With p.StartInfo
@@ -154,12 +154,12 @@ l_exited:
 
             Logging.Writelog("autoextract may be locked...")
 
-            Logging.Writelog("try remove (max 60s): " & g_aex)
+            Logging.Writelog("try remove (max 60s): " & t_installerexe)
             Dim i_errors As Int32 = 0
             While i_errors < 60
                 Try
                     System.Threading.Thread.Sleep(1024)
-                    File.Delete(g_aex)
+                    File.Delete(t_installerexe)
                     Logging.Writelog("Deleted !!")
                     Exit While
                 Catch exc As Exception
@@ -171,10 +171,10 @@ l_exited:
 
             Logging.Writelog("copy version ...")
             Dim sorg As String = System.IO.Path.Combine(System.IO.Path.Combine(gisupdate.gv_giserverdir, "tmp"), "jver.ini")
-            Dim sdst As String = System.IO.Path.Combine(g_basedir, "version.ini")
+            Dim sdst As String = System.IO.Path.Combine(t_basedir, "version.ini")
             File.Copy(sorg, sdst)
 
-            CFX_RemoveReadOnlyFlag(g_basedir, True)
+            CFX_RemoveReadOnlyFlag(t_basedir, True)
 
             Logging.Writelog(Boolean.TrueString)
             Logging.PopLog()

@@ -317,7 +317,7 @@ Module SupportFx
                         _installedversion = .GetValue()
                     End With
                 Case Else
-                    AbEnd(2147483615, "[>>> gisupdate Internal Error <<<]:  #B", "")
+                    AbEnd(GisTypeLib.Konstants.k__TERMINATE_CriticalError, "[>>> gisupdate Internal Error <<<]:  #B", "")
             End Select
 
             Logging.Writelog("Versione attuale.....: " & _installedversion)
@@ -388,10 +388,10 @@ Module SupportFx
                     Logging.PopLog()
                     Return True
 
-                ' Any update function other than UPD_REVERSE and UPD_ELASTIC ends the run.
+                ' Any update function other than the two checks and CheckServerPatchUseFT ends the run.
                 Case Else
                     Terminate.AbEnd(1, "Ufunction non gestita: " & GlobalData.gv_UpdateFunction.ToString(), "")
-                    AbEnd(2147483615, "[>>> gisupdate Internal Error <<<]:  #A", "")
+                    AbEnd(GisTypeLib.Konstants.k__TERMINATE_CriticalError, "[>>> gisupdate Internal Error <<<]:  #A", "")
             End Select
 
         Catch ex As Exception

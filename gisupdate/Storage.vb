@@ -234,8 +234,8 @@ Module Storage
 
             ' The last-run COBOL value is converted to Integer and must match one of the e__COBOL
             ' members. Any other value ends the run.
-            Dim hex_GIS_Lavoro As Integer = Convert.ToInt32(gv_GSYS.GetGistallerSysData.GISERVERCOBOL_LASTRUN)
-            Select Case hex_GIS_Lavoro
+            Dim t_cobolLastrun As Integer = Convert.ToInt32(gv_GSYS.GetGistallerSysData.GISERVERCOBOL_LASTRUN)
+            Select Case t_cobolLastrun
                 Case e__COBOL.COBOL_0000
                     COBOL.Version = e__COBOL.COBOL_0000
                     ' VersionFolder holds the folder name for the matched runtime. The undefined
@@ -257,7 +257,7 @@ Module Storage
                     COBOL.Version = e__COBOL.COBOL_10032
                     COBOL.VersionFolder = "1000"
                 Case Else
-                    Terminate.AbEnd(1, "Tipo COBOL non gestito: " & hex_GIS_Lavoro.ToString)
+                    Terminate.AbEnd(1, "Tipo COBOL non gestito: " & t_cobolLastrun.ToString)
             End Select
 
             Return True

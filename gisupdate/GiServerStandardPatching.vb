@@ -201,8 +201,6 @@ Module GiServerStandardPatching
             Logging.PushLog()
             Logging.Writelog("UpdateFile_Unzip()")
 
-            Dim syn As String = arg_sigla
-
             Dim t_patchini As String
             t_patchini = Path.Combine(GlobalData.gv_GisRootPath, "GiStorico")
             t_patchini = Path.Combine(t_patchini, "giserver")
@@ -230,7 +228,7 @@ Module GiServerStandardPatching
             ' A missing ini aborts with its own exit code, unlike the missing folder above, which
             ' returns False.
             If Not File.Exists(t_patchinipath) Then
-                Terminate.AbEnd(2147483615, "Impossibile accedere al file: " & t_patchinipath, "")
+                Terminate.AbEnd(GisTypeLib.Konstants.k__TERMINATE_CriticalError, "Impossibile accedere al file: " & t_patchinipath, "")
             End If
 
             Dim e_genericupdtfile As String
@@ -546,12 +544,12 @@ Module GiServerStandardPatching
             Logging.PushLog()
             Logging.Writelog("ServerMiniPatch_ARUN")
 
-            Dim t_acurunstodir As String = String.Empty
-            Dim t_acurunprocadmin As String = String.Empty
-            Dim t_acurunroutetypr As String = String.Empty
+            Dim t_acurunparms As String = String.Empty
+            Dim t_acuruncmd As String = String.Empty
+            Dim t_acurunwdir As String = String.Empty
 
             ' Only the second output is used, as ACURUNCMD for the script.
-            If Not LocalCmd.GetAcurunpath("null", ",", "null", t_acurunstodir, t_acurunprocadmin, t_acurunroutetypr) Then
+            If Not LocalCmd.GetAcurunpath("null", ",", "null", t_acurunparms, t_acuruncmd, t_acurunwdir) Then
                 Logging.Writelog(Boolean.FalseString)
                 Logging.PopLog()
                 Return False
@@ -586,7 +584,7 @@ Module GiServerStandardPatching
             ' They also stay set for the rest of this run.
             Environment.SetEnvironmentVariable("GISERVER", gv_giserverdir)
             Environment.SetEnvironmentVariable("GISROOT", gv_GisRootPath)
-            Environment.SetEnvironmentVariable("ACURUNCMD", t_acurunprocadmin)
+            Environment.SetEnvironmentVariable("ACURUNCMD", t_acuruncmd)
             If gv_GSYS.GetGistallerSysData.IsWinOSx64 Then
                 Environment.SetEnvironmentVariable("OSPA", "64")
             Else

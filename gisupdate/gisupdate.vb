@@ -70,7 +70,7 @@ Module GisUpdateMain
             If gv_UpdateFunction = Enums.e__UpdateFunction.CheckServerPatchUseFT Then
                 Writelog("CheckServerPatch, Use FileTime...")
                 'questa funzionalita' non serve piu
-                Terminate.AbEnd(2147483615, "fx not implemented in this version, FileTime is only commentary")
+                Terminate.AbEnd(Konstants.k__TERMINATE_CriticalError, "fx not implemented in this version, FileTime is only commentary")
             End If
 
 

@@ -73,9 +73,9 @@ Module Initialize
 
             Try
                 Logging.Writelog("Get Active Assemblies...")
-                Dim l_ass() As System.Reflection.Assembly = System.Threading.Thread.GetDomain.GetAssemblies
-                For i As Int32 = 0 To l_ass.Length - 1
-                    Logging.Writelog(l_ass(i).GetName.Name.PadRight(28, "."c) & l_ass(i).GetName.Version.ToString)
+                Dim l_assemblies() As System.Reflection.Assembly = System.Threading.Thread.GetDomain.GetAssemblies
+                For i As Int32 = 0 To l_assemblies.Length - 1
+                    Logging.Writelog(l_assemblies(i).GetName.Name.PadRight(28, "."c) & l_assemblies(i).GetName.Version.ToString)
                 Next
             Catch ex As Exception
                 Logging.Writelog(ex.Message)

@@ -5,7 +5,6 @@ Imports System.ComponentModel
 Imports System.Environment
 
 Imports GisTypeLib.Konstants
-Imports GisTypeLib.ENV
 Imports GisHelperFx.Terminate
 Imports GisHelperFx.Logging
 Imports GisHelperFx.UnZipper
@@ -240,7 +239,7 @@ Module GiServerTecnoPatching
 
             Logging.Writelog("t_patchinipath: " & t_patchinipath)
             If File.Exists(t_patchinipath) = FALSE Then
-                Terminate.AbEnd(2147483615, "Impossibile accedere al file: " & t_patchinipath, "")
+                Terminate.AbEnd(k__TERMINATE_CriticalError, "Impossibile accedere al file: " & t_patchinipath, "")
             End If
 
             Dim t_ffile as string
@@ -569,9 +568,9 @@ Module GiServerTecnoPatching
     ' Art:
     '***************************************************************
     Private Function ServerMiniPatch_ARUN(p_autorunpath As String) As Boolean
-        Dim t_acurunPath As String
-        Dim t_workdirparm As String
-        Dim t_arcunparms  As String
+        Dim t_acurunparms As String
+        Dim t_acuruncmd As String
+        Dim t_acurunwdir  As String
         Dim t_myprocess As Process
         Dim t_timeoutwatchdog as int32
 
@@ -579,13 +578,13 @@ Module GiServerTecnoPatching
             Logging.PushLog()
             Logging.Writelog("ServerMiniPatch_ARUN")
 
-            t_acurunPath  = String.Empty
-            t_workdirparm = String.Empty
-            t_arcunparms  = String.Empty
+            t_acurunparms  = String.Empty
+            t_acuruncmd = String.Empty
+            t_acurunwdir  = String.Empty
 
-            ' Only the working-directory value is used below, exported as ACURUNCMD. A False
-            ' result fails this entry before any script is started.
-            If  Not LocalCmd.GetAcurunpath("null", ",", "null", t_acurunPath, t_workdirparm, t_arcunparms ) Then
+            ' Only the run command is used below, exported as ACURUNCMD. A False result fails
+            ' this entry before any script is started.
+            If  Not LocalCmd.GetAcurunpath("null", ",", "null", t_acurunparms, t_acuruncmd, t_acurunwdir ) Then
                 Logging.Writelog(Boolean.FalseString)
                 Logging.PopLog()
                 Return FALSE
@@ -620,7 +619,7 @@ Module GiServerTecnoPatching
             ' set in this process for every later script.
             Environment.SetEnvironmentVariable("GISERVER", gv_giserverdir)
             Environment.SetEnvironmentVariable("GISROOT", gv_GisRootPath)
-            Environment.SetEnvironmentVariable("ACURUNCMD", t_workdirparm)
+            Environment.SetEnvironmentVariable("ACURUNCMD", t_acuruncmd)
             If gv_GSYS.GetGistallerSysData.IsWinOSx64 Then
                 Environment.SetEnvironmentVariable("OSPA", "64")
             Else
